@@ -1,0 +1,367 @@
+Imports DaltaBex.Solver
+
+Partial Module ElementSolver
+
+    ''' <summary>
+    ''' This runs staged load steps for the current ConfigState.Tier, recording one row per step in
+    ''' ResultGrid18. In bisection mode (IsDirty) it searches for the highest load that converges.
+    ''' </summary>
+    Public Sub RunIteration(ByRef stepCount As Integer, ByRef tolerance As Double, ByRef maxIterations As Integer, ByRef initialFactor As Double)
+        Dim segmentForces(,) As Double, segmentForcesTotal(,) As Double
+        Dim loadUpper As Double, loadStep As Double, loadLower As Double, loadCurrent As Double
+        Dim gaussStress(,,) As Double, gaussStrain(,,) As Double
+        Dim nodalState(,) As Double
+        Dim elementCount As Integer, nodeCount As Integer
+        Dim maxDisplacement As Double
+        Dim j As Short
+        Dim dofIndexX() As Integer, dofIndexY() As Integer
+        Dim stressIncrements(,,) As Double
+        Dim stiffness() As Double
+        Dim connectivity(,) As Integer
+        Dim gaussPoints As Short, converged As Short, iteration As Short, extraDofs As Short, localNode As Short
+        Dim linerForces(,) As Double, geoForces(,) As Double, geoForcesTotal(,) As Double
+        Dim boltForcesTotal(,) As Double, boltForces(,) As Double
+        Dim nodalValues() As Double
+        Dim linerState(,) As Double, linerStrain(,) As Double
+        Dim stage As Short
+        Dim i As Integer, dofCount As Integer
+        Dim residual() As Double, displacementIncrement() As Double, loadVector() As Double, loadFactors() As Double
+        Dim diagonalPointers() As Integer
+        Dim previousIncrement() As Double
+        Dim loadIncrement As Double, convergenceNorm As Double
+        Dim stepIndex As Short
+        Dim nodalTotals() As Double
+        Dim boltCount As Short
+        Dim linerStress(,) As Double
+
+        ' Mode fixes the Gauss points per element and the connectivity width. Any other value
+        ' leaves these arrays unallocated and gaussPoints at 0.
+        Select Case SolverState.Mode
+            Case 1
+                gaussPoints = 1
+                ReDim connectivity(SolverState.Size, 6)
+                ReDim nodalState(SolverState.Size, gaussPoints)
+                ReDim gaussStress(4, SolverState.Size, gaussPoints)
+                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+            Case 2
+                gaussPoints = 3
+                ReDim connectivity(SolverState.Size, 12)
+                ReDim nodalState(SolverState.Size, gaussPoints)
+                ReDim gaussStress(4, SolverState.Size, gaussPoints)
+                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+            Case 3
+                gaussPoints = 4
+                ReDim connectivity(SolverState.Size, 8)
+                ReDim nodalState(SolverState.Size, gaussPoints)
+                ReDim gaussStress(4, SolverState.Size, gaussPoints)
+                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+            Case 4
+                gaussPoints = 4
+                ReDim connectivity(SolverState.Size, 16)
+                ReDim nodalState(SolverState.Size, gaussPoints)
+                ReDim gaussStress(4, SolverState.Size, gaussPoints)
+                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+        End Select
+
+        dofCount = 2 * SolverState.LayerCount
+        ReDim nodalTotals(dofCount)
+        FiniteElementMath.ZeroVector(nodalTotals, dofCount)
+        ReDim nodalValues(dofCount)
+        FiniteElementMath.ZeroVector(nodalValues, dofCount)
+        FiniteElementMath.AssembleElementMatrices(gaussStress, gaussStrain, gaussPoints, SolverState.Size)
+
+        For i = 1 To UBound(nodalState, 1)
+            For j = 1 To UBound(nodalState, 2)
+                nodalState(i, j) = 0.0
+            Next j
+        Next i
+
+        ReDim linerForces(UBound(ModelData.LinerElements, 1), 6)
+        For i = 1 To UBound(ModelData.LinerElements, 1)
+            For j = 1 To 6
+                linerForces(i, j) = 0.0
+            Next j
+        Next i
+
+        ReDim boltForces(UBound(ModelData.BoltElements, 1), 2)
+        ReDim boltForcesTotal(UBound(ModelData.BoltElements, 1), 2)
+        ' Only bolts of the matching ModelType get rows, packed from 1 to boltCount.
+        boltCount = 0
+        For i = 1 To UBound(ModelData.BoltElements, 1)
+            If ModelData.BoltElements(i).ModelType = ResourceStrings.GetString(18457) Then
+                boltCount = boltCount + 1
+                For j = 1 To 2
+                    boltForces(boltCount, j) = 0.0
+                    boltForcesTotal(boltCount, j) = 0.0
+                Next j
+            End If
+        Next i
+
+        ReDim geoForces(UBound(ModelData.GeosyntheticElements, 1), 2)
+        ReDim geoForcesTotal(UBound(ModelData.GeosyntheticElements, 1), 2)
+        For i = 1 To UBound(ModelData.GeosyntheticElements, 1)
+            For j = 1 To 2
+                geoForces(i, j) = 0.0
+                geoForcesTotal(i, j) = 0.0
+            Next j
+        Next i
+
+        ReDim linerStrain(UBound(ModelData.LinerElements, 1), 2)
+        ReDim linerStress(UBound(ModelData.LinerElements, 1), 4)
+        ReDim linerState(UBound(ModelData.LinerElements, 1), 6)
+        For i = 1 To UBound(ModelData.LinerElements, 1)
+            linerStrain(i, 1) = 0.0
+            linerStrain(i, 2) = 0.0
+            linerStress(i, 1) = 0.0
+            linerStress(i, 2) = 0.0
+            linerStress(i, 3) = 0.0
+            linerStress(i, 4) = 0.0
+        Next i
+
+        ModelData.ResultGrid4 = Nothing
+        ModelData.ResultGrid13 = Nothing
+        stage = ConfigState.Tier
+
+        If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
+            ElementShapeFunctions.InitializeQuadrature()
+        Else
+            BeamGeometry.InitializeQuadrature()
+        End If
+
+        For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
+            ElementShapeFunctions.Segments(i).Yielded = False
+        Next i
+
+        ' Segment force arrays are allocated only for stage 1.
+        If stage = 1 Then
+            ReDim segmentForces(UBound(ElementShapeFunctions.Segments, 1), 6)
+            ReDim segmentForcesTotal(UBound(ElementShapeFunctions.Segments, 1), 6)
+            For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
+                For j = 1 To 2
+                    segmentForces(i, j) = 0.0
+                    segmentForcesTotal(i, j) = 0.0
+                Next j
+            Next i
+        End If
+
+        ReDim ModelData.ResultGrid13(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
+        ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
+        ReDim ModelData.NodeNumbers(SolverState.LayerCount)
+
+        SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+        ReDim dofIndexX(nodeCount)
+        ReDim dofIndexY(nodeCount)
+        ReDim stressIncrements(4, gaussPoints, elementCount)
+        ' From here dofCount counts the nodes of this stage, replacing the layer-based count used
+        ' to size nodalTotals and nodalValues.
+        dofCount = 2 * nodeCount
+        SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, dofIndexX, dofIndexY, stage)
+        SystemAssembler.NumberDegreesOfFreedom(nodeCount, dofCount, dofIndexX, dofIndexY)
+        SolverState.Total = dofCount
+        SystemAssembler.BuildElementDofArrays(SolverState.Total, dofIndexX, dofIndexY)
+        extraDofs = 0
+
+        ' Each node-liner link adds extra DOFs only when an active liner (Stage <= stage) ends at
+        ' its local node. It adds 3 when the global node has no LocalName or lies beyond Nodes,
+        ' and 1 otherwise. Exit For counts a link once even if several liners share the node. For
+        ' example, one link on a mesh node plus one off it adds 4.
+        For i = 1 To UBound(ModelData.NodeLiners, 1)
+            localNode = CShort(ModelData.NodeLiners(i).LocalNode)
+            For j = 1 To UBound(ModelData.LinerElements, 1)
+                If ModelData.LinerElements(j).Stage <= stage Then
+                    If localNode = ModelData.LinerElements(j).LNodes(1) Or localNode = ModelData.LinerElements(j).LNodes(2) Then
+                        If ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) Then
+                            extraDofs = extraDofs + 3
+                        Else
+                            extraDofs = extraDofs + 1
+                        End If
+                        Exit For
+                    End If
+                End If
+            Next j
+        Next i
+
+        ' Liner DOFs are numbered after the 2 * nodeCount node DOFs.
+        dofCount = dofCount + extraDofs
+        ReDim residual(dofCount)
+        ReDim displacementIncrement(dofCount)
+        ReDim loadVector(dofCount)
+        ReDim previousIncrement(dofCount)
+        ' Index 0 holds the starting factor and indices 1 to stepCount hold one factor per step.
+        ReDim loadFactors(stepCount + 1)
+        ProgressLog.SetIterationMaximum(maxIterations)
+        ProgressLog.SetIterationMinimum(0)
+        FiniteElementMath.ZeroVector(loadVector, dofCount)
+        FiniteElementMath.ZeroVector(previousIncrement, dofCount)
+        ReDim diagonalPointers(dofCount)
+        ' Rank 3 is set before assembly and is passed again to AnalysisSettings at the end.
+        SolverState.Rank = 3
+        FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Rank, elementCount, dofCount, stiffness, diagonalPointers, loadVector, connectivity, dofIndexX, dofIndexY, SolverState.IsActive, stage, nodalState)
+        SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Rank, dofIndexX, dofIndexY, gaussStress, loadVector)
+        SystemAssembler.ApplyNodalLoads(SolverState.Phase, dofIndexX, dofIndexY, loadVector, stage)
+        ' Surface loads are added only for Revision 2 when this stage's seismic action matches.
+        If ConfigState.Revision = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(18438) Then
+            SystemAssembler.AssembleSurfaceLoads(ConfigState.Sample, stage, ConfigState.Batch, dofIndexX, dofIndexY, loadVector)
+        End If
+        SystemAssembler.AssembleEdgeLoads(SolverState.Slot, dofIndexX, dofIndexY, loadVector, stage)
+        FemKernels.AccumulateStageLoads(SolverState.[Step], diagonalPointers, stiffness, dofIndexX, dofIndexY, stage)
+        ' Support penalties change the stiffness and the load before factoring, and only when
+        ' Level is nonzero.
+        If SolverState.Level <> 0 Then
+            FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, dofIndexX, dofIndexY, loadVector, stage)
+        End If
+        ' The stiffness is factored once here. All steps and iterations reuse it through
+        ' CholeskySolve, so nonlinearity enters only through residual and loadVector.
+        LinearAlgebraKernels.CholeskyFactor(stiffness, diagonalPointers, dofCount)
+        ProgressLog.SetMaximum(Integer.MaxValue)
+
+        ' With Error 10 the factor grows by 0.1 per step. An Error of 0 gives Infinity, because
+        ' this is Double division.
+        loadIncrement = 1.0 / SolverState.[Error]
+        If Not SolverState.IsDirty Then
+            loadFactors(0) = initialFactor
+        Else
+            loadFactors(0) = SolverState.Height * 10.0
+        End If
+        ProgressLog.SetStepCount(stepCount)
+        ' The starting bracket is (-loadStep, 0] with loadCurrent 0. The first step therefore
+        ' counts as a full step and jumps to loadStep. With Height 0.01 this gives loadStep 0.1
+        ' and a first factor of 0.1.
+        If SolverState.IsDirty Then
+            loadStep = 10.0 * SolverState.Height
+            loadLower = -loadStep
+            loadUpper = 0.0
+            loadCurrent = 0.0
+        End If
+
+        ' Without bisection each step adds loadIncrement to the previous factor, and step 1
+        ' repeats loadFactors(0). With bisection and Height above 0.999 the same rule applies.
+        ' Otherwise the bracket moves forward by loadStep after a converged full step, and halves
+        ' after anything else. A step counts as failed when the previous step reached
+        ' maxIterations. For example, with loadStep 0.1: 0.1 and 0.2 converge, 0.3 fails, then
+        ' 0.25 is tried. If 0.25 fails the next is 0.225, and if it converges the next is 0.275.
+        For stepIndex = 1 To stepCount
+            If SolverState.IsDirty Then
+                If SolverState.Height > 0.999 Then
+                    If stepIndex > 1 Then
+                        loadFactors(stepIndex) = loadFactors(stepIndex - 1) + loadIncrement
+                    Else
+                        loadFactors(stepIndex) = loadFactors(stepIndex - 1)
+                    End If
+                    loadCurrent = loadFactors(stepIndex)
+                ElseIf iteration <> maxIterations Then
+                    If loadCurrent - loadLower > 0.999 * loadStep Then
+                        loadCurrent = loadUpper + loadStep
+                        loadLower = loadUpper
+                        loadUpper = loadCurrent
+                    Else
+                        loadLower = loadCurrent
+                        loadCurrent = 0.5 * (loadLower + loadUpper)
+                    End If
+                ElseIf loadCurrent - loadLower > 0.999 * loadStep Then
+                    loadCurrent = 0.5 * (loadLower + loadUpper)
+                Else
+                    loadUpper = loadCurrent
+                    loadCurrent = 0.5 * (loadLower + loadUpper)
+                End If
+                loadFactors(stepIndex) = loadCurrent
+            ElseIf stepIndex > 1 Then
+                loadFactors(stepIndex) = loadFactors(stepIndex - 1) + loadIncrement
+            Else
+                loadFactors(stepIndex) = loadFactors(stepIndex - 1)
+            End If
+
+            ProgressLog.SetStep(stepIndex)
+            ProgressLog.SetStepText(ResourceStrings.GetString(18442) & stepIndex & ResourceStrings.GetString(18491) & Math.Round(loadFactors(stepIndex), 5))
+            iteration = 0
+            convergenceNorm = 0.0
+            FiniteElementMath.ZeroVector(residual, dofCount)
+            ZeroTensorEntries(stressIncrements, 4, gaussPoints, elementCount)
+
+            ' Yield flags are cleared at the start of every step, so each step decides yielding
+            ' from its own iterations.
+            For i = 1 To UBound(ModelData.GeosyntheticElements, 1)
+                ModelData.GeosyntheticElements(i).Yielded = False
+            Next i
+            For i = 1 To UBound(ModelData.BoltElements, 1)
+                ModelData.BoltElements(i).Yielded = False
+            Next i
+            For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
+                ElementShapeFunctions.Segments(i).Yielded = False
+            Next i
+
+            Do
+                iteration = iteration + 1
+                ProgressLog.SetIteration(iteration)
+                ProgressLog.SetIterationText(ResourceStrings.GetString(18897) & iteration & ResourceStrings.GetString(18909) & Math.Round(convergenceNorm, 7))
+                FiniteElementMath.AddVectorsChecked(loadVector, residual, displacementIncrement, dofCount)
+                LinearAlgebraKernels.CholeskySolve(stiffness, displacementIncrement, diagonalPointers, dofCount)
+                CheckConvergence(displacementIncrement, previousIncrement, dofCount, tolerance, converged, convergenceNorm)
+                ' The first iteration is never accepted, so every step takes at least two solves
+                ' unless maxIterations is 1.
+                If iteration = 1 Then converged = 0
+                ' On the final pass the residual is zeroed before the element updates that take
+                ' it.
+                If converged = 1 Or iteration = maxIterations Then
+                    FiniteElementMath.ZeroVector(residual, dofCount)
+                End If
+                ' Pass 2 marks in-loop updates, and Pass 1 with Nothing totals marks the closing
+                ' post-processing.
+                SolverState.Pass = 2
+                ConvergenceControl(nodalValues, linerState, displacementIncrement, SolverState.LayerCount, dofIndexX, dofIndexY, stage)
+                ElementShapeFunctions.BuildElementMatrices(stage, nodalValues, segmentForces, SolverState.Pass, segmentForcesTotal)
+                ElementShapeFunctions.ComputeElementShapes(stage, nodalValues, boltForces, SolverState.Pass, boltForcesTotal)
+                ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements, 1), stage, displacementIncrement, geoForces, geoForcesTotal)
+                UpdateElementStresses(stage, displacementIncrement, elementCount, connectivity, converged, iteration, maxIterations, residual, stressIncrements, loadFactors(stepIndex), gaussStress, gaussStrain, nodalState, segmentForcesTotal, boltForcesTotal, geoForcesTotal)
+            Loop While converged <> 1 And iteration <> maxIterations
+
+            ' The peak is taken from the last iteration's increment of the last step run.
+            FindMaxAbs(displacementIncrement, dofCount, maxDisplacement)
+
+            ' ResultGrid18 must already be a 2-D array. It grows to stepIndex + 1 rows, keeping
+            ' earlier rows and its column count. Row 0 is carried over and never written here.
+            Dim oldGrid(,) As Object = ModelData.ResultGrid18
+            Dim newGrid(stepIndex, ModelData.ResultGrid18.GetLength(1) - 1) As Object
+            For row As Integer = 0 To Math.Min(newGrid.GetLength(0), oldGrid.GetLength(0)) - 1
+                For col As Integer = 0 To Math.Min(newGrid.GetLength(1), oldGrid.GetLength(1)) - 1
+                    newGrid(row, col) = oldGrid(row, col)
+                Next col
+            Next row
+            ModelData.ResultGrid18 = newGrid
+
+            ' Column 0 holds the load factor, 1 the iterations, 2 the peak displacement times 100
+            ' and 3 the status, so the grid needs at least four columns. A peak of 0.0123 is
+            ' stored as 1.23.
+            ModelData.ResultGrid18(stepIndex, 0) = Math.Round(loadFactors(stepIndex), 4)
+            ModelData.ResultGrid18(stepIndex, 2) = Math.Round(maxDisplacement * 100.0, 6)
+            ModelData.ResultGrid18(stepIndex, 1) = iteration
+            If iteration < maxIterations Then
+                ModelData.ResultGrid18(stepIndex, 3) = ResourceStrings.GetString(18940)
+            Else
+                ModelData.ResultGrid18(stepIndex, 3) = ResourceStrings.GetString(18943)
+                ' Without bisection the first step that reaches maxIterations ends the run. Its
+                ' row is still written.
+                If Not SolverState.IsDirty Then Exit For
+            End If
+            ' While moving forward the bracket is loadStep wide, which is 10 times Height, so only
+            ' halving can end the run. For example, 0.1 halves to 0.05, 0.025, 0.0125 and 0.00625,
+            ' and the run stops once the width is below a Height of 0.01.
+            If SolverState.IsDirty AndAlso loadUpper - loadLower < SolverState.Height Then Exit For
+        Next stepIndex
+
+        ' Post-processing uses the final displacementIncrement. nodalTotals must be accumulated
+        ' before the connectivity table and the liner and bar assemblies read it.
+        AccumulateNodalResults(nodalTotals, displacementIncrement, SolverState.LayerCount, dofIndexX, dofIndexY, stage, linerStrain, linerStress)
+        ConvergenceControl(nodalValues, linerState, displacementIncrement, SolverState.LayerCount, dofIndexX, dofIndexY, stage)
+        BuildConnectivityTable(SolverState.LayerCount, dofIndexX, dofIndexY, nodalTotals, stage)
+        SolverState.Pass = 1
+        ElementShapeFunctions.BuildElementMatrices(stage, nodalValues, segmentForces, SolverState.Pass, Nothing)
+        ElementShapeFunctions.ComputeElementShapes(stage, nodalValues, boltForces, SolverState.Pass, Nothing)
+        ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalTotals, stage, linerStrain, linerStress, displacementIncrement, linerForces)
+        ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalTotals, stage, displacementIncrement, geoForces)
+        WriteElementResults(SolverState.Mode, elementCount, gaussPoints, gaussStress, gaussStrain, stage)
+        ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, stage, 0)
+        gaussStress = Nothing
+    End Sub
+
+End Module

@@ -1,0 +1,468 @@
+''' <summary>
+''' Shared solver fields used by RunSolver and the modules it calls. A single copy exists per
+''' process, so only one analysis can use it at a time.
+''' </summary>
+Friend Module SolverState
+
+    Public Pass As Short
+    Public Mode As Short
+    Public LayerCount As Integer
+    Public Size As Integer
+    Public Count As Integer
+    Public Index As Integer
+    Public Stride As Short
+    Public Head As Short
+    Public Tail As Short
+    Public Cursor As Short
+    Public Threshold As Double
+    Public Total As Integer
+    Public Buffer As Integer()
+    Public Weights As Integer()
+    Public Offsets As Integer()
+    Public Rank As Short
+    Public IsReady As Boolean
+    Public Matrix As Single(,)
+    Public [Step] As Short
+    Public Phase As Short
+    Public Level As Short
+    Public IsActive As Boolean
+    Public Slot As Short
+    Public Ratio As Double
+    Public Shift As Short
+    Public HasData As Boolean
+    Public IsLocked As Boolean
+    Public Grid As Integer(,)
+    Public Lookup As Integer(,)
+    Public Table As Integer(,)
+    Public Mark As Short
+    Public Scale As Single
+    Public Rounds As Short
+    Public [Error] As Double
+    Public IsDirty As Boolean
+    Public Code As Short
+    Public Label As String
+    Public Alpha As Double
+    Public Beta As Double
+    Public Gamma As Double
+    Public Delta As Double
+    Public Epsilon As Double
+    Public Zeta As Double
+    Public Gain As Single
+    Public Displacement As Double
+    Public Width As Short
+    Public Height As Double
+    Public Depth As Double
+    Public Cycle As Short
+    Public Span As Short
+    Public Drift As Double
+    Public IsPaused As Boolean
+    Public Momentum As Double
+    Public Anchor As Short
+    Public Pivot As Short
+    Public Radius As Short
+    Public IsEnabled As Boolean
+    Public IsFrozen As Boolean
+    Public IsVisible As Boolean
+    Public Priority As Short
+    Public Pressure As Double
+    Public Velocity As Double
+    Public Title As String
+    Public Tension As Double
+    Public Density As Double
+    Public Viscosity As Double
+    Public Weight As Short
+    Public IsSealed As Boolean
+    Public SortedIndices As Short()
+
+    ''' <summary>
+    ''' Restores every field to its default. Arrays become Nothing and must be reallocated before
+    ''' the next run.
+    ''' </summary>
+    Public Sub ResetState()
+        Pass = 0
+        Mode = 0
+        LayerCount = 0
+        Size = 0
+        Count = 0
+        Index = 0
+        Stride = 0
+        Head = 0
+        Tail = 0
+        Cursor = 0
+        Threshold = 0
+        Total = 0
+        Buffer = Nothing
+        Weights = Nothing
+        Offsets = Nothing
+        Rank = 0
+        IsReady = False
+        Matrix = Nothing
+        [Step] = 0
+        Phase = 0
+        Level = 0
+        IsActive = False
+        Slot = 0
+        Ratio = 0
+        Shift = 0
+        HasData = False
+        IsLocked = False
+        Grid = Nothing
+        Lookup = Nothing
+        Table = Nothing
+        Mark = 0
+        Scale = 0
+        Rounds = 0
+        [Error] = 0
+        IsDirty = False
+        Code = 0
+        Label = Nothing
+        Alpha = 0
+        Beta = 0
+        Gamma = 0
+        Delta = 0
+        Epsilon = 0
+        Zeta = 0
+        Gain = 0
+        Displacement = 0
+        Width = 0
+        Height = 0
+        Depth = 0
+        Cycle = 0
+        Span = 0
+        Drift = 0
+        IsPaused = False
+        Momentum = 0
+        Anchor = 0
+        Pivot = 0
+        Radius = 0
+        IsEnabled = False
+        IsFrozen = False
+        IsVisible = False
+        Priority = 0
+        Pressure = 0
+        Velocity = 0
+        Title = Nothing
+        Tension = 0
+        Density = 0
+        Viscosity = 0
+        Weight = 0
+        IsSealed = False
+        SortedIndices = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Runs every construction stage in turn. solverType 1 uses a dense system with Gaussian
+    ''' elimination, and 2 uses a skyline system with Cholesky factorization. Mode, Size,
+    ''' LayerCount, Count and Rank must be set before the call.
+    ''' </summary>
+    Public Sub RunSolver(ByRef solverType As Short)
+        Dim activeElements As Integer
+        Dim activeNodes As Integer
+        Dim j As Short
+        Dim nodeMap() As Integer
+        Dim dofMap() As Integer
+        Dim skyline() As Double
+        Dim elementDofs(,) As Integer
+        Dim gaussPoints As Short
+        Dim segmentForces(,) As Double
+        Dim extraDofs As Short
+        Dim linerNode As Short
+        Dim stageStress(,,) As Double
+        Dim stageStrain(,,) As Double
+        Dim gaussValues(,) As Double
+        Dim stageDisplacements() As Double
+        Dim totalDisplacements() As Double
+        Dim linerStress(,) As Double
+        Dim linerAxial(,) As Double
+        Dim stage As Short
+        Dim i As Integer
+        Dim dofCount As Integer
+        Dim loadVector() As Double
+        Dim stiffness(,) As Double
+        Dim columnPointers() As Integer
+        Dim linerForces(,) As Double
+        Dim geoForces(,) As Double
+        Dim boltForces(,) As Double
+        Dim boltCount As Short
+        Dim linerEnds(,) As Double
+
+        ' Set before any stage runs, and passed to the element routines inside the loop.
+        Pass = 1
+        ConfigState.Tier = 1
+
+        ' Only Modes 1 to 4 size elementDofs, gaussPoints and the result grids. Each grid has an
+        ' upper bound of k * Size + 1. For example, Mode 2 with Size 10 gives 4 * 10 + 1 = 41,
+        ' which is 42 rows.
+        Select Case Mode
+            Case 1
+                elementDofs = New Integer(Size, 6) {}
+                gaussPoints = 1
+                ModelData.ResultGrid2 = New Object(Size + 2 - 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(3.0 * Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(Size + 2 - 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(3.0 * Size + 2 - 1), ModelData.Counter4) {}
+            Case 2
+                elementDofs = New Integer(Size, 12) {}
+                gaussPoints = 3
+                ModelData.ResultGrid2 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(6.0 * Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(6.0 * Size + 2 - 1), ModelData.Counter4) {}
+            Case 3
+                elementDofs = New Integer(Size, 8) {}
+                gaussPoints = 4
+                ModelData.ResultGrid2 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter4) {}
+            Case 4
+                elementDofs = New Integer(Size, 16) {}
+                ModelData.ResultGrid2 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(8.0 * Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(8.0 * Size + 2 - 1), ModelData.Counter4) {}
+                gaussPoints = 4
+        End Select
+
+        ' Arrays here are used from index 1, and index 0 is left unused.
+        stageStress = New Double(4, Size, gaussPoints) {}
+        stageStrain = New Double(4, Size, gaussPoints) {}
+        gaussValues = New Double(Size, gaussPoints) {}
+        FiniteElementMath.AssembleElementMatrices(stageStress, stageStrain, gaussPoints, Size)
+        For i = 1 To Size
+            For j = 1 To gaussPoints
+                gaussValues(i, j) = 0
+            Next
+        Next
+
+        ' Two unknowns per node, so LayerCount 50 gives upper bound 100. This count is recomputed
+        ' each stage from the active nodes only.
+        dofCount = 2 * LayerCount
+        stageDisplacements = New Double(dofCount) {}
+        FiniteElementMath.ZeroVector(stageDisplacements, dofCount)
+        totalDisplacements = New Double(dofCount) {}
+        FiniteElementMath.ZeroVector(totalDisplacements, dofCount)
+
+        linerForces = New Double(UBound(ModelData.LinerElements, 1), 6) {}
+        For i = 1 To UBound(ModelData.LinerElements, 1)
+            For j = 1 To 6
+                linerForces(i, j) = 0
+            Next
+        Next
+
+        ' Rows are filled compactly. Only bolts whose ModelType matches are counted, so row k
+        ' belongs to the k-th matching bolt, not to element k.
+        boltForces = New Double(UBound(ModelData.BoltElements, 1), 2) {}
+        boltCount = 0
+        For i = 1 To UBound(ModelData.BoltElements, 1)
+            If ModelData.BoltElements(i).ModelType = ResourceStrings.GetString(19647) Then
+                boltCount += 1
+                For j = 1 To 2
+                    boltForces(boltCount, j) = 0
+                Next
+            End If
+        Next
+
+        geoForces = New Double(UBound(ModelData.GeosyntheticElements, 1), 2) {}
+        For i = 1 To UBound(ModelData.GeosyntheticElements, 1)
+            For j = 1 To 2
+                geoForces(i, j) = 0
+            Next
+        Next
+
+        linerAxial = New Double(UBound(ModelData.LinerElements, 1), 2) {}
+        linerEnds = New Double(UBound(ModelData.LinerElements, 1), 4) {}
+        linerStress = New Double(UBound(ModelData.LinerElements, 1), 6) {}
+        For i = 1 To UBound(ModelData.LinerElements, 1)
+            linerAxial(i, 1) = 0
+            linerAxial(i, 2) = 0
+            linerEnds(i, 1) = 0
+            linerEnds(i, 2) = 0
+            linerEnds(i, 3) = 0
+            linerEnds(i, 4) = 0
+        Next
+
+        ModelData.ResultGrid4 = Nothing
+        ModelData.ResultGrid12 = Nothing
+
+        If Mode = 1 Or Mode = 2 Then
+            ElementShapeFunctions.BuildSegments()
+        Else
+            BeamGeometry.BuildSegments()
+        End If
+
+        ' segmentForces is allocated only at stage 1, so it carries over from one stage to the
+        ' next. Both result grids are reallocated on every stage, which drops the previous stage's
+        ' contents. With 3 stages the column upper bound is 6 * 3 = 18, giving 19 columns.
+        For stage = 1 To CShort(UBound(ModelData.Stages, 1))
+            If stage = 1 Then
+                segmentForces = New Double(UBound(ElementShapeFunctions.Segments, 1), 6) {}
+                For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
+                    For j = 1 To 6
+                        segmentForces(i, j) = 0
+                    Next
+                Next
+            End If
+
+            ModelData.ResultGrid12 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
+            ModelData.ResultGrid4 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
+
+            DaltaBex.Solver.ProgressLog.SetStatus(ResourceStrings.GetString(19479) & CInt(stage))
+            ' Node numbering is rebuilt for each stage before the active nodes and elements are
+            ' found.
+            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(LayerCount) {}
+
+            SystemAssembler.AnalysisState(stage, activeNodes, activeElements)
+            nodeMap = New Integer(activeNodes) {}
+            dofMap = New Integer(activeNodes) {}
+            dofCount = 2 * activeNodes
+            ' Fixed constraints must be applied before the degrees of freedom are numbered,
+            ' because the numbering reads the maps these constraints fill.
+            SystemAssembler.ApplyFixedConstraints(activeNodes, Stride, nodeMap, dofMap, stage)
+            SystemAssembler.NumberDegreesOfFreedom(activeNodes, dofCount, nodeMap, dofMap)
+            ' Total keeps the count without the liner extras, while dofCount grows by extraDofs
+            ' below.
+            Total = dofCount
+            SystemAssembler.BuildElementDofArrays(Total, nodeMap, dofMap)
+
+            ' Counts the extra unknowns for liner nodes whose liner is active at or before this
+            ' stage. A node adds 3 if its global node is unnumbered or lies beyond Nodes,
+            ' otherwise 1. For example, two liner nodes with one unnumbered give 3 + 1 = 4.
+            extraDofs = 0
+            For i = 1 To UBound(ModelData.NodeLiners, 1)
+                linerNode = CShort(ModelData.NodeLiners(i).LocalNode)
+                For j = 1 To CShort(UBound(ModelData.LinerElements, 1))
+                    If ModelData.LinerElements(j).Stage <= stage Then
+                        If linerNode = ModelData.LinerElements(j).LNodes(1) Or linerNode = ModelData.LinerElements(j).LNodes(2) Then
+                            If ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) Then
+                                extraDofs += 3
+                            Else
+                                extraDofs += 1
+                            End If
+                            ' Stops at the first matching liner, so a node shared by two liners is
+                            ' counted only once.
+                            Exit For
+                        End If
+                    End If
+                Next
+            Next
+
+            ' The load vector, and the system sized from dofCount, must include the liner extras.
+            dofCount = dofCount + extraDofs
+            loadVector = New Double(dofCount) {}
+            For i = 1 To dofCount
+                loadVector(i) = 0
+            Next
+
+            Select Case solverType
+                Case 1
+                    ' Every stiffness, load and penalty contribution is applied before the solve.
+                    stiffness = New Double(dofCount, Count) {}
+                    FemKernels.AssembleStiffness(gaussPoints, Rank, Size, dofCount, Count, stiffness, loadVector, elementDofs, nodeMap, dofMap, IsReady, stageStress, stage)
+                    FemKernels.ApplyNodalLoads([Step], stiffness, nodeMap, dofMap)
+                    SystemAssembler.ApplyNodalLoads(Phase, nodeMap, dofMap, loadVector, stage)
+                    FemKernels.ApplyBoundaryPenalties(Level, stiffness, nodeMap, dofMap, loadVector)
+                    LinearAlgebraKernels.GaussSolve(Count, dofCount, stiffness, loadVector)
+                    ' Integer.MaxValue marks the phase as finished in the progress log.
+                    DaltaBex.Solver.ProgressLog.SetFactorProgress(Integer.MaxValue)
+                    DaltaBex.Solver.ProgressLog.SetSolveProgress(Integer.MaxValue)
+                Case 2
+                    columnPointers = New Integer(dofCount) {}
+                    FemKernels.BuildGlobalSystem(gaussPoints, Rank, activeElements, dofCount, skyline, columnPointers, loadVector, elementDofs, nodeMap, dofMap, IsActive, stage, gaussValues)
+                    FemKernels.AccumulateStageLoads([Step], columnPointers, skyline, nodeMap, dofMap, stage)
+                    SystemAssembler.ApplyNodalLoads(Phase, nodeMap, dofMap, loadVector, stage)
+                    ' Surface loads are added only when Revision is 2 and this stage's seismic
+                    ' action matches.
+                    If ConfigState.Revision = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(19468) Then
+                        SystemAssembler.AssembleSurfaceLoads(ConfigState.Sample, stage, ConfigState.Batch, nodeMap, dofMap, loadVector)
+                    End If
+                    SystemAssembler.AssembleEdgeLoads(Slot, nodeMap, dofMap, loadVector, stage)
+                    FemKernels.ApplySupportPenalties(Level, columnPointers, skyline, nodeMap, dofMap, loadVector, stage)
+                    SystemAssembler.CollectExcavationLoads(stage, gaussPoints, Rank, nodeMap, dofMap, stageStress, loadVector)
+                    ' Factorization comes after all skyline and load contributions, then the solve
+                    ' follows. Anything added to skyline after this point would miss the factor.
+                    LinearAlgebraKernels.CholeskyFactor(skyline, columnPointers, dofCount)
+                    DaltaBex.Solver.ProgressLog.SetFactorProgress(Integer.MaxValue)
+                    LinearAlgebraKernels.CholeskySolve(skyline, loadVector, columnPointers, dofCount)
+                    DaltaBex.Solver.ProgressLog.SetSolveProgress(Integer.MaxValue)
+            End Select
+
+            ' After the solve, loadVector is what stress recovery and the result updates read.
+            StressRecovery.BitUtility(Rank, loadVector, nodeMap, dofMap, activeElements, elementDofs, stageStress, stageStrain, stage, gaussValues)
+            ElementMatrixAssembler2.AnalysisSettings(Rank, Size, stage, 0)
+
+            ' With IsLocked, the first stage adds no displacements, and later stages accumulate as
+            ' usual.
+            If IsLocked And stage = 1 Then
+                FiniteElementMath.ZeroVector(stageDisplacements, 2 * LayerCount)
+            Else
+                ElementSolver.AccumulateNodalResults(stageDisplacements, loadVector, LayerCount, nodeMap, dofMap, stage, linerAxial, linerEnds)
+            End If
+
+            ElementSolver.ConvergenceControl(totalDisplacements, linerStress, loadVector, LayerCount, nodeMap, dofMap, stage)
+            ElementSolver.BuildConnectivityTable(LayerCount, nodeMap, dofMap, stageDisplacements, stage)
+            ' Pass is shared across all stages because it is set once before the loop.
+            ElementShapeFunctions.BuildElementMatrices(stage, totalDisplacements, segmentForces, Pass, Nothing)
+            ElementShapeFunctions.ComputeElementShapes(stage, totalDisplacements, boltForces, Pass, Nothing)
+            ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), stageDisplacements, stage, linerAxial, linerEnds, loadVector, linerForces)
+            ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), stageDisplacements, stage, loadVector, geoForces)
+        Next
+
+        ' Clears the stage message once all stages are done.
+        DaltaBex.Solver.ProgressLog.SetStatus("")
+    End Sub
+
+End Module
+
+''' <summary>
+''' Shared analysis settings. Revision, Sample and Batch decide whether and how surface loads are
+''' assembled.
+''' </summary>
+Friend Module ConfigState
+
+    Public Gravity As Double
+    Public Tolerance As Double
+    Public Revision As Short
+    Public Sample As Short
+    Public Batch As Short
+    Public Window As Short
+    Public Bank As Short
+    Public Lane As Short
+    Public Channel As Short
+    Public Gate As Short
+    Public Lift As Short
+    Public Route As Short
+    Public Tier As Short
+    Public IsConfigured As Boolean
+    Public Codes As Integer()
+    Public Sequence As Integer()
+    Public Banner As Short
+    Public Moment As Double
+    Public Seed As Integer
+
+    ''' <summary>
+    ''' Zeroes every setting. Revision 0 means surface loads are skipped until it is set again.
+    ''' </summary>
+    Public Sub ResetDefaults()
+        Gravity = 0
+        Tolerance = 0
+        Revision = 0
+        Sample = 0
+        Batch = 0
+        Window = 0
+        Bank = 0
+        Lane = 0
+        Channel = 0
+        Gate = 0
+        Lift = 0
+        Route = 0
+        Tier = 0
+        IsConfigured = False
+        Codes = Nothing
+        Sequence = Nothing
+        Banner = 0
+        Moment = 0
+        Seed = 0
+    End Sub
+
+End Module
