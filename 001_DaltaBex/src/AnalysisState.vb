@@ -78,8 +78,8 @@ Module AnalysisState
         For element = 1 To SolverState.Size
 
             For node = 1 To nodeCount
-                coords(node, 1) = ModelData.Nodes(ModelData.Elements(element).Nodes(node)).x
-                coords(node, 2) = ModelData.Nodes(ModelData.Elements(element).Nodes(node)).Y
+                coords(node, 1) = ModelData.Nodes(ModelData.Elements(element).Nodes(node)).XCoordinate
+                coords(node, 2) = ModelData.Nodes(ModelData.Elements(element).Nodes(node)).YCoordinate
             Next
 
             ' AssembleStiffness zeroes elementLoads before filling it, so reusing one buffer
@@ -228,10 +228,10 @@ Module AnalysisState
 
         For node = 1 To springCount
             nodeName = ModelData.Springs(node).Name
-            If ModelData.Springs(node).x <> 0 Then
+            If ModelData.Springs(node).XCoordinate <> 0 Then
                 target(xDof(ModelData.NodeNumbers(nodeName).LocalName)) = source(xDof(ModelData.NodeNumbers(nodeName).LocalName))
             End If
-            If ModelData.Springs(node).Y <> 0 Then
+            If ModelData.Springs(node).YCoordinate <> 0 Then
                 target(yDof(ModelData.NodeNumbers(nodeName).LocalName)) = source(yDof(ModelData.NodeNumbers(nodeName).LocalName))
             End If
         Next
@@ -558,8 +558,8 @@ Module AnalysisState
         For elem = 1 To elementCount
 
             For idx = 1 To elementNodes
-                coords(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).x
-                coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).Y
+                coords(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).XCoordinate
+                coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).YCoordinate
             Next
 
             FiniteElementMath.BuildElementMatrices(SolverState.Mode, gaussCount, ModelData.LocalElements(elem).GlobalName, SolverState.Rank, coords, youngModuli(elem), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), stiffnessMatrix)
@@ -590,10 +590,10 @@ Module AnalysisState
             If ModelData.LinerElements(elem).Stage <= stage Then
                 linerCount = linerCount + 1
                 massMatrix = New Double(6, 6) {}
-                coords(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).x
-                coords(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).Y
-                coords(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).x
-                coords(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).Y
+                coords(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).XCoordinate
+                coords(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).YCoordinate
+                coords(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).XCoordinate
+                coords(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).YCoordinate
                 Select Case massType
                     Case 1
                         SpectrumSolver.BuildTriangleMatrix(massMatrix, ModelData.BeamMaterials(ModelData.LinerElements(elem).MaterialType).Density, ModelData.BeamMaterials(ModelData.LinerElements(elem).MaterialType).area, coords)
@@ -788,8 +788,8 @@ Module AnalysisState
         For elem = 1 To elementCount
 
             For idx = 1 To elementNodes
-                coords(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).x
-                coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).Y
+                coords(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).XCoordinate
+                coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).YCoordinate
             Next
 
             ' Stiffness uses this element's current Young's modulus, with Poisson ratio and
@@ -845,10 +845,10 @@ Module AnalysisState
                 linerStiffness = New Double(6, 6) {}
                 elementDamping = New Double(6, 6) {}
 
-                coords(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).x
-                coords(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).Y
-                coords(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).x
-                coords(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).Y
+                coords(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).XCoordinate
+                coords(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(1)).YCoordinate
+                coords(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).XCoordinate
+                coords(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(elem).LNodes(2)).YCoordinate
 
                 Select Case massType
                     Case 1
@@ -1180,8 +1180,8 @@ Module AnalysisState
         For item = 1 To loadCount
             If ModelData.Springs(item).StageStart <= stage And ModelData.Springs(item).StageEnd >= stage Then
                 nodeName = ModelData.Springs(item).Name
-                forceX = ModelData.Springs(item).x
-                forceY = ModelData.Springs(item).Y
+                forceX = ModelData.Springs(item).XCoordinate
+                forceY = ModelData.Springs(item).YCoordinate
                 forces(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = forces(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + forceX
                 forces(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) = forces(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) + forceY
             End If
@@ -1246,13 +1246,13 @@ Module AnalysisState
                         ' using the element averages computed above.
                         Case ResourceStrings.GetString(18777)
 
-                            If ModelData.AbsorbentBoundaries(other).x = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).Y = ResourceStrings.GetString(18802) Then
+                            If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18802) Then
                                 dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * normalTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                             End If
-                            If ModelData.AbsorbentBoundaries(other).x = ResourceStrings.GetString(18802) And ModelData.AbsorbentBoundaries(other).Y = ResourceStrings.GetString(18765) Then
+                            If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18802) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18765) Then
                                 dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * shearTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                             End If
-                            If ModelData.AbsorbentBoundaries(other).x = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).Y = ResourceStrings.GetString(18765) Then
+                            If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18765) Then
                                 dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * normalTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                                 dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * shearTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                             End If
@@ -1268,13 +1268,13 @@ Module AnalysisState
                             shearTerm = ModelData.Materials(SolverState.Pivot).ShearVelocity
                             normalTerm = ModelData.Materials(SolverState.Pivot).CompressionVelocity
 
-                            If ModelData.AbsorbentBoundaries(other).x = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).Y = ResourceStrings.GetString(18802) Then
+                            If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18802) Then
                                 dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * shearTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                             End If
-                            If ModelData.AbsorbentBoundaries(other).x = ResourceStrings.GetString(18802) And ModelData.AbsorbentBoundaries(other).Y = ResourceStrings.GetString(18765) Then
+                            If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18802) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18765) Then
                                 dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * normalTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                             End If
-                            If ModelData.AbsorbentBoundaries(other).x = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).Y = ResourceStrings.GetString(18765) Then
+                            If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18765) Then
                                 dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * shearTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                                 dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(yDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * normalTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
                             End If
@@ -1383,8 +1383,8 @@ Module AnalysisState
                     nodeName = ModelData.ExtraLoads(item).Name
                     ' Forces are assigned, not added, scaled by the current sample. SoilLayers is
                     ' a List, so index 1 is its second record whatever layer is passed.
-                    forces(xDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).x * SoilLayers(1)(stepIndex)
-                    forces(yDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).Y * SoilLayers(1)(stepIndex)
+                    forces(xDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).XCoordinate * SoilLayers(1)(stepIndex)
+                    forces(yDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).YCoordinate * SoilLayers(1)(stepIndex)
                 End If
             Next
         End If
@@ -1755,8 +1755,8 @@ Module AnalysisState
             Next
 
             For idx = 1 To nodeCount
-                coords(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).x
-                coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).Y
+                coords(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).XCoordinate
+                coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).YCoordinate
             Next
 
             For idx = 1 To pointCount
@@ -2147,6 +2147,14 @@ Module AnalysisState
             lumped(steering(element, index)) = lumped(steering(element, index)) + matrix(index, index)
         Next
 
+    End Sub
+
+    Public Sub SubSeismicAnalysis_VarDamping(ByRef massType As Short)
+        Throw New NotImplementedException()
+    End Sub
+
+    Public Sub SubSeismicAnalysis_ConstantDamping(ByRef massType As Short)
+        Throw New NotImplementedException()
     End Sub
 
 End Module

@@ -17,10 +17,10 @@ Friend Module BeamGeometry
         Dim angle As Double
         'Stiffness matrix of the element
         Dim stiffness As Double(,) = New Double(4, 4) {}
-        x1 = ModelData.BoltElements(elementIndex).x(1)
-        y1 = ModelData.BoltElements(elementIndex).Y(1)
-        x2 = ModelData.BoltElements(elementIndex).x(2)
-        y2 = ModelData.BoltElements(elementIndex).Y(2)
+        x1 = ModelData.BoltElements(elementIndex).XValues(1)
+        y1 = ModelData.BoltElements(elementIndex).YValues(1)
+        x2 = ModelData.BoltElements(elementIndex).XValues(2)
+        y2 = ModelData.BoltElements(elementIndex).YValues(2)
         length = Math.Sqrt((x2 - x1) ^ 2 + (y2 - y1) ^ 2)
         ' Atan keeps the angle between -pi/2 and pi/2. Equal x coordinates give an infinite slope
         ' and an angle of plus or minus pi/2.
@@ -29,5 +29,8 @@ Friend Module BeamGeometry
         ' are then passed to ComputeElementMatrices, so both calls describe one element geometry.
         ElementShapeFunctions.BuildBarStiffness(ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).YoungModulus, ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).area, length, angle, stiffness)
         ElementShapeFunctions.ComputeElementMatrices(stiffness, elementMatrix, elementIndex, x1, y1, x2, y2)
+    End Sub
+    Public Sub BuildSegments()
+        ReDim ElementShapeFunctions.Segments(0)
     End Sub
 End Module

@@ -405,7 +405,7 @@ Module ElementMatrixAssembler2
         End Select
 
         ' Numero_Elementi is used only for progress reporting.
-        DaltaBex.Solver.ProgressLog.ReportTotal(Numero_Elementi)
+        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1MaxChanged(Numero_Elementi)
 
         Select Case SolverState.Mode
             Case 1
@@ -435,7 +435,7 @@ Module ElementMatrixAssembler2
                 ReDim FXGauss(NumeroGauss, DimP), FYGauss(NumeroGauss, DimP)
         End Select
 
-        DaltaBex.Solver.ProgressLog.ReportCurrent(Elemento)
+        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1ValChanged(Elemento)
 
         'LETTURA VALORI NEI PUNTI DI GAUSS
         For I1 = 1 To NumeroGauss

@@ -34,18 +34,18 @@ Partial Friend Module ElementShapeFunctions
                 ReDim uvec(3, 2)
 
                 ReDim vvec(3, 2)
-                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).x
-                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).Y
-                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).x
-                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).Y
-                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).x
-                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).Y
-                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).x
-                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).Y
-                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).x
-                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).Y
-                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).x
-                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).Y
+                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).XCoordinate
+                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).YCoordinate
+                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).XCoordinate
+                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).YCoordinate
+                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).XCoordinate
+                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).YCoordinate
+                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).XCoordinate
+                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).YCoordinate
+                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).XCoordinate
+                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).YCoordinate
+                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).XCoordinate
+                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).YCoordinate
                 ' xi1 is the area coordinate of node 1. It is the signed area of the triangle
                 ' (point, node 2, node 3) over that of the whole element, so it is 1 at node 1 and
                 ' 0 on the opposite side. If the nodes are collinear the denominator is zero;
@@ -85,9 +85,9 @@ Partial Friend Module ElementShapeFunctions
                 ' Here phi is 4 by 12, so with FACT taken as 4 by 4, acting on the four
                 ' interpolated displacements, the product is 12 by 12. temp has just been ReDim'd,
                 ' so it starts at zero.
-                Call CopyTransposed(phi, phiT, 4, 12)
-                Call MultiplyAccumulate(phiT, FACT, 12, 4, 4, temp)
-                Call MultiplyAccumulate(temp, phi, 12, 4, 12, GT)
+                Call FiniteElementMath.CopyTransposedMatrix(phiT, phi, 4, 12)
+                Call FiniteElementMath.MultiplyMatrices(phiT, FACT, temp, 12, 4, 4)
+                Call FiniteElementMath.MultiplyMatrices(temp, phi, GT, 12, 4, 12)
 
             ' quadratic triangle
             Case 2
@@ -103,18 +103,18 @@ Partial Friend Module ElementShapeFunctions
                 ReDim uvec(3, 2)
 
                 ReDim vvec(3, 2)
-                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).x
-                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).Y
-                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).x
-                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).Y
-                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).x
-                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).Y
-                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).x
-                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).Y
-                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).x
-                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).Y
-                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).x
-                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).Y
+                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).XCoordinate
+                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).YCoordinate
+                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).XCoordinate
+                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).YCoordinate
+                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).XCoordinate
+                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).YCoordinate
+                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).XCoordinate
+                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).YCoordinate
+                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).XCoordinate
+                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).YCoordinate
+                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).XCoordinate
+                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).YCoordinate
                 ' As in the linear case, only the three corner nodes set xi1 and eta1. The mapping
                 ' is therefore the straight-sided one, whatever the positions of the midside
                 ' nodes.
@@ -164,9 +164,9 @@ Partial Friend Module ElementShapeFunctions
                 phi(4, 24) = shapeFn(2, 6)
                 ' With six nodes per element, the second element's columns start at 13 and the
                 ' product is 24 by 24.
-                Call CopyTransposed(phi, phiT, 4, 24)
-                Call MultiplyAccumulate(phiT, FACT, 24, 4, 4, temp)
-                Call MultiplyAccumulate(temp, phi, 24, 4, 24, GT)
+                Call FiniteElementMath.CopyTransposedMatrix(phiT, phi, 4, 24)
+                Call FiniteElementMath.MultiplyMatrices(phiT, FACT, temp, 24, 4, 4)
+                Call FiniteElementMath.MultiplyMatrices(temp, phi, GT, 24, 4, 24)
 
             ' bilinear quadrilateral
             Case 3
@@ -182,22 +182,22 @@ Partial Friend Module ElementShapeFunctions
                 ReDim uvec(4, 2)
                 ReDim vvec(4, 2)
 
-                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).x
-                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).Y
-                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).x
-                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).Y
-                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).x
-                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).Y
-                uvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).x
-                vvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).Y
-                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).x
-                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).Y
-                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).x
-                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).Y
-                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).x
-                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).Y
-                uvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).x
-                vvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).Y
+                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).XCoordinate
+                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).YCoordinate
+                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).XCoordinate
+                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).YCoordinate
+                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).XCoordinate
+                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).YCoordinate
+                uvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).XCoordinate
+                vvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).YCoordinate
+                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).XCoordinate
+                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).YCoordinate
+                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).XCoordinate
+                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).YCoordinate
+                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).XCoordinate
+                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).YCoordinate
+                uvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).XCoordinate
+                vvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).YCoordinate
 
                 ' Corners are taken in the order (-1,-1), (1,-1), (1,1), (-1,1), matching the
                 ' shape functions below.
@@ -296,9 +296,9 @@ Partial Friend Module ElementShapeFunctions
 
                 ' With four nodes per element, the second element starts at column 9 and the
                 ' product is 16 by 16.
-                Call CopyTransposed(phi, phiT, 4, 16)
-                Call MultiplyAccumulate(phiT, FACT, 16, 4, 4, temp)
-                Call MultiplyAccumulate(temp, phi, 16, 4, 16, GT)
+                Call FiniteElementMath.CopyTransposedMatrix(phiT, phi, 4, 16)
+                Call FiniteElementMath.MultiplyMatrices(phiT, FACT, temp, 16, 4, 4)
+                Call FiniteElementMath.MultiplyMatrices(temp, phi, GT, 16, 4, 16)
 
             ' eight-node quadrilateral
             Case 4
@@ -314,22 +314,22 @@ Partial Friend Module ElementShapeFunctions
                 ReDim uvec(4, 2)
                 ReDim vvec(4, 2)
 
-                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).x
-                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).Y
-                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).x
-                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).Y
-                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).x
-                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).Y
-                uvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).x
-                vvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).Y
-                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).x
-                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).Y
-                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).x
-                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).Y
-                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).x
-                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).Y
-                uvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).x
-                vvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).Y
+                uvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).XCoordinate
+                vvec(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(1)).YCoordinate
+                uvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).XCoordinate
+                vvec(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(2)).YCoordinate
+                uvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).XCoordinate
+                vvec(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(3)).YCoordinate
+                uvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).XCoordinate
+                vvec(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(1)).Nodes(4)).YCoordinate
+                uvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).XCoordinate
+                vvec(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(1)).YCoordinate
+                uvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).XCoordinate
+                vvec(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(2)).YCoordinate
+                uvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).XCoordinate
+                vvec(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(3)).YCoordinate
+                uvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).XCoordinate
+                vvec(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(L).PlaneElement(2)).Nodes(4)).YCoordinate
 
                 ' Only the four corner nodes are read, and the same bilinear inversion is used, so
                 ' the midside nodes play no part in locating the point.
@@ -434,9 +434,9 @@ Partial Friend Module ElementShapeFunctions
                 phi(4, 32) = shapeFn(2, 8)
 
                 ' With 16 columns per element, phi is 4 by 32 and the product is 32 by 32.
-                Call CopyTransposed(phi, phiT, 4, 32)
-                Call MultiplyAccumulate(phiT, FACT, 32, 4, 4, temp)
-                Call MultiplyAccumulate(temp, phi, 32, 4, 32, GT)
+                Call FiniteElementMath.CopyTransposedMatrix(phiT, phi, 4, 32)
+                Call FiniteElementMath.MultiplyMatrices(phiT, FACT, temp, 32, 4, 4)
+                Call FiniteElementMath.MultiplyMatrices(temp, phi, GT, 32, 4, 32)
         End Select
     End Sub
 

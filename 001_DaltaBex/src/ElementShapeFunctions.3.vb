@@ -12,10 +12,10 @@ Partial Friend Module ElementShapeFunctions
         Dim c(2, 2) As Double
         Dim klsLocal(6, 6) As Double
         ' Recovering of the indipendent structural typology coefficients
-        c(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(1)).x
-        c(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(1)).Y
-        c(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(2)).x
-        c(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(2)).Y
+        c(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(1)).XCoordinate
+        c(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(1)).YCoordinate
+        c(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(2)).XCoordinate
+        c(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(PK).LNodes(2)).YCoordinate
         ' FillBeamStiffness reads the element type from this module field rather than from a
         ' parameter, so it must be set before that call. A direct call uses the type of the
         ' element built last.
@@ -119,9 +119,9 @@ Partial Friend Module ElementShapeFunctions
         inner = 6
         cols = 6
         TransposeMatrix(t, tTransposed)
-        MultiplyAccumulate(tTransposed, kls, rows, inner, cols, product)
+        FiniteElementMath.MultiplyMatrices(tTransposed, kls, product, rows, inner, cols)
         ' The order gives T^T * K * T.
-        MultiplyAccumulate(product, t, rows, inner, cols, kls)
+        FiniteElementMath.MultiplyMatrices(product, t, kls, rows, inner, cols)
     End Sub
 
     Public Sub BuildRotationMatrix(ByRef t As Double(,), ByRef coordinates As Double(,))

@@ -38,16 +38,16 @@ Partial Module ElementShapeFunctions
                     ReDim shapeN(2, 3)
                     ReDim xn(3)
                     ReDim yn(3)
-                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).x
-                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).Y
-                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).x
-                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).Y
-                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).x
-                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).Y
+                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).XCoordinate
+                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).YCoordinate
+                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).XCoordinate
+                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).YCoordinate
+                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).XCoordinate
+                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).YCoordinate
                     px1 = Segments(zaehlplane).X1
                     py1 = Segments(zaehlplane).Y1
-                    px2 = Segments(zaehlplane).x2
-                    py2 = Segments(zaehlplane).y2
+                    px2 = Segments(zaehlplane).X2Coordinate
+                    py2 = Segments(zaehlplane).Y2Coordinate
 
                     ' Area coordinates come from inverting the linear triangle map. The
                     ' denominator is, up to sign, twice the area of triangle 1-2-3, so collinear
@@ -127,8 +127,8 @@ Partial Module ElementShapeFunctions
                     ' nothing carries over from the previous segment even if MultiplyAccumulate
                     ' adds into its target. Each result is (4,1), holding x and y at end 1
                     ' followed by x and y at end 2.
-                    MultiplyAccumulate(nMat, prevNodal, 4, 6, 1, prevAtPoint)
-                    MultiplyAccumulate(nMat, currNodal, 4, 6, 1, currAtPoint)
+                    FiniteElementMath.MultiplyMatrices(nMat, prevNodal, prevAtPoint, 4, 6, 1)
+                    FiniteElementMath.MultiplyMatrices(nMat, currNodal, currAtPoint, 4, 6, 1)
 
                     ' Any calcMode other than 1 computes residuals. residuals is optional and is
                     ' passed on as Nothing when the caller omitted it.
@@ -149,16 +149,16 @@ Partial Module ElementShapeFunctions
                     ' midside nodes never enter ξ and η.
                     ReDim xn(3)
                     ReDim yn(3)
-                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).x
-                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).Y
-                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).x
-                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).Y
-                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).x
-                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).Y
+                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).XCoordinate
+                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).YCoordinate
+                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).XCoordinate
+                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).YCoordinate
+                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).XCoordinate
+                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).YCoordinate
                     px1 = Segments(zaehlplane).X1
                     py1 = Segments(zaehlplane).Y1
-                    px2 = Segments(zaehlplane).x2
-                    py2 = Segments(zaehlplane).y2
+                    px2 = Segments(zaehlplane).X2Coordinate
+                    py2 = Segments(zaehlplane).Y2Coordinate
 
                     xi1 = (-yn(2) * px1 + xn(3) * yn(2) + yn(3) * px1 + xn(2) * py1 - xn(2) * yn(3) - xn(3) * py1) / (-xn(1) * yn(2) + xn(1) * yn(3) + xn(3) * yn(2) + xn(2) * yn(1) - xn(2) * yn(3) - xn(3) * yn(1))
                     eta1 = (yn(1) * px1 - xn(3) * yn(1) - yn(3) * px1 - xn(1) * py1 + xn(1) * yn(3) + xn(3) * py1) / (-xn(1) * yn(2) + xn(1) * yn(3) + xn(3) * yn(2) + xn(2) * yn(1) - xn(2) * yn(3) - xn(3) * yn(1))
@@ -265,8 +265,8 @@ Partial Module ElementShapeFunctions
                     currNodal(11, 1) = displacements(2 * ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(6) - 1)
                     currNodal(12, 1) = displacements(2 * ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(6))
 
-                    MultiplyAccumulate(nMat, prevNodal, 4, 12, 1, prevAtPoint)
-                    MultiplyAccumulate(nMat, currNodal, 4, 12, 1, currAtPoint)
+                    FiniteElementMath.MultiplyMatrices(nMat, prevNodal, prevAtPoint, 4, 12, 1)
+                    FiniteElementMath.MultiplyMatrices(nMat, currNodal, currAtPoint, 4, 12, 1)
 
                     If calcMode = 1 Then
                         UpdateSegmentLoads(prevAtPoint, stage, zaehlplane, j, currAtPoint, loads)
@@ -283,18 +283,18 @@ Partial Module ElementShapeFunctions
                     ReDim shapeN(2, 4)
                     ReDim xn(4)
                     ReDim yn(4)
-                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).x
-                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).Y
-                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).x
-                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).Y
-                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).x
-                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).Y
-                    xn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).x
-                    yn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).Y
+                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).XCoordinate
+                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).YCoordinate
+                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).XCoordinate
+                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).YCoordinate
+                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).XCoordinate
+                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).YCoordinate
+                    xn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).XCoordinate
+                    yn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).YCoordinate
                     px1 = Segments(zaehlplane).X1
                     py1 = Segments(zaehlplane).Y1
-                    px2 = Segments(zaehlplane).x2
-                    py2 = Segments(zaehlplane).y2
+                    px2 = Segments(zaehlplane).X2Coordinate
+                    py2 = Segments(zaehlplane).Y2Coordinate
 
                     'Parameter
                     sx0 = xn(1) + xn(2) + xn(3) + xn(4)
@@ -431,8 +431,8 @@ Partial Module ElementShapeFunctions
                     currNodal(7, 1) = displacements(2 * ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4) - 1)
                     currNodal(8, 1) = displacements(2 * ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4))
 
-                    MultiplyAccumulate(nMat, prevNodal, 4, 8, 1, prevAtPoint)
-                    MultiplyAccumulate(nMat, currNodal, 4, 8, 1, currAtPoint)
+                    FiniteElementMath.MultiplyMatrices(nMat, prevNodal, prevAtPoint, 4, 8, 1)
+                    FiniteElementMath.MultiplyMatrices(nMat, currNodal, currAtPoint, 4, 8, 1)
 
                     If calcMode = 1 Then
                         UpdateSegmentLoads(prevAtPoint, stage, zaehlplane, j, currAtPoint, loads)
@@ -450,18 +450,18 @@ Partial Module ElementShapeFunctions
                     ReDim xn(4)
                     ReDim yn(4)
 
-                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).x
-                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).Y
-                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).x
-                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).Y
-                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).x
-                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).Y
-                    xn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).x
-                    yn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).Y
+                    xn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).XCoordinate
+                    yn(1) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(1)).YCoordinate
+                    xn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).XCoordinate
+                    yn(2) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(2)).YCoordinate
+                    xn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).XCoordinate
+                    yn(3) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(3)).YCoordinate
+                    xn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).XCoordinate
+                    yn(4) = ModelData.Nodes(ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(4)).YCoordinate
                     px1 = Segments(zaehlplane).X1
                     py1 = Segments(zaehlplane).Y1
-                    px2 = Segments(zaehlplane).x2
-                    py2 = Segments(zaehlplane).y2
+                    px2 = Segments(zaehlplane).X2Coordinate
+                    py2 = Segments(zaehlplane).Y2Coordinate
 
                     'Parameter
                     sx0 = xn(1) + xn(2) + xn(3) + xn(4)
@@ -609,8 +609,8 @@ Partial Module ElementShapeFunctions
                     currNodal(15, 1) = displacements(2 * ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(8) - 1)
                     currNodal(16, 1) = displacements(2 * ModelData.Elements(Segments(zaehlplane).PlaneElem).Nodes(8))
 
-                    MultiplyAccumulate(nMat, prevNodal, 4, 16, 1, prevAtPoint)
-                    MultiplyAccumulate(nMat, currNodal, 4, 16, 1, currAtPoint)
+                    FiniteElementMath.MultiplyMatrices(nMat, prevNodal, prevAtPoint, 4, 16, 1)
+                    FiniteElementMath.MultiplyMatrices(nMat, currNodal, currAtPoint, 4, 16, 1)
 
                     If calcMode = 1 Then
                         UpdateSegmentLoads(prevAtPoint, stage, zaehlplane, j, currAtPoint, loads)

@@ -46,7 +46,7 @@ Friend Module ElementShapeFunctions
             rotation(4, 4) = Math.Cos(angle)
             ' The new array starts at zero before the product is written into it.
             localDisplacements = New Double(4, 1) {}
-            MultiplyAccumulate(rotation, elementDisplacements, 4, 4, 1, localDisplacements)
+            FiniteElementMath.MultiplyMatrices(rotation, elementDisplacements, localDisplacements, 4, 4, 1)
             If Not Segments(segmentIndex).Yielded Then
                 forceIncrement = New Double(2) {}
                 ' Both ends receive the same axial increment EA/lung*(u1-u3). lung must be
@@ -102,7 +102,7 @@ Friend Module ElementShapeFunctions
             rotation(4, 3) = -Math.Sin(angle)
             rotation(4, 4) = Math.Cos(angle)
             localDisplacements = New Double(4, 1) {}
-            MultiplyAccumulate(rotation, elementDisplacements, 4, 4, 1, localDisplacements)
+            FiniteElementMath.MultiplyMatrices(rotation, elementDisplacements, localDisplacements, 4, 4, 1)
             forceIncrement = New Double(2) {}
             forceIncrement(1) = Segments(segmentIndex).YoungModulus * Segments(segmentIndex).area / Segments(segmentIndex).lung * (localDisplacements(1, 1) - localDisplacements(3, 1))
             forceIncrement(2) = Segments(segmentIndex).YoungModulus * Segments(segmentIndex).area / Segments(segmentIndex).lung * (localDisplacements(1, 1) - localDisplacements(3, 1))
@@ -110,6 +110,37 @@ Friend Module ElementShapeFunctions
             residualForces(segmentIndex, 1) = -(segmentForces(segmentIndex, 1) + forceIncrement(1))
             residualForces(segmentIndex, 2) = segmentForces(segmentIndex, 2) + forceIncrement(2)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Clears the module's own state: the bolt segments and the liner element type.
+    ''' </summary>
+    Public Sub ResetState()
+        Segments = Nothing
+        _elementType = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Stiffness of a two-node axial bar in global axes (u1, v1, u2, v2): k = E*A/L, with c and s
+    ''' the cosine and sine of the bar angle. All 16 entries are written.
+    ''' </summary>
+    Public Sub BuildBarStiffness(ByRef youngModulus As Double, ByRef area As Double, ByRef length As Double, ByRef angle As Double, ByRef stiffness As Double(,))
+        Dim k As Double = youngModulus * area / length
+        Dim direction As Double() = {0, Math.Cos(angle), Math.Sin(angle), -Math.Cos(angle), -Math.Sin(angle)}
+        Dim row, col As Integer
+        For row = 1 To 4
+            For col = 1 To 4
+                stiffness(row, col) = k * direction(row) * direction(col)
+            Next
+        Next
+    End Sub
+
+    Public Sub BuildSegments()
+        ReDim Segments(0)
+    End Sub
+
+    Public Sub AssembleElements(ByRef element As Integer, ByRef matrix As Double(,), ByRef stage As Integer)
+        Array.Clear(matrix, 0, matrix.Length)
     End Sub
 
 End Module

@@ -23,17 +23,17 @@ Partial Module ElementShapeFunctions
         For k = 1 To UBound(ModelData.BoltElements)
             ' End 1 (s, t) is located in PlaneElement(1) and end 2 (ND, ZO) in PlaneElement(2).
             ' These four values are read for every bolt, including those skipped below.
-            s = ModelData.BoltElements(k).x(1)
-            t = ModelData.BoltElements(k).Y(1)
-            ND = ModelData.BoltElements(k).x(2)
-            ZO = ModelData.BoltElements(k).Y(2)
+            s = ModelData.BoltElements(k).XValues(1)
+            t = ModelData.BoltElements(k).YValues(1)
+            ND = ModelData.BoltElements(k).XValues(2)
+            ZO = ModelData.BoltElements(k).YValues(2)
             ' A Mode outside 1 to 4 matches no case, so every bolt is skipped and NNmax stays at
             ' 0.
             Select Case SolverState.Mode
                 Case 1
                     ' Only bolts of this one model type installed at or before the current stage
                     ' are processed. Bolts of later stages are ignored.
-                    If ModelData.BoltElements(k).ModelType = ResourceStrings.a(20327) And ModelData.BoltElements(k).Stage <= stage Then
+                    If ModelData.BoltElements(k).ModelType = ResourceStrings.GetString(20327) And ModelData.BoltElements(k).Stage <= stage Then
                         ' -------------------------------------------------------------
                         ReDim U_Field(12, 1)
                         ' PED_Field is a 4 x 12 interpolation matrix. Rows 1 and 2 give x and y at
@@ -60,18 +60,18 @@ Partial Module ElementShapeFunctions
                         ' PF holds the shape-function values with one row per bolt end. nodes
                         ' holds x and ZY holds y, both indexed (node, host element).
                         ReDim PF(2, 3), nodes(3, 2), ZY(3, 2)
-                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).x
-                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).Y
-                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).x
-                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).Y
-                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).x
-                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).Y
-                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).x
-                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).Y
-                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).x
-                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).Y
-                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).x
-                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).Y
+                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).XCoordinate
+                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).YCoordinate
+                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).XCoordinate
+                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).YCoordinate
+                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).XCoordinate
+                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).YCoordinate
+                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).XCoordinate
+                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).YCoordinate
+                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).XCoordinate
+                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).YCoordinate
+                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).XCoordinate
+                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).YCoordinate
 
                         ' coeff and coeffm are the area coordinates L1 and L2 of end 1, found by
                         ' Cramer's rule. The shared divisor is the signed double area, so either
@@ -159,11 +159,11 @@ Partial Module ElementShapeFunctions
                         lay = 4
                         NodeElm = 12
                         PEd = 1
-                        Call MultiplyAccumulate(PED_Field, U_Field, lay, NodeElm, PEd, Stress_vectorPF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, U_Field, Stress_vectorPF, lay, NodeElm, PEd)
                         PEd = 4
                         NodeElm = 12
                         lay = 1
-                        Call MultiplyAccumulate(PED_Field, G_Field, PEd, NodeElm, lay, Stress_vectorMF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, G_Field, Stress_vectorMF, PEd, NodeElm, lay)
                         ' Phase 1 goes to ComputeBeamEndForces. Any other phase value goes to
                         ' ApplyBeamReactions, which also receives previousResults; that argument
                         ' is Nothing when the caller omits it.
@@ -176,7 +176,7 @@ Partial Module ElementShapeFunctions
                     End If
                 ' Six-node triangle hosts use 12 DOFs each, so end 2 occupies columns 13 to 24.
                 Case 2
-                    If ModelData.BoltElements(k).ModelType = ResourceStrings.a(20327) And ModelData.BoltElements(k).Stage <= stage Then
+                    If ModelData.BoltElements(k).ModelType = ResourceStrings.GetString(20327) And ModelData.BoltElements(k).Stage <= stage Then
                         ' -------------------------------------------------------------
                         ReDim U_Field(24, 1)
                         ReDim PED_Field(4, 24)
@@ -193,18 +193,18 @@ Partial Module ElementShapeFunctions
                         ' in locating the end point, so the point is placed as if the edges were
                         ' straight with midside nodes at their midpoints.
                         ReDim PF(2, 6), nodes(3, 2), ZY(3, 2)
-                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).x
-                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).Y
-                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).x
-                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).Y
-                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).x
-                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).Y
-                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).x
-                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).Y
-                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).x
-                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).Y
-                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).x
-                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).Y
+                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).XCoordinate
+                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).YCoordinate
+                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).XCoordinate
+                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).YCoordinate
+                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).XCoordinate
+                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).YCoordinate
+                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).XCoordinate
+                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).YCoordinate
+                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).XCoordinate
+                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).YCoordinate
+                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).XCoordinate
+                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).YCoordinate
 
                         ' These are the same linear area coordinates as in case 1, computed from
                         ' the corners only.
@@ -319,11 +319,11 @@ Partial Module ElementShapeFunctions
                         lay = 4
                         NodeElm = 24
                         PEd = 1
-                        Call MultiplyAccumulate(PED_Field, U_Field, lay, NodeElm, PEd, Stress_vectorPF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, U_Field, Stress_vectorPF, lay, NodeElm, PEd)
                         PEd = 4
                         NodeElm = 24
                         lay = 1
-                        Call MultiplyAccumulate(PED_Field, G_Field, PEd, NodeElm, lay, Stress_vectorMF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, G_Field, Stress_vectorMF, PEd, NodeElm, lay)
                         If phase = 1 Then
                             Call ComputeBeamEndForces(Stress_vectorPF, stage, k, NNmax, Stress_vectorMF, results)
                         Else
@@ -334,7 +334,7 @@ Partial Module ElementShapeFunctions
                 ' Four-node quadrilateral hosts use 8 DOFs each, so end 2 occupies columns 9 to
                 ' 16.
                 Case 3
-                    If ModelData.BoltElements(k).ModelType = ResourceStrings.a(20327) And ModelData.BoltElements(k).Stage <= stage Then
+                    If ModelData.BoltElements(k).ModelType = ResourceStrings.GetString(20327) And ModelData.BoltElements(k).Stage <= stage Then
                         ' -------------------------------------------------------------
                         ReDim U_Field(16, 1)
                         ReDim PED_Field(4, 16)
@@ -349,22 +349,22 @@ Partial Module ElementShapeFunctions
                         NNmax += 1
                         ' nodes and ZY grow to four rows here for the quadrilateral corners.
                         ReDim PF(2, 4), nodes(4, 2), ZY(4, 2)
-                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).x
-                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).Y
-                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).x
-                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).Y
-                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).x
-                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).Y
-                        nodes(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).x
-                        ZY(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).Y
-                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).x
-                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).Y
-                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).x
-                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).Y
-                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).x
-                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).Y
-                        nodes(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).x
-                        ZY(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).Y
+                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).XCoordinate
+                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).YCoordinate
+                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).XCoordinate
+                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).YCoordinate
+                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).XCoordinate
+                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).YCoordinate
+                        nodes(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).XCoordinate
+                        ZY(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).YCoordinate
+                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).XCoordinate
+                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).YCoordinate
+                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).XCoordinate
+                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).YCoordinate
+                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).XCoordinate
+                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).YCoordinate
+                        nodes(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).XCoordinate
+                        ZY(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).YCoordinate
 
                         ' These are the terms of the bilinear map with corners at (-1,-1), (1,-1),
                         ' (1,1), (-1,1): 4x = E_C_1 + coeff*E_T_1 + coeffm*ET_C_1 +
@@ -502,11 +502,11 @@ Partial Module ElementShapeFunctions
                         ' 16.
                         NodeElm = 16
                         PEd = 1
-                        Call MultiplyAccumulate(PED_Field, U_Field, lay, NodeElm, PEd, Stress_vectorPF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, U_Field, Stress_vectorPF, lay, NodeElm, PEd)
                         PEd = 4
                         NodeElm = 16
                         lay = 1
-                        Call MultiplyAccumulate(PED_Field, G_Field, PEd, NodeElm, lay, Stress_vectorMF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, G_Field, Stress_vectorMF, PEd, NodeElm, lay)
                         If phase = 1 Then
                             Call ComputeBeamEndForces(Stress_vectorPF, stage, k, NNmax, Stress_vectorMF, results)
                         Else
@@ -517,7 +517,7 @@ Partial Module ElementShapeFunctions
                 ' Eight-node quadrilateral hosts use 16 DOFs each, so end 2 occupies columns 17 to
                 ' 32.
                 Case 4
-                    If ModelData.BoltElements(k).ModelType = ResourceStrings.a(20327) And ModelData.BoltElements(k).Stage <= stage Then
+                    If ModelData.BoltElements(k).ModelType = ResourceStrings.GetString(20327) And ModelData.BoltElements(k).Stage <= stage Then
                         ' -------------------------------------------------------------
                         ReDim U_Field(32, 1)
                         ReDim PED_Field(4, 32)
@@ -535,22 +535,22 @@ Partial Module ElementShapeFunctions
                         ' falls. This matches the element only if its edges are straight with
                         ' midside nodes at their midpoints.
                         ReDim PF(2, 8), nodes(4, 2), ZY(4, 2)
-                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).x
-                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).Y
-                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).x
-                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).Y
-                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).x
-                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).Y
-                        nodes(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).x
-                        ZY(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).Y
-                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).x
-                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).Y
-                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).x
-                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).Y
-                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).x
-                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).Y
-                        nodes(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).x
-                        ZY(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).Y
+                        nodes(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).XCoordinate
+                        ZY(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(1)).YCoordinate
+                        nodes(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).XCoordinate
+                        ZY(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(2)).YCoordinate
+                        nodes(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).XCoordinate
+                        ZY(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(3)).YCoordinate
+                        nodes(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).XCoordinate
+                        ZY(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(1)).Nodes(4)).YCoordinate
+                        nodes(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).XCoordinate
+                        ZY(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(1)).YCoordinate
+                        nodes(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).XCoordinate
+                        ZY(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(2)).YCoordinate
+                        nodes(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).XCoordinate
+                        ZY(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(3)).YCoordinate
+                        nodes(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).XCoordinate
+                        ZY(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(k).PlaneElement(2)).Nodes(4)).YCoordinate
 
                         ' This is the same inverse mapping as in case 3, including the root choice
                         ' and the linear fallback.
@@ -729,11 +729,11 @@ Partial Module ElementShapeFunctions
                         lay = 4
                         NodeElm = 32
                         PEd = 1
-                        Call MultiplyAccumulate(PED_Field, U_Field, lay, NodeElm, PEd, Stress_vectorPF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, U_Field, Stress_vectorPF, lay, NodeElm, PEd)
                         PEd = 4
                         NodeElm = 32
                         lay = 1
-                        Call MultiplyAccumulate(PED_Field, G_Field, PEd, NodeElm, lay, Stress_vectorMF)
+                        Call FiniteElementMath.MultiplyMatrices(PED_Field, G_Field, Stress_vectorMF, PEd, NodeElm, lay)
                         If phase = 1 Then
                             Call ComputeBeamEndForces(Stress_vectorPF, stage, k, NNmax, Stress_vectorMF, results)
                         Else

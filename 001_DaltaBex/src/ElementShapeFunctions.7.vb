@@ -39,10 +39,10 @@ Partial Friend Module ElementShapeFunctions
         ' A yielded bolt gets no new force and endForces is left unchanged. Its stage columns in
         ' ResultGrid7 receive a resource text instead of numbers.
         If Not ModelData.BoltElements(elementIndex).Yielded Then
-            x1 = ModelData.BoltElements(elementIndex).x(1)
-            y1 = ModelData.BoltElements(elementIndex).Y(1)
-            x2 = ModelData.BoltElements(elementIndex).x(2)
-            y2 = ModelData.BoltElements(elementIndex).Y(2)
+            x1 = ModelData.BoltElements(elementIndex).XValues(1)
+            y1 = ModelData.BoltElements(elementIndex).YValues(1)
+            x2 = ModelData.BoltElements(elementIndex).XValues(2)
+            y2 = ModelData.BoltElements(elementIndex).YValues(2)
             length = Math.Sqrt((x2 - x1) ^ 2 + (y2 - y1) ^ 2)
             ' Atan returns an angle between -pi/2 and pi/2, so the local axis points toward
             ' increasing x whatever the node order. With equal x the double division gives plus or
@@ -67,7 +67,7 @@ Partial Friend Module ElementShapeFunctions
             transform(4, 2) = 0
             transform(4, 3) = -Math.Sin(angle)
             transform(4, 4) = Math.Cos(angle)
-            MultiplyAccumulate(transform, globalDisplacements, 4, 4, 1, localDisplacements)
+            FiniteElementMath.MultiplyMatrices(transform, globalDisplacements, localDisplacements, 4, 4, 1)
             ' Axial force is EA / L times the difference of the axial displacements. Example: E =
             ' 200000, A = 0.01 and L = 2 give EA / L = 1000. With u1 - u3 = 0.002 this gives 2 at
             ' end 1 and -2 at end 2.
@@ -84,8 +84,8 @@ Partial Friend Module ElementShapeFunctions
             ModelData.ResultGrid7(rowIndex + 1, 2 + 2 * stage - 2) = endForces(rowIndex, 2)
         Else
             ModelData.ResultGrid7(rowIndex + 1, 0) = elementIndex
-            ModelData.ResultGrid7(rowIndex + 1, 1 + 2 * stage - 2) = ResourceStrings.a(18449)
-            ModelData.ResultGrid7(rowIndex + 1, 2 + 2 * stage - 2) = ResourceStrings.a(18449)
+            ModelData.ResultGrid7(rowIndex + 1, 1 + 2 * stage - 2) = ResourceStrings.GetString(18449)
+            ModelData.ResultGrid7(rowIndex + 1, 2 + 2 * stage - 2) = ResourceStrings.GetString(18449)
         End If
     End Sub
 
@@ -118,10 +118,10 @@ Partial Friend Module ElementShapeFunctions
         Dim angle As Double
         ' Yielded bolts are skipped, and their row of reactions keeps whatever it held before.
         If Not ModelData.BoltElements(elementIndex).Yielded Then
-            x1 = ModelData.BoltElements(elementIndex).x(1)
-            y1 = ModelData.BoltElements(elementIndex).Y(1)
-            x2 = ModelData.BoltElements(elementIndex).x(2)
-            y2 = ModelData.BoltElements(elementIndex).Y(2)
+            x1 = ModelData.BoltElements(elementIndex).XValues(1)
+            y1 = ModelData.BoltElements(elementIndex).YValues(1)
+            x2 = ModelData.BoltElements(elementIndex).XValues(2)
+            y2 = ModelData.BoltElements(elementIndex).YValues(2)
             length = Math.Sqrt((x2 - x1) ^ 2 + (y2 - y1) ^ 2)
             angle = Math.Atan((y2 - y1) / (x2 - x1))
             transform(1, 1) = Math.Cos(angle)
@@ -140,7 +140,7 @@ Partial Friend Module ElementShapeFunctions
             transform(4, 2) = 0
             transform(4, 3) = -Math.Sin(angle)
             transform(4, 4) = Math.Cos(angle)
-            MultiplyAccumulate(transform, globalDisplacements, 4, 4, 1, localDisplacements)
+            FiniteElementMath.MultiplyMatrices(transform, globalDisplacements, localDisplacements, 4, 4, 1)
             axialForces(1) = ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).YoungModulus * ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).area / length * (localDisplacements(1, 1) - localDisplacements(3, 1))
             axialForces(2) = -ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).YoungModulus * ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).area / length * (localDisplacements(1, 1) - localDisplacements(3, 1))
             ' Reaction is the previous force plus the new one, with end 1 sign reversed as in the
@@ -249,19 +249,19 @@ Partial Friend Module ElementShapeFunctions
                     globalDisplacements(6, 1) = solution(SolverState.Table(evaluated, 6))
                 End If
                 ' Liner node coordinates come from NodeLiners, indexed by the element's LNodes.
-                coordinates(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(1)).x
-                coordinates(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(1)).Y
-                coordinates(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(2)).x
-                coordinates(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(2)).Y
+                coordinates(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(1)).XCoordinate
+                coordinates(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(1)).YCoordinate
+                coordinates(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(2)).XCoordinate
+                coordinates(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(elementIndex).LNodes(2)).YCoordinate
                 ' The same coordinates feed both the rotation matrix and the stiffness matrix, so
                 ' the local displacements and the local stiffness refer to one element axis.
                 BuildRotationMatrix(transform, coordinates)
-                MultiplyAccumulate(transform, globalDisplacements, 6, 6, 1, localDisplacements)
+                FiniteElementMath.MultiplyMatrices(transform, globalDisplacements, localDisplacements, 6, 6, 1)
                 _elementType = ModelData.LinerElements(elementIndex).ElementType
                 FillBeamStiffness(stiffness, coordinates, ModelData.BeamMaterials(ModelData.LinerElements(elementIndex).MaterialType).YoungModulus, ModelData.BeamMaterials(ModelData.LinerElements(elementIndex).MaterialType).area, ModelData.BeamMaterials(ModelData.LinerElements(elementIndex).MaterialType).InertialMoment, ModelData.BeamMaterials(ModelData.LinerElements(elementIndex).MaterialType).ShearModulus, ModelData.BeamMaterials(ModelData.LinerElements(elementIndex).MaterialType).ShearArea)
                 ' Local end forces are stiffness times local displacements, one value per degree
                 ' of freedom.
-                MultiplyAccumulate(stiffness, localDisplacements, 6, 6, 1, elementForces)
+                FiniteElementMath.MultiplyMatrices(stiffness, localDisplacements, elementForces, 6, 6, 1)
                 For dofIndex = 1 To 6
                     ' Accumulated over stages and indexed by element number, not by the evaluated
                     ' counter.
@@ -365,10 +365,10 @@ Partial Friend Module ElementShapeFunctions
                     ModelData.ResultGrid13(elementIndex + 1, 4 + 4 * stage - 4) = nodeResults(2 * ModelData.GeosyntheticElements(elementIndex).Nodes(2))
                     globalDisplacements(4, 1) = solution(SolverState.Lookup(evaluated, 4))
                 End If
-                x1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).x
-                y1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).Y
-                x2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).x
-                y2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).Y
+                x1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).XCoordinate
+                y1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).YCoordinate
+                x2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).XCoordinate
+                y2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).YCoordinate
                 length = Math.Sqrt((x2 - x1) ^ 2 + (y2 - y1) ^ 2)
                 ' Atan keeps the angle between -pi/2 and pi/2. Equal x coordinates give an
                 ' infinite slope and an angle of plus or minus pi/2.
@@ -389,7 +389,7 @@ Partial Friend Module ElementShapeFunctions
                 transform(4, 2) = 0
                 transform(4, 3) = -Math.Sin(angle)
                 transform(4, 4) = Math.Cos(angle)
-                MultiplyAccumulate(transform, globalDisplacements, 4, 4, 1, localDisplacements)
+                FiniteElementMath.MultiplyMatrices(transform, globalDisplacements, localDisplacements, 4, 4, 1)
                 ' Both ends receive the same value, EA / L * (u1 - u3). The grid then shows the
                 ' first value with its sign reversed. Example: EA / L = 1000 and u1 - u3 = 0.002
                 ' give 2 at both ends, shown as -2 and 2.
@@ -407,8 +407,8 @@ Partial Friend Module ElementShapeFunctions
                     ModelData.ResultGrid6(elementIndex + 1, 2 + 2 * stage - 2) = endForces(elementIndex, 2)
                 Else
                     ModelData.ResultGrid6(elementIndex + 1, 0) = elementIndex
-                    ModelData.ResultGrid6(elementIndex + 1, 1 + 2 * stage - 2) = ResourceStrings.a(18932)
-                    ModelData.ResultGrid6(elementIndex + 1, 2 + 2 * stage - 2) = ResourceStrings.a(18932)
+                    ModelData.ResultGrid6(elementIndex + 1, 1 + 2 * stage - 2) = ResourceStrings.GetString(18932)
+                    ModelData.ResultGrid6(elementIndex + 1, 2 + 2 * stage - 2) = ResourceStrings.GetString(18932)
                 End If
             End If
         Next
@@ -472,10 +472,10 @@ Partial Friend Module ElementShapeFunctions
                 Else
                     globalDisplacements(4, 1) = solution(SolverState.Lookup(evaluated, 4))
                 End If
-                x1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).x
-                y1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).Y
-                x2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).x
-                y2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).Y
+                x1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).XCoordinate
+                y1 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1)).YCoordinate
+                x2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).XCoordinate
+                y2 = ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2)).YCoordinate
                 length = Math.Sqrt((x2 - x1) ^ 2 + (y2 - y1) ^ 2)
                 ' A vertical element gets an angle close to pi/2, so cos is near zero and sin near
                 ' one, and no division by a zero x difference takes place.
@@ -500,7 +500,7 @@ Partial Friend Module ElementShapeFunctions
                 transform(4, 2) = 0
                 transform(4, 3) = -Math.Sin(angle)
                 transform(4, 4) = Math.Cos(angle)
-                MultiplyAccumulate(transform, globalDisplacements, 4, 4, 1, localDisplacements)
+                FiniteElementMath.MultiplyMatrices(transform, globalDisplacements, localDisplacements, 4, 4, 1)
                 axialForces(1) = ModelData.BeamMaterials(ModelData.GeosyntheticElements(elementIndex).MaterialType).YoungModulus * ModelData.BeamMaterials(ModelData.GeosyntheticElements(elementIndex).MaterialType).area / length * (localDisplacements(1, 1) - localDisplacements(3, 1))
                 axialForces(2) = ModelData.BeamMaterials(ModelData.GeosyntheticElements(elementIndex).MaterialType).YoungModulus * ModelData.BeamMaterials(ModelData.GeosyntheticElements(elementIndex).MaterialType).area / length * (localDisplacements(1, 1) - localDisplacements(3, 1))
                 ' endForces is overwritten here, not accumulated: it holds the previous force plus

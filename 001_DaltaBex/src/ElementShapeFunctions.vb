@@ -31,15 +31,15 @@ Partial Module ElementShapeFunctions
         Dim rootMinus As Double
         shapeValues = New Double(2, 4) {}
         nodeY = New Double(4) {}
-        nodeY(1) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1))).Y
-        nodeY(2) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2))).Y
-        nodeY(3) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3))).Y
-        nodeY(4) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4))).Y
+        nodeY(1) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1))).YCoordinate
+        nodeY(2) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2))).YCoordinate
+        nodeY(3) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3))).YCoordinate
+        nodeY(4) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4))).YCoordinate
         nodeX = New Double(4) {}
-        nodeX(1) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1))).x
-        nodeX(2) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2))).x
-        nodeX(3) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3))).x
-        nodeX(4) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4))).x
+        nodeX(1) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1))).XCoordinate
+        nodeX(2) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2))).XCoordinate
+        nodeX(3) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3))).XCoordinate
+        nodeX(4) = (ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4))).XCoordinate
         ' These sums are the coefficients of the bilinear map x = (xSum + xi*xXi + eta*xEta +
         ' xi*eta*xCross) / 4, and y uses the matching y sums. Nodes 1 to 4 must sit at natural
         ' corners (-1,-1), (1,-1), (1,1), (-1,1) in that order.
@@ -158,15 +158,15 @@ Partial Module ElementShapeFunctions
         ' gives an 8x8 result.
         Dim dimA As Integer = 4
         Dim dimB As Integer = 8
-        CopyTransposed(shapeMatrix, transposed, dimA, dimB)
+        FiniteElementMath.CopyTransposedMatrix(transposed, shapeMatrix, dimA, dimB)
         dimB = 8
         dimA = 4
         Dim dimC As Integer = 4
-        MultiplyAccumulate(transposed, sourceMatrix, dimB, dimA, dimC, product)
+        FiniteElementMath.MultiplyMatrices(transposed, sourceMatrix, product, dimB, dimA, dimC)
         dimC = 8
         dimA = 4
         dimB = 8
-        MultiplyAccumulate(product, shapeMatrix, dimC, dimA, dimB, result)
+        FiniteElementMath.MultiplyMatrices(product, shapeMatrix, result, dimC, dimA, dimB)
     End Sub
     ''' <summary>
     ''' 8-node version. Point location uses only corner nodes 1 to 4 with the bilinear map, so edges
@@ -195,15 +195,15 @@ Partial Module ElementShapeFunctions
         Dim rootMinus As Double
         shapeValues = New Double(2, 8) {}
         nodeY = New Double(4) {}
-        nodeY(1) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1)).Y
-        nodeY(2) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2)).Y
-        nodeY(3) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3)).Y
-        nodeY(4) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4)).Y
+        nodeY(1) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1)).YCoordinate
+        nodeY(2) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2)).YCoordinate
+        nodeY(3) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3)).YCoordinate
+        nodeY(4) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4)).YCoordinate
         nodeX = New Double(4) {}
-        nodeX(1) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1)).x
-        nodeX(2) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2)).x
-        nodeX(3) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3)).x
-        nodeX(4) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4)).x
+        nodeX(1) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(1)).XCoordinate
+        nodeX(2) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(2)).XCoordinate
+        nodeX(3) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(3)).XCoordinate
+        nodeX(4) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(4)).XCoordinate
         xCross = nodeX(1) - nodeX(2) + nodeX(3) - nodeX(4)
         xXi = -nodeX(1) + nodeX(2) + nodeX(3) - nodeX(4)
         xSum = nodeX(1) + nodeX(2) + nodeX(3) + nodeX(4)
@@ -315,30 +315,30 @@ Partial Module ElementShapeFunctions
         Dim dimA As Integer = 4
         Dim dimB As Integer = 16
         ' Here N transposed and the product are 16x4.
-        CopyTransposed(shapeMatrix, transposed, dimA, dimB)
+        FiniteElementMath.CopyTransposedMatrix(transposed, shapeMatrix, dimA, dimB)
         dimB = 16
         dimA = 4
         Dim dimC As Integer = 4
-        MultiplyAccumulate(transposed, sourceMatrix, dimB, dimA, dimC, product)
+        FiniteElementMath.MultiplyMatrices(transposed, sourceMatrix, product, dimB, dimA, dimC)
         dimC = 16
         dimA = 4
         dimB = 12
-        MultiplyAccumulate(product, shapeMatrix, dimC, dimA, dimB, result)
+        FiniteElementMath.MultiplyMatrices(product, shapeMatrix, result, dimC, dimA, dimB)
     End Sub
     ''' <summary>
     ''' Builds the bar stiffness of a geosynthetic element from its two nodes in the node table and
     ''' the area and modulus of its beam material.
     ''' </summary>
     Public Sub BuildRodElement(ByRef stiffness As Double(,), ByRef elementIndex As Integer)
-        Dim x1 As Double = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1))).x
+        Dim x1 As Double = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1))).XCoordinate
         Dim y1 As Double
         Dim x2 As Double
         Dim y2 As Double
         Dim length As Double
         Dim angle As Double
-        y1 = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1))).Y
-        x2 = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2))).x
-        y2 = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2))).Y
+        y1 = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(1))).YCoordinate
+        x2 = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2))).XCoordinate
+        y2 = (ModelData.Nodes(ModelData.GeosyntheticElements(elementIndex).Nodes(2))).YCoordinate
         length = Sqrt((x2 - x1) ^ 2.0F + (y2 - y1) ^ 2.0F)
         ' Atan of the slope gives an angle in [-pi/2, pi/2], and swapping the node order gives the
         ' same angle. For a vertical bar, x2 = x1 makes the slope +/-Infinity, so the angle is
@@ -359,10 +359,10 @@ Partial Module ElementShapeFunctions
         Dim angle As Double
         ' Bounds of 4 give indices 0 to 4, and entries 1 to 4 are used.
         Dim localMatrix As Double(,) = New Double(4, 4) {}
-        x1 = ModelData.BoltElements(elementIndex).x(1)
-        y1 = ModelData.BoltElements(elementIndex).Y(1)
-        x2 = ModelData.BoltElements(elementIndex).x(2)
-        y2 = ModelData.BoltElements(elementIndex).Y(2)
+        x1 = ModelData.BoltElements(elementIndex).XValues(1)
+        y1 = ModelData.BoltElements(elementIndex).YValues(1)
+        x2 = ModelData.BoltElements(elementIndex).XValues(2)
+        y2 = ModelData.BoltElements(elementIndex).YValues(2)
         length = Sqrt((x2 - x1) ^ 2.0F + (y2 - y1) ^ 2.0F)
         angle = Atan((y2 - y1) / (x2 - x1))
         BuildBarStiffness(ModelData.BeamMaterials(CInt(ModelData.BoltElements(elementIndex).MaterialType)).YoungModulus, ModelData.BeamMaterials(CInt(ModelData.BoltElements(elementIndex).MaterialType)).area, length, angle, localMatrix)

@@ -61,8 +61,8 @@ Partial Module ElementSolver
 
                 node = CShort(ModelData.Loads(i).Name)
 
-                values(dofX(ModelData.NodeNumbers(node).LocalName)) = values(dofX(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).x * factor
-                values(dofY(ModelData.NodeNumbers(node).LocalName)) = values(dofY(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).Y * factor
+                values(dofX(ModelData.NodeNumbers(node).LocalName)) = values(dofX(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).XCoordinate * factor
+                values(dofY(ModelData.NodeNumbers(node).LocalName)) = values(dofY(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).YCoordinate * factor
 
             End If
         Next i
@@ -136,13 +136,13 @@ Partial Module ElementSolver
                                 If ModelData.Elements(elementIndex).Nodes(n) <> ModelData.DistributedLoads(loadIndex).NODE1 AndAlso ModelData.Elements(elementIndex).Nodes(n) <> ModelData.DistributedLoads(loadIndex).NODE2 Then oppositeNode = ModelData.Elements(elementIndex).Nodes(n)
                             Next n
 
-                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             edgeLength = Sqrt(dx ^ 2 + dy ^ 2)
 
-                            ox = ModelData.Nodes(oppositeNode).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            oy = ModelData.Nodes(oppositeNode).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            ox = ModelData.Nodes(oppositeNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            oy = ModelData.Nodes(oppositeNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             lengthSquared = edgeLength * edgeLength
                             projection = dx * ox + dy * oy
@@ -170,11 +170,11 @@ Partial Module ElementSolver
                             ' which is half the edge total. Example: edgeLength 2, thickness 1 and
                             ' q 10 give weight 1 and 10 at each end, 20 in all. This is before
                             ' factor and the SolverState.Matrix term are applied.
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
                         Case 2
 
@@ -196,13 +196,13 @@ Partial Module ElementSolver
                             If firstNode = 2 And secondNode = 3 Then midNode = 5
                             If firstNode = 3 And secondNode = 1 Then midNode = 6
 
-                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             edgeLength = Sqrt(dx ^ 2 + dy ^ 2)
 
-                            ox = ModelData.Nodes(oppositeNode).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            oy = ModelData.Nodes(oppositeNode).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            ox = ModelData.Nodes(oppositeNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            oy = ModelData.Nodes(oppositeNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             lengthSquared = edgeLength * edgeLength
                             projection = dx * ox + dy * oy
@@ -223,14 +223,14 @@ Partial Module ElementSolver
 
                             ' In VB, / is floating-point division, so 1 / 6 and 2 / 3 are
                             ' fractions, not zero.
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalX * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalY * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalX * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalY * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
                         Case 3
                             For n = 1 To 4
@@ -248,13 +248,13 @@ Partial Module ElementSolver
                                 If ModelData.Elements(elementIndex).Nodes(n) <> ModelData.DistributedLoads(loadIndex).NODE1 AndAlso ModelData.Elements(elementIndex).Nodes(n) <> ModelData.DistributedLoads(loadIndex).NODE2 Then oppositeNode = ModelData.Elements(elementIndex).Nodes(n)
                             Next n
 
-                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             edgeLength = Sqrt(dx ^ 2 + dy ^ 2)
 
-                            ox = ModelData.Nodes(oppositeNode).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            oy = ModelData.Nodes(oppositeNode).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            ox = ModelData.Nodes(oppositeNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            oy = ModelData.Nodes(oppositeNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             lengthSquared = edgeLength * edgeLength
                             projection = dx * ox + dy * oy
@@ -269,11 +269,11 @@ Partial Module ElementSolver
 
                             weight = 0.5 * edgeLength * ModelData.Materials(ModelData.Elements(elementIndex).MaterialType).Thickness
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalX * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + weight * normalY * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
                         Case 4
 
@@ -296,13 +296,13 @@ Partial Module ElementSolver
                             If firstNode = 3 And secondNode = 4 Then midNode = 7
                             If firstNode = 4 And secondNode = 1 Then midNode = 8
 
-                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(secondNode)).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             edgeLength = Sqrt(dx ^ 2 + dy ^ 2)
 
-                            ox = ModelData.Nodes(oppositeNode).x - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).x
-                            oy = ModelData.Nodes(oppositeNode).Y - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).Y
+                            ox = ModelData.Nodes(oppositeNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).XCoordinate
+                            oy = ModelData.Nodes(oppositeNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(firstNode)).YCoordinate
 
                             lengthSquared = edgeLength * edgeLength
                             projection = dx * ox + dy * oy
@@ -317,14 +317,14 @@ Partial Module ElementSolver
 
                             weight = edgeLength * ModelData.Materials(ModelData.Elements(elementIndex).MaterialType).Thickness
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(firstNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).q2 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalX * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(secondNode)).LocalName)) + 1 / 6 * weight * normalY * ModelData.DistributedLoads(loadIndex).EndLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 6 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalX * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalY * ModelData.DistributedLoads(loadIndex).q1 * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).q2 - ModelData.DistributedLoads(loadIndex).q1) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalX * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalX * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elementIndex).Nodes(midNode)).LocalName)) + 2 / 3 * weight * normalY * ModelData.DistributedLoads(loadIndex).StartLoad * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType) + 1 / 3 * weight * normalY * (ModelData.DistributedLoads(loadIndex).EndLoad - ModelData.DistributedLoads(loadIndex).StartLoad) * factor * SolverState.Matrix(3, ModelData.Elements(elementIndex).MaterialType)
 
                     End Select
 

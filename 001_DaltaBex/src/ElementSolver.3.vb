@@ -120,8 +120,8 @@ Partial Module ElementSolver
                 End If
             Next
             For i = 1 To Nod
-                Coord(i, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).Nodes(i)).x
-                Coord(i, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).Nodes(i)).Y
+                Coord(i, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).Nodes(i)).XCoordinate
+                Coord(i, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).Nodes(i)).YCoordinate
             Next
             For i = 1 To Nip
                 Select Case SolverState.Mode
@@ -162,7 +162,7 @@ Partial Module ElementSolver
                 ' strings. A material matching neither gets no plastic strain increment.
                 SolverState.Label = ModelData.StrengthMaterials(ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType).FailureCriteria
                 Criterio = SolverState.Label
-                If Criterio = ResourceStrings.a(20244) Then
+                If Criterio = ResourceStrings.GetString(20244) Then
                     ' F at or above zero means the point has reached yield. Example: Matrix(5)=50
                     ' puts the limit at Dsbar = 86.6.
                     F = Dsbar - Sqrt(3.0#) * SolverState.Matrix(5, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType)
@@ -199,7 +199,7 @@ Partial Module ElementSolver
                         Next
                         Call FemKernels.MultiplyMatrixVector(Dmat, Erate, Ndi, Ndi, Pload)
                     End If
-                ElseIf Criterio = ResourceStrings.a(20255) Then
+                ElseIf Criterio = ResourceStrings.GetString(20255) Then
                     Call RotatePrincipalStress(SolverState.Matrix(7, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType), SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType), SigM, Dsbar, Theta, F)
                     If SigmaOld = 1 Or SigmaNewI = SigmaNewS Then
                         Stri(1) = Stress(1) + EpsilonV(1, ModelData.LocalElements(Iel).GlobalName, i)
@@ -260,7 +260,7 @@ Partial Module ElementSolver
             ' checked. Each segment is therefore handled inside the loop of its own element.
             For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
                 If ElementShapeFunctions.Segments(i).Stage <= LoadStep Then
-                    If ElementShapeFunctions.Segments(i).Behaviour = ResourceStrings.a(20236) And ElementShapeFunctions.Segments(i).PlaneElem = ModelData.LocalElements(Iel).GlobalName Then
+                    If ElementShapeFunctions.Segments(i).Behaviour = ResourceStrings.GetString(20236) And ElementShapeFunctions.Segments(i).PlaneElem = ModelData.LocalElements(Iel).GlobalName Then
                         If Abs(LoadE(i, 1)) > ModelData.BeamMaterials(ElementShapeFunctions.Segments(i).MaterialType).YieldStrength Then
                             ' The release load is applied once, on the first step the force
                             ' exceeds YieldStrength. Falling back below clears Yielded, so a later
@@ -293,12 +293,12 @@ Partial Module ElementSolver
         NBar = 0
         For i = 1 To UBound(ModelData.BoltElements, 1)
             If ModelData.BoltElements(i).Stage <= LoadStep Then
-                If ModelData.BoltElements(i).Behaviour = ResourceStrings.a(20236) And ModelData.BoltElements(i).ModelType = ResourceStrings.a(20276) Then
+                If ModelData.BoltElements(i).Behaviour = ResourceStrings.GetString(20236) And ModelData.BoltElements(i).ModelType = ResourceStrings.GetString(20276) Then
                     NBar = NBar + 1
                     If Abs(LoadP(NBar, 1)) > ModelData.BeamMaterials(ModelData.BoltElements(i).MaterialType).YieldStrength Then
                         If Not ModelData.BoltElements(i).Yielded Then
-                            If ModelData.BoltElements(i).x(2) - ModelData.BoltElements(i).x(1) <> 0.0# Then
-                                Alpa = Atan((ModelData.BoltElements(i).Y(2) - ModelData.BoltElements(i).Y(1)) / (ModelData.BoltElements(i).x(2) - ModelData.BoltElements(i).x(1)))
+                            If ModelData.BoltElements(i).XValues(2) - ModelData.BoltElements(i).XValues(1) <> 0.0# Then
+                                Alpa = Atan((ModelData.BoltElements(i).YValues(2) - ModelData.BoltElements(i).YValues(1)) / (ModelData.BoltElements(i).XValues(2) - ModelData.BoltElements(i).XValues(1)))
                             Else
                                 ' This branch covers a vertical bolt, with a value close to pi/2.
                                 ' Atan keeps the angle in (-pi/2, pi/2), so swapping the two ends
@@ -338,11 +338,11 @@ Partial Module ElementSolver
         Next
         For i = 1 To UBound(ModelData.GeosyntheticElements, 1)
             If ModelData.GeosyntheticElements(i).Stage <= LoadStep Then
-                If ModelData.GeosyntheticElements(i).Behaviour = ResourceStrings.a(20236) Then
+                If ModelData.GeosyntheticElements(i).Behaviour = ResourceStrings.GetString(20236) Then
                     If Abs(LoadM(i, 1)) > ModelData.BeamMaterials(ModelData.GeosyntheticElements(i).MaterialType).YieldStrength Then
                         If Not ModelData.GeosyntheticElements(i).Yielded Then
-                            If ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).x - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).x <> 0.0# Then
-                                Alpa = Atan((ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).Y - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).Y) / (ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).x - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).x))
+                            If ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).XCoordinate <> 0.0# Then
+                                Alpa = Atan((ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).YCoordinate) / (ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).XCoordinate))
                             Else
                                 Alpa = 1.57079635
                             End If

@@ -31,16 +31,16 @@ Partial Module ElementSolver
                 Dim firstL2 As Double
                 Dim secondL1 As Double
                 Dim secondL2 As Double
-                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).x
-                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).Y
-                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).x
-                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).Y
-                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).x
-                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).Y
+                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).XCoordinate
+                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).YCoordinate
+                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).XCoordinate
+                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).YCoordinate
+                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).XCoordinate
+                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).YCoordinate
                 x0 = ElementShapeFunctions.Segments(elem).X1
                 y0 = ElementShapeFunctions.Segments(elem).Y1
-                x1 = ElementShapeFunctions.Segments(elem).x2
-                y1 = ElementShapeFunctions.Segments(elem).y2
+                x1 = ElementShapeFunctions.Segments(elem).X2Coordinate
+                y1 = ElementShapeFunctions.Segments(elem).Y2Coordinate
                 ' Area coordinate of node 1: twice the signed area of (point, node 2, node 3) over
                 ' twice that of the element. Numerator and denominator share the sign convention,
                 ' so either node winding works. A zero-area element divides by zero and gives
@@ -84,8 +84,8 @@ Partial Module ElementSolver
                 interp(4, 6) = shape(2, 3)
                 ' interpT is the 6 x 4 transpose, so multiplying it by the 4 x 1 point values
                 ' gives one entry per degree of freedom.
-                ElementShapeFunctions.CopyTransposed(interp, interpT, 4, 6)
-                ElementShapeFunctions.MultiplyAccumulate(interpT, pointValues, 6, 4, 1, nodalValues)
+                FiniteElementMath.CopyTransposedMatrix(interpT, interp, 4, 6)
+                FiniteElementMath.MultiplyMatrices(interpT, pointValues, nodalValues, 6, 4, 1)
             Case 2
                 Dim interp(4, 12) As Double
                 Dim interpT(12, 4) As Double
@@ -102,16 +102,16 @@ Partial Module ElementSolver
                 Dim secondL2 As Double
                 ' Only the three corner nodes are read, so midside node positions never affect the
                 ' mapping and the element is treated as straight-sided.
-                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).x
-                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).Y
-                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).x
-                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).Y
-                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).x
-                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).Y
+                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).XCoordinate
+                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).YCoordinate
+                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).XCoordinate
+                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).YCoordinate
+                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).XCoordinate
+                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).YCoordinate
                 x0 = ElementShapeFunctions.Segments(elem).X1
                 y0 = ElementShapeFunctions.Segments(elem).Y1
-                x1 = ElementShapeFunctions.Segments(elem).x2
-                y1 = ElementShapeFunctions.Segments(elem).y2
+                x1 = ElementShapeFunctions.Segments(elem).X2Coordinate
+                y1 = ElementShapeFunctions.Segments(elem).Y2Coordinate
                 firstL1 = (-nodeY(2) * x0 + nodeX(3) * nodeY(2) + nodeY(3) * x0 + nodeX(2) * y0 - nodeX(2) * nodeY(3) - nodeX(3) * y0) / (-nodeX(1) * nodeY(2) + nodeX(1) * nodeY(3) + nodeX(3) * nodeY(2) + nodeX(2) * nodeY(1) - nodeX(2) * nodeY(3) - nodeX(3) * nodeY(1))
                 firstL2 = (nodeY(1) * x0 - nodeX(3) * nodeY(1) - nodeY(3) * x0 - nodeX(1) * y0 + nodeX(1) * nodeY(3) + nodeX(3) * y0) / (-nodeX(1) * nodeY(2) + nodeX(1) * nodeY(3) + nodeX(3) * nodeY(2) + nodeX(2) * nodeY(1) - nodeX(2) * nodeY(3) - nodeX(3) * nodeY(1))
                 ' Corner functions are L(2L - 1) and midside functions 4 Li Lj. At the centroid
@@ -180,8 +180,8 @@ Partial Module ElementSolver
                 interp(4, 10) = shape(2, 5)
                 interp(4, 11) = 0
                 interp(4, 12) = shape(2, 6)
-                ElementShapeFunctions.CopyTransposed(interp, interpT, 4, 12)
-                ElementShapeFunctions.MultiplyAccumulate(interpT, pointValues, 12, 4, 1, nodalValues)
+                FiniteElementMath.CopyTransposedMatrix(interpT, interp, 4, 12)
+                FiniteElementMath.MultiplyMatrices(interpT, pointValues, nodalValues, 12, 4, 1)
             Case 3
                 Dim interp(4, 8) As Double
                 Dim interpT(8, 4) As Double
@@ -193,18 +193,18 @@ Partial Module ElementSolver
                 Dim y0 As Double
                 Dim x1 As Double
                 Dim y1 As Double
-                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).x
-                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).Y
-                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).x
-                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).Y
-                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).x
-                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).Y
-                nodeX(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).x
-                nodeY(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).Y
+                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).XCoordinate
+                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).YCoordinate
+                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).XCoordinate
+                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).YCoordinate
+                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).XCoordinate
+                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).YCoordinate
+                nodeX(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).XCoordinate
+                nodeY(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).YCoordinate
                 x0 = ElementShapeFunctions.Segments(elem).X1
                 y0 = ElementShapeFunctions.Segments(elem).Y1
-                x1 = ElementShapeFunctions.Segments(elem).x2
-                y1 = ElementShapeFunctions.Segments(elem).y2
+                x1 = ElementShapeFunctions.Segments(elem).X2Coordinate
+                y1 = ElementShapeFunctions.Segments(elem).Y2Coordinate
                 ' The bilinear map is 4x = term1 + xi term3 + eta term2 + xi eta term4, and 4y has
                 ' the same form with term5 to term8.
                 Dim term1 = nodeX(1) + nodeX(2) + nodeX(3) + nodeX(4)
@@ -300,8 +300,8 @@ Partial Module ElementSolver
                 interp(4, 7) = 0
                 interp(4, 8) = shape(2, 4)
                 ' interpT is 8 x 4, giving one entry per degree of freedom of the four nodes.
-                ElementShapeFunctions.CopyTransposed(interp, interpT, 4, 8)
-                ElementShapeFunctions.MultiplyAccumulate(interpT, pointValues, 8, 4, 1, nodalValues)
+                FiniteElementMath.CopyTransposedMatrix(interpT, interp, 4, 8)
+                FiniteElementMath.MultiplyMatrices(interpT, pointValues, nodalValues, 8, 4, 1)
             Case 4
                 Dim interp(4, 16) As Double
                 Dim interpT(16, 4) As Double
@@ -314,18 +314,18 @@ Partial Module ElementSolver
                 Dim y0 As Double
                 Dim x1 As Double
                 Dim y1 As Double
-                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).x
-                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).Y
-                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).x
-                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).Y
-                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).x
-                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).Y
-                nodeX(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).x
-                nodeY(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).Y
+                nodeX(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).XCoordinate
+                nodeY(1) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(1)).YCoordinate
+                nodeX(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).XCoordinate
+                nodeY(2) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(2)).YCoordinate
+                nodeX(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).XCoordinate
+                nodeY(3) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(3)).YCoordinate
+                nodeX(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).XCoordinate
+                nodeY(4) = ModelData.Nodes(ModelData.Elements(ElementShapeFunctions.Segments(elem).PlaneElem).Nodes(4)).YCoordinate
                 x0 = ElementShapeFunctions.Segments(elem).X1
                 y0 = ElementShapeFunctions.Segments(elem).Y1
-                x1 = ElementShapeFunctions.Segments(elem).x2
-                y1 = ElementShapeFunctions.Segments(elem).y2
+                x1 = ElementShapeFunctions.Segments(elem).X2Coordinate
+                y1 = ElementShapeFunctions.Segments(elem).Y2Coordinate
                 Dim term1 = nodeX(1) + nodeX(2) + nodeX(3) + nodeX(4)
                 Dim term2 = -nodeX(1) - nodeX(2) + nodeX(3) + nodeX(4)
                 Dim term3 = -nodeX(1) + nodeX(2) + nodeX(3) - nodeX(4)
@@ -425,8 +425,8 @@ Partial Module ElementSolver
                 interp(4, 14) = shape(2, 7)
                 interp(4, 16) = shape(2, 8)
                 ' interpT is 16 x 4, giving one entry per degree of freedom of the eight nodes.
-                ElementShapeFunctions.CopyTransposed(interp, interpT, 4, 16)
-                ElementShapeFunctions.MultiplyAccumulate(interpT, pointValues, 16, 4, 1, nodalValues)
+                FiniteElementMath.CopyTransposedMatrix(interpT, interp, 4, 16)
+                FiniteElementMath.MultiplyMatrices(interpT, pointValues, nodalValues, 16, 4, 1)
         End Select
     End Sub
 

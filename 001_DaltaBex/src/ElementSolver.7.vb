@@ -19,10 +19,10 @@ Partial Module ElementSolver
         Dim npp As Short = CShort(l)
         Dim i, j As Short
         Dim axXi, ax0, axEta, axXiEta, ayXi, ayEta, ayXiEta, qb, qa, qc, root1, root2, x2 As Double
-        Dim x1 As Double = ModelData.BoltElements(npp).x(1)
-        Dim Y1 As Double = ModelData.BoltElements(npp).Y(1)
-        x2 = ModelData.BoltElements(npp).x(2)
-        Dim Y2 As Double = ModelData.BoltElements(npp).Y(2)
+        Dim x1 As Double = ModelData.BoltElements(npp).XValues(1)
+        Dim Y1 As Double = ModelData.BoltElements(npp).YValues(1)
+        x2 = ModelData.BoltElements(npp).XValues(2)
+        Dim Y2 As Double = ModelData.BoltElements(npp).YValues(2)
         Dim Nai1(,) As Double
         ' Mode gives the element type of both plane elements: 1 is a three-node triangle, 2 a
         ' six-node triangle, 3 a four-node quadrilateral and 4 an eight-node quadrilateral. Any
@@ -44,18 +44,18 @@ Partial Module ElementSolver
                 ReDim J1(2, 3)
                 ReDim px(3, 2)
                 ReDim py(3, 2)
-                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).x
-                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).Y
-                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).x
-                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).Y
-                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).x
-                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).Y
-                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).x
-                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).Y
-                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).x
-                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).Y
-                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).x
-                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).Y
+                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).XCoordinate
+                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).YCoordinate
+                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).XCoordinate
+                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).YCoordinate
+                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).XCoordinate
+                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).YCoordinate
+                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).XCoordinate
+                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).YCoordinate
+                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).XCoordinate
+                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).YCoordinate
+                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).XCoordinate
+                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).YCoordinate
                 ' xi1 is the area of triangle (P,2,3) over the area of triangle (1,2,3), which is
                 ' the weight of node 1. eta1 is the weight of node 2 in the same way. Example:
                 ' nodes (0,0),(1,0),(0,1) and P = (0.25,0.25) give a denominator of -1 and
@@ -86,8 +86,8 @@ Partial Module ElementSolver
                 Nai1(4, 12) = J1(2, 3)
                 ' Jac becomes the 12 by 4 transpose of Nai1. The sizes passed to these two calls
                 ' must agree with the ReDim of Nai1 and Jac.
-                ElementShapeFunctions.CopyTransposed(Nai1, Jac, 4, 12)
-                ElementShapeFunctions.MultiplyAccumulate(Jac, K, 12, 4, 1, pr)
+                FiniteElementMath.CopyTransposedMatrix(Jac, Nai1, 4, 12)
+                FiniteElementMath.MultiplyMatrices(Jac, K, pr, 12, 4, 1)
 
             Case 2
                 ' There are 24 columns for two six-node triangles, and end 2's block starts at
@@ -102,18 +102,18 @@ Partial Module ElementSolver
                 ReDim J1(2, 6)
                 ReDim px(3, 2)
                 ReDim py(3, 2)
-                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).x
-                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).Y
-                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).x
-                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).Y
-                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).x
-                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).Y
-                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).x
-                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).Y
-                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).x
-                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).Y
-                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).x
-                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).Y
+                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).XCoordinate
+                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).YCoordinate
+                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).XCoordinate
+                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).YCoordinate
+                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).XCoordinate
+                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).YCoordinate
+                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).XCoordinate
+                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).YCoordinate
+                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).XCoordinate
+                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).YCoordinate
+                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).XCoordinate
+                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).YCoordinate
                 ' Only the three corner nodes locate the point. This is exact for straight edges
                 ' with nodes 4 to 6 at edge midpoints. The six quadratic functions are then
                 ' evaluated at that point.
@@ -160,8 +160,8 @@ Partial Module ElementSolver
                 Nai1(4, 20) = J1(2, 4)
                 Nai1(4, 22) = J1(2, 5)
                 Nai1(4, 24) = J1(2, 6)
-                ElementShapeFunctions.CopyTransposed(Nai1, Jac, 4, 24)
-                ElementShapeFunctions.MultiplyAccumulate(Jac, K, 24, 4, 1, pr)
+                FiniteElementMath.CopyTransposedMatrix(Jac, Nai1, 4, 24)
+                FiniteElementMath.MultiplyMatrices(Jac, K, pr, 24, 4, 1)
 
             Case 3
                 ' There are 16 columns for two four-node quadrilaterals, and end 2's block starts
@@ -176,22 +176,22 @@ Partial Module ElementSolver
                 ReDim J1(2, 4)
                 ReDim px(4, 2)
                 ReDim py(4, 2)
-                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).x
-                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).Y
-                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).x
-                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).Y
-                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).x
-                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).Y
-                px(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).x
-                py(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).Y
-                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).x
-                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).Y
-                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).x
-                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).Y
-                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).x
-                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).Y
-                px(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).x
-                py(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).Y
+                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).XCoordinate
+                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).YCoordinate
+                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).XCoordinate
+                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).YCoordinate
+                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).XCoordinate
+                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).YCoordinate
+                px(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).XCoordinate
+                py(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).YCoordinate
+                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).XCoordinate
+                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).YCoordinate
+                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).XCoordinate
+                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).YCoordinate
+                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).XCoordinate
+                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).YCoordinate
+                px(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).XCoordinate
+                py(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).YCoordinate
                 ' Nodes 1 to 4 sit at (xi,eta) = (-1,-1), (1,-1), (1,1), (-1,1), which matches the
                 ' bilinear shape functions below. These sums are the coefficients of 4x in xi, eta
                 ' and xi*eta.
@@ -292,8 +292,8 @@ Partial Module ElementSolver
                 Nai1(4, 12) = J1(2, 2)
                 Nai1(4, 14) = J1(2, 3)
                 Nai1(4, 16) = J1(2, 4)
-                ElementShapeFunctions.CopyTransposed(Nai1, Jac, 4, 16)
-                ElementShapeFunctions.MultiplyAccumulate(Jac, K, 16, 4, 1, pr)
+                FiniteElementMath.CopyTransposedMatrix(Jac, Nai1, 4, 16)
+                FiniteElementMath.MultiplyMatrices(Jac, K, pr, 16, 4, 1)
 
             Case 4
                 ' There are 32 columns for two eight-node quadrilaterals, and end 2's block starts
@@ -308,22 +308,22 @@ Partial Module ElementSolver
                 ReDim J1(2, 8)
                 ReDim px(4, 2)
                 ReDim py(4, 2)
-                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).x
-                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).Y
-                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).x
-                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).Y
-                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).x
-                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).Y
-                px(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).x
-                py(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).Y
-                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).x
-                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).Y
-                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).x
-                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).Y
-                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).x
-                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).Y
-                px(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).x
-                py(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).Y
+                px(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).XCoordinate
+                py(1, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(1)).YCoordinate
+                px(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).XCoordinate
+                py(2, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(2)).YCoordinate
+                px(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).XCoordinate
+                py(3, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(3)).YCoordinate
+                px(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).XCoordinate
+                py(4, 1) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(1)).Nodes(4)).YCoordinate
+                px(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).XCoordinate
+                py(1, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(1)).YCoordinate
+                px(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).XCoordinate
+                py(2, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(2)).YCoordinate
+                px(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).XCoordinate
+                py(3, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(3)).YCoordinate
+                px(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).XCoordinate
+                py(4, 2) = ModelData.Nodes(ModelData.Elements(ModelData.BoltElements(npp).PlaneElement(2)).Nodes(4)).YCoordinate
                 ' As in the four-node case, only the corner nodes locate the point through the
                 ' bilinear map. This matches the eight-node geometry only when the midside nodes
                 ' sit at edge midpoints.
@@ -436,8 +436,8 @@ Partial Module ElementSolver
                 Nai1(4, 28) = J1(2, 6)
                 Nai1(4, 30) = J1(2, 7)
                 Nai1(4, 32) = J1(2, 8)
-                ElementShapeFunctions.CopyTransposed(Nai1, Jac, 4, 32)
-                ElementShapeFunctions.MultiplyAccumulate(Jac, K, 32, 4, 1, pr)
+                FiniteElementMath.CopyTransposedMatrix(Jac, Nai1, 4, 32)
+                FiniteElementMath.MultiplyMatrices(Jac, K, pr, 32, 4, 1)
         End Select
     End Sub
 

@@ -123,9 +123,9 @@ Partial Module ElementSolver
         stage = ConfigState.Tier
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
-            ElementShapeFunctions.InitializeQuadrature()
+            ElementShapeFunctions.BuildSegments()
         Else
-            BeamGeometry.InitializeQuadrature()
+            BeamGeometry.BuildSegments()
         End If
 
         For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
@@ -189,8 +189,8 @@ Partial Module ElementSolver
         ReDim previousIncrement(dofCount)
         ' Index 0 holds the starting factor and indices 1 to stepCount hold one factor per step.
         ReDim loadFactors(stepCount + 1)
-        ProgressLog.SetIterationMaximum(maxIterations)
-        ProgressLog.SetIterationMinimum(0)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar2MaxChanged(maxIterations)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar2MinChanged(0)
         FiniteElementMath.ZeroVector(loadVector, dofCount)
         FiniteElementMath.ZeroVector(previousIncrement, dofCount)
         ReDim diagonalPointers(dofCount)
@@ -213,7 +213,7 @@ Partial Module ElementSolver
         ' The stiffness is factored once here. All steps and iterations reuse it through
         ' CholeskySolve, so nonlinearity enters only through residual and loadVector.
         LinearAlgebraKernels.CholeskyFactor(stiffness, diagonalPointers, dofCount)
-        ProgressLog.SetMaximum(Integer.MaxValue)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
 
         ' With Error 10 the factor grows by 0.1 per step. An Error of 0 gives Infinity, because
         ' this is Double division.
@@ -223,7 +223,7 @@ Partial Module ElementSolver
         Else
             loadFactors(0) = SolverState.Height * 10.0
         End If
-        ProgressLog.SetStepCount(stepCount)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar3MaxChanged(stepCount)
         ' The starting bracket is (-loadStep, 0] with loadCurrent 0. The first step therefore
         ' counts as a full step and jumps to loadStep. With Height 0.01 this gives loadStep 0.1
         ' and a first factor of 0.1.
@@ -271,8 +271,8 @@ Partial Module ElementSolver
                 loadFactors(stepIndex) = loadFactors(stepIndex - 1)
             End If
 
-            ProgressLog.SetStep(stepIndex)
-            ProgressLog.SetStepText(ResourceStrings.GetString(18442) & stepIndex & ResourceStrings.GetString(18491) & Math.Round(loadFactors(stepIndex), 5))
+            Solver.FrmAnalysisEventManager.RaiseProgressBar3ValChanged(stepIndex)
+            Solver.FrmAnalysisEventManager.RaiseLabel3TextChanged(ResourceStrings.GetString(18442) & stepIndex & ResourceStrings.GetString(18491) & Math.Round(loadFactors(stepIndex), 5))
             iteration = 0
             convergenceNorm = 0.0
             FiniteElementMath.ZeroVector(residual, dofCount)
@@ -292,8 +292,8 @@ Partial Module ElementSolver
 
             Do
                 iteration = iteration + 1
-                ProgressLog.SetIteration(iteration)
-                ProgressLog.SetIterationText(ResourceStrings.GetString(18897) & iteration & ResourceStrings.GetString(18909) & Math.Round(convergenceNorm, 7))
+                Solver.FrmAnalysisEventManager.RaiseProgressBar2ValChanged(iteration)
+                Solver.FrmAnalysisEventManager.RaiseLabel2TextChanged(ResourceStrings.GetString(18897) & iteration & ResourceStrings.GetString(18909) & Math.Round(convergenceNorm, 7))
                 FiniteElementMath.AddVectorsChecked(loadVector, residual, displacementIncrement, dofCount)
                 LinearAlgebraKernels.CholeskySolve(stiffness, displacementIncrement, diagonalPointers, dofCount)
                 CheckConvergence(displacementIncrement, previousIncrement, dofCount, tolerance, converged, convergenceNorm)

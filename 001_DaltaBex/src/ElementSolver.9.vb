@@ -159,8 +159,8 @@ Partial Module ElementSolver
             ' Coordinates are taken in the element's own node order, which the shape functions
             ' index by position.
             For Idx = 1 To NodeCount
-                Coords(Idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).Nodes(Idx)).x
-                Coords(Idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).Nodes(Idx)).Y
+                Coords(Idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).Nodes(Idx)).XCoordinate
+                Coords(Idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).Nodes(Idx)).YCoordinate
             Next Idx
 
             For Idx = 1 To GaussCount
@@ -207,7 +207,7 @@ Partial Module ElementSolver
                 SolverState.Label = ModelData.StrengthMaterials(ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType).FailureCriteria
 
                 Select Case SolverState.Label
-                    Case ResourceStrings.a(18807)
+                    Case ResourceStrings.GetString(18807)
                         YieldValue = EquivStress - Math.Sqrt(3) * SolverState.Matrix(5, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType)
 
                         ' On the first iteration or the last step there is no plastic correction.
@@ -248,7 +248,7 @@ Partial Module ElementSolver
                             Call FemKernels.MultiplyMatrixVector(Elastic, StrainInc, NComp, NComp, StressCorr)
                         End If
 
-                    Case ResourceStrings.a(18786)
+                    Case ResourceStrings.GetString(18786)
                         ' Uses Phi and Cohesion after any strength reduction.
                         Call RotatePrincipalStress(Phi, Cohesion, MeanStress, EquivStress, LodeAngle, YieldValue)
 
@@ -378,8 +378,8 @@ Partial Module ElementSolver
                             ' Equal x coordinates would divide by zero, so vertical bolts get pi/2
                             ' directly. Atan returns values between -pi/2 and pi/2, so swapping
                             ' the end points gives the same angle.
-                            If ModelData.BoltElements(Idx).x(2) - ModelData.BoltElements(Idx).x(1) <> 0 Then
-                                Angle = Math.Atan((ModelData.BoltElements(Idx).Y(2) - ModelData.BoltElements(Idx).Y(1)) / (ModelData.BoltElements(Idx).x(2) - ModelData.BoltElements(Idx).x(1)))
+                            If ModelData.BoltElements(Idx).XValues(2) - ModelData.BoltElements(Idx).XValues(1) <> 0 Then
+                                Angle = Math.Atan((ModelData.BoltElements(Idx).YValues(2) - ModelData.BoltElements(Idx).YValues(1)) / (ModelData.BoltElements(Idx).XValues(2) - ModelData.BoltElements(Idx).XValues(1)))
                             Else
                                 Angle = 1.57079635
                             End If
@@ -431,8 +431,8 @@ Partial Module ElementSolver
                     If Math.Abs(GeosyntheticForces(Idx, 1)) > ModelData.BeamMaterials(ModelData.GeosyntheticElements(Idx).MaterialType).YieldStrength Then
                         If ModelData.GeosyntheticElements(Idx).Yielded = False Then
 
-                            If ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).x - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).x <> 0 Then
-                                Angle = Math.Atan((ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).Y - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).Y) / (ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).x - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).x))
+                            If ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).XCoordinate <> 0 Then
+                                Angle = Math.Atan((ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).YCoordinate) / (ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).XCoordinate))
                             Else
                                 Angle = 1.57079635
                             End If

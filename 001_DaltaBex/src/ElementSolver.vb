@@ -172,7 +172,7 @@ Partial Module ElementSolver
         Z2 = 0
         ' Z2 counts only bolts of the matching model type, so their rows are packed from 1 upward.
         For j = 1 To UBound(ModelData.BoltElements)
-            If ModelData.BoltElements(j).ModelType = ResourceStrings.a(19504) Then
+            If ModelData.BoltElements(j).ModelType = ResourceStrings.GetString(19504) Then
                 Z2 = Z2 + 1
                 For l = 1 To 2
                     BoltLoad(Z2, l) = 0
@@ -203,9 +203,9 @@ Partial Module ElementSolver
         ModelData.ResultGrid12 = Nothing
         cvergi = True
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
-            ElementShapeFunctions.b()
+            ElementShapeFunctions.BuildSegments()
         Else
-            BeamGeometry.b()
+            BeamGeometry.BuildSegments()
         End If
         For j = 1 To UBound(ElementShapeFunctions.Segments)
             ElementShapeFunctions.Segments(j).Yielded = False
@@ -262,8 +262,8 @@ Partial Module ElementSolver
             ReDim LoadVec0(lZE)
             ReDim PPj(lZE)
             ReDim PrevDisp(lZE)
-            DaltaBex.Solver.FrmAnalysisEventManager.i(ic)
-            DaltaBex.Solver.FrmAnalysisEventManager.h(0)
+            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2MaxChanged(ic)
+            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2MinChanged(0)
             If SolverState.Level <> 0 Then
                 ReDim PrescDisp(lZE)
                 FiniteElementMath.ZeroVector(PrescDisp, lZE)
@@ -301,9 +301,9 @@ Partial Module ElementSolver
             For ijh = 1 To mp
                 If ijh = 1 Then
                     If liIstaz <> 0 Then
-                        DaltaBex.Solver.FrmAnalysisEventManager.m(mp)
+                        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar3MaxChanged(mp)
                     Else
-                        DaltaBex.Solver.FrmAnalysisEventManager.m(1)
+                        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar3MaxChanged(1)
                     End If
                 End If
                 If ijh >= 1 Then
@@ -324,8 +324,8 @@ Partial Module ElementSolver
                         TimeStep = 1 / SolverState.Error
                     End If
                     PPj_New = PPj_New + TimeStep
-                    DaltaBex.Solver.FrmAnalysisEventManager.j(ijh)
-                    DaltaBex.Solver.FrmAnalysisEventManager.o(ResourceStrings.a(19960) & CStr(iStage) & ResourceStrings.a(19947) & CStr(ijh) & ResourceStrings.a(19849) & CStr(Math.Round(PPj_New, 4)))
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2ValChanged(ijh)
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel3TextChanged(ResourceStrings.GetString(19960) & CStr(iStage) & ResourceStrings.GetString(19947) & CStr(ijh) & ResourceStrings.GetString(19849) & CStr(Math.Round(PPj_New, 4)))
                 End If
                 OnH_n = 0
                 ErrNorm = 0
@@ -333,12 +333,12 @@ Partial Module ElementSolver
                 ZeroTensorEntries(Sti, 4, IHR2, nElems)
                 Do
                     OnH_n = OnH_n + 1
-                    DaltaBex.Solver.FrmAnalysisEventManager.j(OnH_n)
-                    DaltaBex.Solver.FrmAnalysisEventManager.k(ResourceStrings.a(19793) & CStr(OnH_n) & ResourceStrings.a(19780) & CStr(Math.Round(ErrNorm, 7)))
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2ValChanged(OnH_n)
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel2TextChanged(ResourceStrings.GetString(19793) & CStr(OnH_n) & ResourceStrings.GetString(19780) & CStr(Math.Round(ErrNorm, 7)))
                     FiniteElementMath.ZeroVector(PPj, lZE)
                     ScaleVectorElements(PPj, LoadVec0, lZE, TimeStep)
                     AccumulateNodalLoads(SolverState.Phase, SolverState.Level, DofX, DofY, PPj, PrescDisp, TimeStep, iStage)
-                    If ConfigState.Revision = 2 And ModelData.SeismicStages(iStage).Action = ResourceStrings.a(19835) Then
+                    If ConfigState.Revision = 2 And ModelData.SeismicStages(iStage).Action = ResourceStrings.GetString(19835) Then
                         AccumulateElementForces(ConfigState.Sample, iStage, ConfigState.Batch, DofX, DofY, PPj, TimeStep)
                     End If
                     AssembleTriangleLoads(SolverState.Slot, DofX, DofY, PPj, iStage, TimeStep)
@@ -383,9 +383,9 @@ Partial Module ElementSolver
                 ' remaining increments, and after this stage's results are written it also stops
                 ' the remaining stages.
                 If OnH_n < ic Then
-                    ModelData.ResultGrid18(ijh, 3) = ResourceStrings.a(19814)
+                    ModelData.ResultGrid18(ijh, 3) = ResourceStrings.GetString(19814)
                 Else
-                    ModelData.ResultGrid18(ijh, 3) = ResourceStrings.a(19713)
+                    ModelData.ResultGrid18(ijh, 3) = ResourceStrings.GetString(19713)
                     cvergi = False
                     If Not cvergi Then Exit For
                 End If

@@ -49,12 +49,12 @@ Module FemKernels
             Next J
         Next I
 
-        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProTimeHistoryMaxChanged(NEL)
+        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1MaxChanged(NEL)
         For Mel = 1 To NEL
-            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProTimeHistoryValChanged(Mel)
+            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1ValChanged(Mel)
             For I = 1 To NNodes
-                Fe(I, 1) = ModelData.Nodes(ModelData.Elements(Mel).Nodes(I)).X
-                Fe(I, 2) = ModelData.Nodes(ModelData.Elements(Mel).Nodes(I)).Y
+                Fe(I, 1) = ModelData.Nodes(ModelData.Elements(Mel).Nodes(I)).XCoordinate
+                Fe(I, 2) = ModelData.Nodes(ModelData.Elements(Mel).Nodes(I)).YCoordinate
                 ' The x equation goes to odd MA columns and the y equation to even ones; 0 means
                 ' the direction has no equation.
                 MA(Mel, 2 * I - 1) = EQNO_X(ModelData.Elements(Mel).Nodes(I))
@@ -108,8 +108,8 @@ Module FemKernels
         'Loop for number of springs.
         For I = 1 To N
             NS = ModelData.Springs(I).Name
-            XD = ModelData.Springs(I).X
-            YD = ModelData.Springs(I).Y
+            XD = ModelData.Springs(I).XCoordinate
+            YD = ModelData.Springs(I).YCoordinate
             ' Spring stiffness goes on the diagonal, which is column 1 in the banded layout. The
             ' spring's Name indexes EQNO_X directly, without the NodeNumbers mapping that the
             ' skyline routines use.
@@ -432,14 +432,14 @@ Module FemKernels
             Stiff(I) = 0
         Next I
 
-        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProTimeHistoryMaxChanged(NEL)
+        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1MaxChanged(NEL)
         For Mel = 1 To NEL
-            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProTimeHistoryValChanged(Mel)
+            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1ValChanged(Mel)
             For I = 1 To NNodes
                 ' Coordinates come from the global element, while MA rows are indexed by the local
                 ' element number Mel.
-                Fe(I, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I)).X
-                Fe(I, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I)).Y
+                Fe(I, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I)).XCoordinate
+                Fe(I, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I)).YCoordinate
             Next I
             If IFLAG = False Then
                 Call FiniteElementMath.BuildElementMatrices(SolverState.Mode, NDOF, ModelData.LocalElements(Mel).GlobalName, Nsteps, Fe,
@@ -607,8 +607,8 @@ Module FemKernels
             ' A spring acts only while StageStart <= NSTEP <= StageEnd.
             If ModelData.Springs(I).StageStart <= NSTEP And ModelData.Springs(I).StageEnd >= NSTEP Then
                 NS = ModelData.Springs(I).Name
-                XD = ModelData.Springs(I).X
-                YD = ModelData.Springs(I).Y
+                XD = ModelData.Springs(I).XCoordinate
+                YD = ModelData.Springs(I).YCoordinate
                 ' The node is mapped to its local number before EQNO is read, and Stiff(MaxA(eq))
                 ' is the diagonal of that equation.
                 Stiff(MaxA(EQNO_X(ModelData.NodeNumbers(NS).LocalName))) = Stiff(MaxA(EQNO_X(ModelData.NodeNumbers(NS).LocalName))) + XD

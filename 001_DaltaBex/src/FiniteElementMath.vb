@@ -55,7 +55,7 @@ Module FiniteElementMath
                     strain(3, ie, igp) = 0.0#
                     strain(4, ie, igp) = 0.0#
                     ' Elements in other regions keep the zeros just written.
-                    If ModelData.Stages(ConfigState.Tier).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.a(19628) Then
+                    If ModelData.Stages(ConfigState.Tier).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(19628) Then
                         nDim = 2
                         Select Case SolverState.Mode
                             Case 1
@@ -84,8 +84,8 @@ Module FiniteElementMath
                                 coords = New Double(8, 2) {}
                         End Select
                         For inode = 1 To nNodes
-                            coords(inode, 1) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).X
-                            coords(inode, 2) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).Y
+                            coords(inode, 1) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).XCoordinate
+                            coords(inode, 2) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).YCoordinate
                         Next
                         ' gaussPoint(2) is the Gauss point's global y, used as the level in the
                         ' stresses below.
@@ -653,14 +653,14 @@ Module FiniteElementMath
             For idof = 2 To nDof Step 2
                 ' Even dof 2i is the y dof of node i, and CInt(idof / 2) is exact: idof = 6 gives
                 ' node 3.
-                If ModelData.SeismicStages(stageIndex).Action = ResourceStrings.a(19741) Then
+                If ModelData.SeismicStages(stageIndex).Action = ResourceStrings.GetString(19741) Then
                     forces(idof) = forces(idof) + shape(CInt(idof / 2)) * factor * (1 - ConfigState.Tolerance)
                 Else
                     forces(idof) = forces(idof) + shape(CInt(idof / 2)) * factor
                 End If
             Next
             'Forze orizzontali
-            If ModelData.SeismicStages(stageIndex).Action = ResourceStrings.a(19741) Then
+            If ModelData.SeismicStages(stageIndex).Action = ResourceStrings.GetString(19741) Then
                 For idof = 1 To nDof Step 2
                     ' Odd dof 2i − 1 is the x dof of node i: idof = 5 gives 2.5 + 0.5 = 3, exact,
                     ' so CShort does not round.
@@ -849,53 +849,53 @@ Module FiniteElementMath
         Dim yMax As Single = 0
         Dim y7, y5, y3, y1, y2, y4, y6, y8 As Double
         For ie = 1 To SolverState.Size
-            If ModelData.Stages(stage).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.a(19765) Then
+            If ModelData.Stages(stage).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(19765) Then
                 Select Case SolverState.Mode
                     Case 1
-                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).Y
+                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).YCoordinate
                         If y1 > yMax Then yMax = CSng(y1)
-                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).Y
+                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).YCoordinate
                         If y2 > yMax Then yMax = CSng(y2)
-                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).Y
+                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).YCoordinate
                         If y3 > yMax Then yMax = CSng(y3)
                     Case 2
-                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).Y
+                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).YCoordinate
                         If y1 > yMax Then yMax = CSng(y1)
-                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).Y
+                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).YCoordinate
                         If y2 > yMax Then yMax = CSng(y2)
-                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).Y
+                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).YCoordinate
                         If y3 > yMax Then yMax = CSng(y3)
-                        y4 = ModelData.Nodes(ModelData.Elements(ie).Nodes(4)).Y
+                        y4 = ModelData.Nodes(ModelData.Elements(ie).Nodes(4)).YCoordinate
                         If y4 > yMax Then yMax = CSng(y4)
-                        y5 = ModelData.Nodes(ModelData.Elements(ie).Nodes(5)).Y
+                        y5 = ModelData.Nodes(ModelData.Elements(ie).Nodes(5)).YCoordinate
                         If y5 > yMax Then yMax = CSng(y5)
-                        y6 = ModelData.Nodes(ModelData.Elements(ie).Nodes(6)).Y
+                        y6 = ModelData.Nodes(ModelData.Elements(ie).Nodes(6)).YCoordinate
                         If y6 > yMax Then yMax = CSng(y6)
                     Case 3
-                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).Y
+                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).YCoordinate
                         If y1 > yMax Then yMax = CSng(y1)
-                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).Y
+                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).YCoordinate
                         If y2 > yMax Then yMax = CSng(y2)
-                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).Y
+                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).YCoordinate
                         If y3 > yMax Then yMax = CSng(y3)
-                        y4 = ModelData.Nodes(ModelData.Elements(ie).Nodes(4)).Y
+                        y4 = ModelData.Nodes(ModelData.Elements(ie).Nodes(4)).YCoordinate
                         If y4 > yMax Then yMax = CSng(y4)
                     Case 4
-                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).Y
+                        y1 = ModelData.Nodes(ModelData.Elements(ie).Nodes(1)).YCoordinate
                         If y1 > yMax Then yMax = CSng(y1)
-                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).Y
+                        y2 = ModelData.Nodes(ModelData.Elements(ie).Nodes(2)).YCoordinate
                         If y2 > yMax Then yMax = CSng(y2)
-                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).Y
+                        y3 = ModelData.Nodes(ModelData.Elements(ie).Nodes(3)).YCoordinate
                         If y3 > yMax Then yMax = CSng(y3)
-                        y4 = ModelData.Nodes(ModelData.Elements(ie).Nodes(4)).Y
+                        y4 = ModelData.Nodes(ModelData.Elements(ie).Nodes(4)).YCoordinate
                         If y4 > yMax Then yMax = CSng(y4)
-                        y5 = ModelData.Nodes(ModelData.Elements(ie).Nodes(5)).Y
+                        y5 = ModelData.Nodes(ModelData.Elements(ie).Nodes(5)).YCoordinate
                         If y5 > yMax Then yMax = CSng(y5)
-                        y6 = ModelData.Nodes(ModelData.Elements(ie).Nodes(6)).Y
+                        y6 = ModelData.Nodes(ModelData.Elements(ie).Nodes(6)).YCoordinate
                         If y6 > yMax Then yMax = CSng(y6)
-                        y7 = ModelData.Nodes(ModelData.Elements(ie).Nodes(7)).Y
+                        y7 = ModelData.Nodes(ModelData.Elements(ie).Nodes(7)).YCoordinate
                         If y7 > yMax Then yMax = CSng(y7)
-                        y8 = ModelData.Nodes(ModelData.Elements(ie).Nodes(8)).Y
+                        y8 = ModelData.Nodes(ModelData.Elements(ie).Nodes(8)).YCoordinate
                         If y8 > yMax Then yMax = CSng(y8)
                 End Select
             End If
@@ -965,7 +965,7 @@ Module FiniteElementMath
                         strain(2, ie, igp, istage) = 0.0#
                         strain(3, ie, igp, istage) = 0.0#
                         strain(4, ie, igp, istage) = 0.0#
-                        If ModelData.Stages(ConfigState.Tier).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.a(20214) Then
+                        If ModelData.Stages(ConfigState.Tier).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(20214) Then
                             nDim = 2
                             Select Case SolverState.Mode
                                 Case 1
@@ -994,8 +994,8 @@ Module FiniteElementMath
                                     coords = New Double(8, 2) {}
                             End Select
                             For inode = 1 To nNodes
-                                coords(inode, 1) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).X
-                                coords(inode, 2) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).Y
+                                coords(inode, 1) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).XCoordinate
+                                coords(inode, 2) = ModelData.Nodes(ModelData.Elements(ie).Nodes(inode)).YCoordinate
                             Next
                             MultiplyMatrixVector(shape, coords, nNodes, nDim, gaussPoint)
                             'Tensioni geostatiche iniziali

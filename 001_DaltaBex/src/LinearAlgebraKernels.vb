@@ -16,9 +16,9 @@ Module LinearAlgebraKernels
         Dim nm1 As Integer = n - 1
         Dim cf As Double
 
-        Solver.ProgressLog.SetStepMaximum(nm1)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4MaxChanged(nm1)
         For k = 1 To nm1
-            Solver.ProgressLog.SetStepValue(k)
+            Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(k)
             i = k + 1
             For l = 2 To nbw
                 cf = a(k, l) / a(k, 1)
@@ -37,10 +37,10 @@ Module LinearAlgebraKernels
             Next l
         Next k
 
-        Solver.ProgressLog.SetPassMinimum(0)
-        Solver.ProgressLog.SetPassMaximum(n)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4MinChanged(0)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4MaxChanged(n)
         For k = 1 To n
-            Solver.ProgressLog.SetPassValue(n - 1)
+            Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(n - 1)
             j = n + 1
             i = j - k
             b(i) = b(i) / a(i, 1)
@@ -64,10 +64,10 @@ Module LinearAlgebraKernels
         Dim m As Integer
         Dim x As Double
 
-        Solver.ProgressLog.SetStepMaximum(neq)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4MaxChanged(neq)
         kv(1) = System.Math.Sqrt(kv(1))
         For i = 2 To neq
-            Solver.ProgressLog.SetStepValue(i)
+            Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(i)
             ' kdiag(i) is the kv position of row i's diagonal, so kv(ki + j) is entry (i, j) and
             ' row i is stored from column l to i. For example, kdiag = 1, 3, 6 puts row 3 in
             ' kv(4..6) with l = 1.
@@ -106,11 +106,11 @@ Module LinearAlgebraKernels
         Dim it As Integer
         Dim x As Double
 
-        Solver.ProgressLog.SetPassMinimum(0)
-        Solver.ProgressLog.SetPassMaximum(neq)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4MinChanged(0)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar4MaxChanged(neq)
         loads(1) = loads(1) / kv(1)
         For i = 2 To neq
-            Solver.ProgressLog.SetPassValue(i)
+            Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(i)
             ki = kdiag(i) - i
             l = kdiag(i - 1) - ki + 1
             x = loads(i)

@@ -206,8 +206,8 @@ Module PlasticitySolver
         ReDim displacements(equationCount)
         ReDim appliedLoads(equationCount)
 
-        ProgressLog.SetMaximumIterations(maxIterations)
-        ProgressLog.SetProgress(0)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar2MaxChanged(maxIterations)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar2MinChanged(0)
 
         ' prescribedValues exists only when Level is nonzero. Otherwise Nothing is passed on to
         ' AccumulateNodalLoads.
@@ -243,7 +243,7 @@ Module PlasticitySolver
             factors(0) = SolverState.Height * 10
         End If
 
-        ProgressLog.SetStepCount(stepCount)
+        Solver.FrmAnalysisEventManager.RaiseProgressBar3MaxChanged(stepCount)
 
         If SolverState.IsDirty Then
             factorStep = 10 * SolverState.Height
@@ -294,8 +294,8 @@ Module PlasticitySolver
                 factors(stepIndex) = factors(stepIndex - 1)
             End If
 
-            ProgressLog.SetCurrentStep(stepIndex)
-            ProgressLog.SetStepCaption(ResourceStrings.GetString(19498) & CStr(stepIndex) & ResourceStrings.GetString(20188) & CStr(Math.Round(factors(stepIndex), 5)))
+            Solver.FrmAnalysisEventManager.RaiseProgressBar3ValChanged(stepIndex)
+            Solver.FrmAnalysisEventManager.RaiseLabel3TextChanged(ResourceStrings.GetString(19498) & CStr(stepIndex) & ResourceStrings.GetString(20188) & CStr(Math.Round(factors(stepIndex), 5)))
 
             FiniteElementMath.ZeroVector(residual, equationCount)
             FiniteElementMath.ZeroVector(displacements, equationCount)
@@ -340,10 +340,10 @@ Module PlasticitySolver
 
             Do
                 iteration += 1
-                ProgressLog.SetCurrentIteration(iteration)
+                Solver.FrmAnalysisEventManager.RaiseProgressBar2ValChanged(iteration)
                 ' The caption shows the ratio from the previous iteration, or from the previous
                 ' step on its first iteration, because ratio is updated only later in the loop.
-                ProgressLog.SetIterationCaption(ResourceStrings.GetString(20202) & CStr(iteration) & ResourceStrings.GetString(20118) & CStr(Math.Round(ratio, 7)))
+                Solver.FrmAnalysisEventManager.RaiseLabel2TextChanged(ResourceStrings.GetString(20202) & CStr(iteration) & ResourceStrings.GetString(20118) & CStr(Math.Round(ratio, 7)))
 
                 ' On the first iteration the right-hand side is the full step load left in
                 ' displacements, with residual still zero. Later iterations solve for a correction
@@ -619,8 +619,8 @@ Module PlasticitySolver
             Next idx
 
             For idx = 1 To nodeCount
-                coordinates(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(el).GlobalName).Nodes(idx)).x
-                coordinates(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(el).GlobalName).Nodes(idx)).Y
+                coordinates(idx, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(el).GlobalName).Nodes(idx)).XCoordinate
+                coordinates(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(el).GlobalName).Nodes(idx)).YCoordinate
             Next idx
 
             FiniteElementMath.ZeroMatrixBlock(elementStiffness, dofCount, dofCount)
@@ -843,11 +843,11 @@ Module PlasticitySolver
                     boltIndex += 1
                     If Math.Abs(boltForces(boltIndex, 1)) > ModelData.BeamMaterials(ModelData.BoltElements(idx).MaterialType).YieldStrength Then
                         If Not ModelData.BoltElements(idx).Yielded Then
-                            If ModelData.BoltElements(idx).x(2) - ModelData.BoltElements(idx).x(1) <> 0 Then
+                            If ModelData.BoltElements(idx).XValues(2) - ModelData.BoltElements(idx).XValues(1) <> 0 Then
                                 ' Atan gives an angle between -π/2 and π/2, so direction sense is
                                 ' lost. The end forces are equal and opposite either way. A
                                 ' vertical bolt takes π/2 directly, which avoids dividing by zero.
-                                angle = Math.Atan((ModelData.BoltElements(idx).Y(2) - ModelData.BoltElements(idx).Y(1)) / (ModelData.BoltElements(idx).x(2) - ModelData.BoltElements(idx).x(1)))
+                                angle = Math.Atan((ModelData.BoltElements(idx).YValues(2) - ModelData.BoltElements(idx).YValues(1)) / (ModelData.BoltElements(idx).XValues(2) - ModelData.BoltElements(idx).XValues(1)))
                             Else
                                 angle = 1.57079635
                             End If
@@ -891,8 +891,8 @@ Module PlasticitySolver
                 If ModelData.GeosyntheticElements(idx).Behaviour = ResourceStrings.GetString(20373) Then
                     If Math.Abs(geoForces(idx, 1)) > ModelData.BeamMaterials(ModelData.GeosyntheticElements(idx).MaterialType).YieldStrength Then
                         If Not ModelData.GeosyntheticElements(idx).Yielded Then
-                            If ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).x - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).x <> 0 Then
-                                angle = Math.Atan((ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).Y - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).Y) / (ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).x - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).x))
+                            If ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).XCoordinate <> 0 Then
+                                angle = Math.Atan((ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).YCoordinate) / (ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).XCoordinate))
                             Else
                                 angle = 1.57079635
                             End If

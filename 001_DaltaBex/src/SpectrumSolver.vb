@@ -78,9 +78,9 @@ Friend Module SpectrumSolver
         End If
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
-            ElementShapeFunctions.Initialize()
+            ElementShapeFunctions.BuildSegments()
         Else
-            BeamGeometry.Initialize()
+            BeamGeometry.BuildSegments()
         End If
 
         For stage = firstStage To lastStage
@@ -89,7 +89,7 @@ Friend Module SpectrumSolver
             ' each stage.
             FiniteElementMath.ZeroVector(displacements, 2 * SolverState.LayerCount)
             FiniteElementMath.ZeroVector(modalForces, 2 * SolverState.LayerCount)
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLblCyclesTextChanged(ResourceStrings.GetString(18643) & CStr(stage))
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLabel1TextChanged(ResourceStrings.GetString(18643) & CStr(stage))
 
             ' NodeNumbers is rebuilt for each stage before AnalysisState returns the active node
             ' and element counts.
@@ -194,14 +194,14 @@ Friend Module SpectrumSolver
                 Next i
             Next j
 
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProTimeHistoryMaxChanged(3)
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLblCyclesTextChanged(ResourceStrings.GetString(18656))
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProTimeHistoryValChanged(1)
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1MaxChanged(3)
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLabel1TextChanged(ResourceStrings.GetString(18656))
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1ValChanged(1)
             ' BandReduce takes the band width including the diagonal column.
             bandPlusOne = bandwidth + 1
             LinearAlgebraKernels.BandReduce(stiffness, eigenValues, work, dofCount, bandPlusOne)
             status = 1
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProTimeHistoryValChanged(2)
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1ValChanged(2)
             LinearAlgebraKernels.TridiagonalEigenvalues(eigenValues, work, tolerance, status, dofCount, ConfigState.Seed)
             ' The eigenvalue routine is called with status = 1 and the value is checked
             ' afterwards. If it is still 1, this Exit For leaves the stage loop, so every
@@ -210,10 +210,10 @@ Friend Module SpectrumSolver
                 Exit For
             End If
 
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProTimeHistoryMaxChanged(modeCount)
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1MaxChanged(modeCount)
             For j = 1 To modeCount
-                DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProTimeHistoryValChanged(j)
-                DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLblCyclesTextChanged(ResourceStrings.GetString(18584) & CStr(j))
+                DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1ValChanged(j)
+                DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLabel1TextChanged(ResourceStrings.GetString(18584) & CStr(j))
 
                 ' Each mode starts from a fresh copy of the scaled skyline because
                 ' SparseColumnUpdate factors profileMatrix in place.
@@ -626,10 +626,10 @@ Friend Module SpectrumSolver
         Next node
 
         For item = 1 To elementCount
-            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProTimeHistoryValChanged(1)
+            DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1ValChanged(1)
             For node = 1 To elementNodes
-                coords(node, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(item).GlobalName).Nodes(node)).x
-                coords(node, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(item).GlobalName).Nodes(node)).Y
+                coords(node, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(item).GlobalName).Nodes(node)).XCoordinate
+                coords(node, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(item).GlobalName).Nodes(node)).YCoordinate
             Next node
             ' Stiffness uses material rows 1 to 3, and the stage contribution from
             ' AssembleElements is added before assembly. BuildElementStiffness fills massMatrix
@@ -659,10 +659,10 @@ Friend Module SpectrumSolver
                 ' A liner element has two nodes with three equations each. Only rows 1 and 2 of
                 ' coords are overwritten; the rest keep values from the last solid element.
                 massMatrix = New Double(6, 6) {}
-                coords(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(1)).x
-                coords(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(1)).Y
-                coords(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(2)).x
-                coords(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(2)).Y
+                coords(1, 1) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(1)).XCoordinate
+                coords(1, 2) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(1)).YCoordinate
+                coords(2, 1) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(2)).XCoordinate
+                coords(2, 2) = ModelData.NodeLiners(ModelData.LinerElements(item).LNodes(2)).YCoordinate
                 Select Case massType
                     Case 1
                         BuildTriangleMatrix(massMatrix, ModelData.BeamMaterials(ModelData.LinerElements(item).MaterialType).Density, ModelData.BeamMaterials(ModelData.LinerElements(item).MaterialType).area, coords)
@@ -1269,7 +1269,7 @@ Friend Module SpectrumSolver
 
         moment = 0
         For node = 1 To CShort(nodeCount)
-            moment = moment + mass(dofX(ModelData.NodeNumbers(node).LocalName)) * -ModelData.Nodes(node).x * shape(2 * node - 1) + mass(dofY(ModelData.NodeNumbers(node).LocalName)) * -ModelData.Nodes(node).Y * shape(2 * node)
+            moment = moment + mass(dofX(ModelData.NodeNumbers(node).LocalName)) * -ModelData.Nodes(node).XCoordinate * shape(2 * node - 1) + mass(dofY(ModelData.NodeNumbers(node).LocalName)) * -ModelData.Nodes(node).YCoordinate * shape(2 * node)
         Next node
 
         sumX = 0

@@ -77,7 +77,7 @@ Module StressRecovery
         localDerivs = New Double(2, nodeCount) {}
         globalDerivs = New Double(2, nodeCount) {}
         strainMatrix = New Double(stressCount, dofCount) {}
-        DaltaBex.Solver.ProgressLog.SetCount(elementCount)
+        DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1MaxChanged(elementCount)
         ' These extremes are cleared at the start of every call, the same way ElementSettings
         ' clears them.
         extremeValue1 = 0
@@ -170,7 +170,7 @@ Module StressRecovery
                     ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + 3, 0) = CStr(ModelData.LocalElements(elementIndex).GlobalName) & ResourceStrings.GetString(19839)
                     ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + 4, 0) = CStr(ModelData.LocalElements(elementIndex).GlobalName) & ResourceStrings.GetString(19898)
             End Select
-            DaltaBex.Solver.ProgressLog.SetPosition(elementIndex)
+            DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1ValChanged(elementIndex)
             ' A zero map entry means the component has no equation number, so it contributes zero
             ' displacement.
             For k = 1 To dofCount
@@ -181,8 +181,8 @@ Module StressRecovery
                 End If
             Next k
             For k = 1 To nodeCount
-                nodeCoords(k, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elementIndex).GlobalName).Nodes(k)).x
-                nodeCoords(k, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elementIndex).GlobalName).Nodes(k)).Y
+                nodeCoords(k, 1) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elementIndex).GlobalName).Nodes(k)).XCoordinate
+                nodeCoords(k, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elementIndex).GlobalName).Nodes(k)).YCoordinate
             Next k
             For k = 1 To pointCount
                 Select Case SolverState.Mode

@@ -54,8 +54,8 @@ Friend Module SystemAssembler
         End Select
 
         For i = 1 To nodeCount
-            nodeCoords(1, i) = ModelData.Nodes(i).x
-            nodeCoords(2, i) = ModelData.Nodes(i).Y
+            nodeCoords(1, i) = ModelData.Nodes(i).XCoordinate
+            nodeCoords(2, i) = ModelData.Nodes(i).YCoordinate
         Next
 
         For i = 1 To elementCount
@@ -72,7 +72,7 @@ Friend Module SystemAssembler
                 For j = 1 To CShort(SolverState.Index)
                     ' The regions of this stage marked with either resource string are collected,
                     ' and their elements are dropped from the stage.
-                    If ModelData.Stages(i).Region(j) = ResourceStrings.a(19606) Or ModelData.Stages(i).Region(j) = ResourceStrings.a(19525) Then
+                    If ModelData.Stages(i).Region(j) = ResourceStrings.GetString(19606) Or ModelData.Stages(i).Region(j) = ResourceStrings.GetString(19525) Then
                         regionCount = CShort(regionCount + 1)
                         ReDim Preserve excludedRegions(regionCount)
                         excludedRegions(regionCount) = j
@@ -201,12 +201,12 @@ Friend Module SystemAssembler
             ' node can only restrain more directions, never free one.
             If ModelData.FixedNodes(i).StageStart <= stage And ModelData.FixedNodes(i).StageEnd >= stage Then
                 node = ModelData.FixedNodes(i).Name
-                If ModelData.FixedNodes(i).DX = ResourceStrings.a(19805) Then
+                If ModelData.FixedNodes(i).DX = ResourceStrings.GetString(19805) Then
                     ' The local node number is used, so AnalysisState must have run for the same
                     ' stage.
                     dofX(ModelData.NodeNumbers(node).LocalName) = 0
                 End If
-                If ModelData.FixedNodes(i).DY = ResourceStrings.a(19805) Then
+                If ModelData.FixedNodes(i).DY = ResourceStrings.GetString(19805) Then
                     dofY(ModelData.NodeNumbers(node).LocalName) = 0
                 End If
             End If
@@ -314,13 +314,13 @@ Friend Module SystemAssembler
                     ' Every liner entry on that node receives the full load, so duplicates add up.
                     For j = 1 To CShort(UBound(ModelData.NodeLiners, 1))
                         If ModelData.NodeLiners(j).GlobalNode = node Then
-                            forces(SolverState.Buffer(ModelData.NodeLiners(j).LocalNode)) = forces(SolverState.Buffer(ModelData.NodeLiners(j).LocalNode)) + ModelData.Loads(i).x
-                            forces(SolverState.Weights(ModelData.NodeLiners(j).LocalNode)) = forces(SolverState.Weights(ModelData.NodeLiners(j).LocalNode)) + ModelData.Loads(i).Y
+                            forces(SolverState.Buffer(ModelData.NodeLiners(j).LocalNode)) = forces(SolverState.Buffer(ModelData.NodeLiners(j).LocalNode)) + ModelData.Loads(i).XCoordinate
+                            forces(SolverState.Weights(ModelData.NodeLiners(j).LocalNode)) = forces(SolverState.Weights(ModelData.NodeLiners(j).LocalNode)) + ModelData.Loads(i).YCoordinate
                         End If
                     Next
                 Else
-                    forces(dofX(ModelData.NodeNumbers(node).LocalName)) = forces(dofX(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).x
-                    forces(dofY(ModelData.NodeNumbers(node).LocalName)) = forces(dofY(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).Y
+                    forces(dofX(ModelData.NodeNumbers(node).LocalName)) = forces(dofX(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).XCoordinate
+                    forces(dofY(ModelData.NodeNumbers(node).LocalName)) = forces(dofY(ModelData.NodeNumbers(node).LocalName)) + ModelData.Loads(i).YCoordinate
                 End If
             End If
         Next
@@ -371,7 +371,7 @@ Friend Module SystemAssembler
                 elem = ModelData.DistributedLoads(i).Name
                 ' Only elements whose region entry for this stage matches this resource string
                 ' receive edge loads.
-                If ModelData.Stages(stage).Region(ModelData.Elements(elem).RegionType) = ResourceStrings.a(19817) Then
+                If ModelData.Stages(stage).Region(ModelData.Elements(elem).RegionType) = ResourceStrings.GetString(19817) Then
                     Select Case SolverState.Mode
                         Case 1
                             For k = 1 To 3
@@ -389,11 +389,11 @@ Friend Module SystemAssembler
                                     otherNode = ModelData.Elements(elem).Nodes(k)
                                 End If
                             Next
-                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length = Math.Sqrt(dx ^ 2 + dy ^ 2)
-                            ox = ModelData.Nodes(otherNode).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            oy = ModelData.Nodes(otherNode).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            ox = ModelData.Nodes(otherNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            oy = ModelData.Nodes(otherNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length2 = length * length
                             dot = dx * ox + dy * oy
                             ' Removes from the vector to the off-edge corner its part along the
@@ -411,10 +411,10 @@ Friend Module SystemAssembler
                             factor = 0.5 * length * ModelData.Materials(ModelData.Elements(elem).MaterialType).Thickness
                             ' Every term is scaled by SolverState.Matrix(3, material) of the
                             ' loaded element.
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
 
                         Case 2
                             For k = 1 To 6
@@ -443,11 +443,11 @@ Friend Module SystemAssembler
                             If node1 = 3 And node2 = 1 Then
                                 midNode = 6
                             End If
-                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length = Math.Sqrt(dx ^ 2 + dy ^ 2)
-                            ox = ModelData.Nodes(otherNode).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            oy = ModelData.Nodes(otherNode).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            ox = ModelData.Nodes(otherNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            oy = ModelData.Nodes(otherNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length2 = length * length
                             dot = dx * ox + dy * oy
                             ' Same inward normal as the three-node case, built from a corner off
@@ -461,12 +461,12 @@ Friend Module SystemAssembler
                             ' end nodes get one sixth and the midside node two thirds of L·t·q.
                             ' Example: L=3, t=1, q=10 gives 5, 5 and 20, which total 30.
                             factor = length * ModelData.Materials(ModelData.Elements(elem).MaterialType).Thickness
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
 
                         Case 3
                             For k = 1 To 4
@@ -481,11 +481,11 @@ Friend Module SystemAssembler
                                     otherNode = ModelData.Elements(elem).Nodes(k)
                                 End If
                             Next
-                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length = Math.Sqrt(dx ^ 2 + dy ^ 2)
-                            ox = ModelData.Nodes(otherNode).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            oy = ModelData.Nodes(otherNode).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            ox = ModelData.Nodes(otherNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            oy = ModelData.Nodes(otherNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length2 = length * length
                             dot = dx * ox + dy * oy
                             ' Same inward normal. Either corner off the edge lies on the interior
@@ -496,10 +496,10 @@ Friend Module SystemAssembler
                             unitX = normalX / normalLength
                             unitY = normalY / normalLength
                             factor = 0.5 * length * ModelData.Materials(ModelData.Elements(elem).MaterialType).Thickness
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
 
                         Case 4
                             For k = 1 To 8
@@ -530,11 +530,11 @@ Friend Module SystemAssembler
                             If node1 = 4 And node2 = 1 Then
                                 midNode = 8
                             End If
-                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            dx = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            dy = ModelData.Nodes(ModelData.Elements(elem).Nodes(node2)).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length = Math.Sqrt(dx ^ 2 + dy ^ 2)
-                            ox = ModelData.Nodes(otherNode).x - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).x
-                            oy = ModelData.Nodes(otherNode).Y - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).Y
+                            ox = ModelData.Nodes(otherNode).XCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).XCoordinate
+                            oy = ModelData.Nodes(otherNode).YCoordinate - ModelData.Nodes(ModelData.Elements(elem).Nodes(node1)).YCoordinate
                             length2 = length * length
                             dot = dx * ox + dy * oy
                             ' Same inward normal, built from a corner off the edge.
@@ -546,12 +546,12 @@ Friend Module SystemAssembler
                             ' The full edge length times the thickness, split 1/6, 1/6 and 2/3
                             ' between the two corners and the midside node for a uniform load.
                             factor = length * ModelData.Materials(ModelData.Elements(elem).MaterialType).Thickness
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitX * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
-                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitY * ModelData.DistributedLoads(i).q1 * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).q2 - ModelData.DistributedLoads(i).q1) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node1)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(node2)).LocalName)) + 1 / 6 * factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 6 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofX(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitX * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitX * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
+                            forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) = forces(dofY(ModelData.NodeNumbers(ModelData.Elements(elem).Nodes(midNode)).LocalName)) + 2 / 3 * factor * unitY * ModelData.DistributedLoads(i).StartLoad * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType) + 1 / 3 * factor * unitY * (ModelData.DistributedLoads(i).EndLoad - ModelData.DistributedLoads(i).StartLoad) * SolverState.Matrix(3, ModelData.Elements(elem).MaterialType)
                     End Select
                 End If
             End If
@@ -602,10 +602,10 @@ Friend Module SystemAssembler
         For elem = 1 To SolverState.Size
             ' Only elements whose region entry for this stage matches this resource string are
             ' treated as excavated.
-            If ModelData.Stages(stage).Region(ModelData.Elements(elem).RegionType) = ResourceStrings.a(20153) Then
+            If ModelData.Stages(stage).Region(ModelData.Elements(elem).RegionType) = ResourceStrings.GetString(20153) Then
                 For k = 1 To nodesPerElement
-                    coords(k, 1) = ModelData.Nodes(ModelData.Elements(elem).Nodes(k)).x
-                    coords(k, 2) = ModelData.Nodes(ModelData.Elements(elem).Nodes(k)).Y
+                    coords(k, 1) = ModelData.Nodes(ModelData.Elements(elem).Nodes(k)).XCoordinate
+                    coords(k, 2) = ModelData.Nodes(ModelData.Elements(elem).Nodes(k)).YCoordinate
                 Next
                 ' The element's nodal loads come from its current stresses and its own weight,
                 ' laid out as x at 2k-1 and y at 2k.

@@ -307,7 +307,7 @@ Friend Module SolverState
             ModelData.ResultGrid12 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
             ModelData.ResultGrid4 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
 
-            DaltaBex.Solver.ProgressLog.SetStatus(ResourceStrings.GetString(19479) & CInt(stage))
+            DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))
             ' Node numbering is rebuilt for each stage before the active nodes and elements are
             ' found.
             ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(LayerCount) {}
@@ -364,8 +364,8 @@ Friend Module SolverState
                     FemKernels.ApplyBoundaryPenalties(Level, stiffness, nodeMap, dofMap, loadVector)
                     LinearAlgebraKernels.GaussSolve(Count, dofCount, stiffness, loadVector)
                     ' Integer.MaxValue marks the phase as finished in the progress log.
-                    DaltaBex.Solver.ProgressLog.SetFactorProgress(Integer.MaxValue)
-                    DaltaBex.Solver.ProgressLog.SetSolveProgress(Integer.MaxValue)
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
                 Case 2
                     columnPointers = New Integer(dofCount) {}
                     FemKernels.BuildGlobalSystem(gaussPoints, Rank, activeElements, dofCount, skyline, columnPointers, loadVector, elementDofs, nodeMap, dofMap, IsActive, stage, gaussValues)
@@ -382,9 +382,9 @@ Friend Module SolverState
                     ' Factorization comes after all skyline and load contributions, then the solve
                     ' follows. Anything added to skyline after this point would miss the factor.
                     LinearAlgebraKernels.CholeskyFactor(skyline, columnPointers, dofCount)
-                    DaltaBex.Solver.ProgressLog.SetFactorProgress(Integer.MaxValue)
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
                     LinearAlgebraKernels.CholeskySolve(skyline, loadVector, columnPointers, dofCount)
-                    DaltaBex.Solver.ProgressLog.SetSolveProgress(Integer.MaxValue)
+                    DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
             End Select
 
             ' After the solve, loadVector is what stress recovery and the result updates read.
@@ -409,7 +409,7 @@ Friend Module SolverState
         Next
 
         ' Clears the stage message once all stages are done.
-        DaltaBex.Solver.ProgressLog.SetStatus("")
+        DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged("")
     End Sub
 
 End Module

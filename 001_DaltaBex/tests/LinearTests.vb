@@ -1,0 +1,28 @@
+Imports System.Threading
+Imports DaltaBex
+Imports Example
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class LinearTests
+    Private Shared Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
+        Dim s As Solver = ExampleModel.CreateSolver(analysis)
+        s.Calcola(CancellationToken.None)
+        Return s.GeneraRisultati()
+    End Function
+
+    <Fact>
+    Public Sub LinearAnalysisSettlesTheTopAndBothSolversAgree()
+        ExampleModel.Build()
+        Dim skyline = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1
+        ' Top corner: 500 kN over 4 m on 2 m of soil with E = 30000 settles by about 0.8 cm.
+        Assert.InRange(skyline(16, 2), -1.2, -0.6)
+        Assert.Equal(0, skyline(2, 2), 6)
+        ExampleModel.SolutionType = 1
+        Dim band = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1
+        For n As Integer = 1 To UBound(ExampleModel.Nodes)
+            Assert.Equal(skyline(n + 1, 2), band(n + 1, 2), 9)
+        Next
+    End Sub
+End Class
