@@ -51,6 +51,11 @@ Public Module ExampleModel
     ''' <summary>Builds the default model: mesh, one soil material, supports and top loads.</summary>
     Public Sub Build()
         Dim i, j, n As Integer
+        ReDim Materials(1), HydraulicMaterials(0), StrengthMaterials(0), BeamMaterials(0), Stages(1), Geosynthetics(0)
+        ReDim Bolts(0), LinerNodes(0), LinerElements(0), FixedPotentials(0), Springs(0), SeismicStages(1)
+        ReDim DistributedLoads(0), GravitationalLoads(1), SinkLoads(0), GWT(0), Prop(15, 1)
+        SolutionType = 2 : GravityLoads = False : WaterStrategy = 2 : MassType = 2 : ModalCombo = ResourceToken(20257)
+        NoIncrements = 1 : MaxIter = 50 : Tol = 0.001 : BackupGroundWaterTable = Nothing
         ReDim Nodes((Columns + 1) * (Rows + 1))
         For j = 0 To Rows
             For i = 0 To Columns
@@ -118,6 +123,16 @@ Public Module ExampleModel
             AddFixedNode(Prescribed(i).Name, ResourceToken(19805), ResourceToken(19805))
         Next
         ReDim Prescribed(0)
+    End Sub
+
+    ''' <summary>One embedded bolt (the model type BuildSegments compares, token of GetString(19648)) across the block.</summary>
+    Public Sub UseBolt()
+        ReDim BeamMaterials(1)
+        BeamMaterials(1).YoungModulus = 200000000.0 : BeamMaterials(1).area = 0.001 : BeamMaterials(1).Number = 1
+        ReDim Bolts(1)
+        Bolts(1).Initialize()
+        Bolts(1).ModelType = ResourceToken(19648) : Bolts(1).MaterialType = 1 : Bolts(1).Stage = 1 : Bolts(1).Name = 1
+        Bolts(1).XValues(1) = 0.5 : Bolts(1).YValues(1) = 1.5 : Bolts(1).XValues(2) = 3.5 : Bolts(1).YValues(2) = 0.5
     End Sub
 
     ''' <summary>Hands the whole model to Solver.</summary>

@@ -28,6 +28,7 @@ Module Program
         ExampleModel.Build()
         If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
+        If analysis = Solver.TipiAnalisi.LinearAnalysis OrElse analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseBolt()
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
         Subscribe(s)
         s.Calcola(New CancellationTokenSource().Token)
@@ -38,6 +39,7 @@ Module Program
         Else
             PrintDisplacements(r)
         End If
+        PrintSegments(r)
         Console.WriteLine("Progress events: " & EventCount)
     End Sub
 
@@ -50,16 +52,26 @@ Module Program
         Next
     End Sub
 
+    Private Sub PrintSegments(ByVal r As Solver.RisultatiAnalisi)
+        Dim segments = r.G_BoltSegments
+        Dim forces = r.Frm_GaussSTresses_VSFlexGrid3
+        For i As Integer = 1 To UBound(segments)
+            Console.WriteLine(String.Format("Segment {0} in element {1}: ({2:F3}, {3:F3})-({4:F3}, {5:F3}), axial force {6}", i, segments(i).PlaneElem, segments(i).X1, segments(i).Y1, segments(i).X2Coordinate, segments(i).Y2Coordinate, If(forces Is Nothing, "-", forces(i + 1, 1))))
+        Next
+    End Sub
+
     Private Sub PrintModes(ByVal r As Solver.RisultatiAnalisi)
         Dim m = r.Frm_ModalShapes_VSFlexGrid1
         If m Is Nothing Then Console.WriteLine("No modes.") : Return
-        Dim line As String = "Eigenvalue row:"
-        For c As Integer = 0 To UBound(m, 2)
-            line &= " " & Convert.ToString(m(0, c))
+        Dim eigenRow As Integer = UBound(ExampleModel.Nodes) + 3
+        Dim line As String = "Eigenvalues:"
+        For mode As Integer = 1 To r.NMODES
+            line &= " " & Convert.ToString(m(eigenRow, 2 * mode))
         Next
         Console.WriteLine(line)
+        Console.WriteLine("Mode 1 shape (node, x, y):")
         For n As Integer = 1 To UBound(ExampleModel.Nodes) Step 2
-            Console.WriteLine(String.Format("{0,4} {1,12} {2,12}", n, m(n + 1, 1), m(n + 1, 2)))
+            Console.WriteLine(String.Format("{0,4} {1,12:G5} {2,12:G5}", n, m(n + 2, 1), m(n + 2, 2)))
         Next
     End Sub
 End Module

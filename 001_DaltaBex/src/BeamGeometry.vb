@@ -30,7 +30,10 @@ Friend Module BeamGeometry
         ElementShapeFunctions.BuildBarStiffness(ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).YoungModulus, ModelData.BeamMaterials(ModelData.BoltElements(elementIndex).MaterialType).area, length, angle, stiffness)
         ElementShapeFunctions.ComputeElementMatrices(stiffness, elementMatrix, elementIndex, x1, y1, x2, y2)
     End Sub
+    ''' <summary>
+    ''' Quadrilateral elements (Mode 3 and 4): the bolt segments are clipped against the four corners.
+    ''' </summary>
     Public Sub BuildSegments()
-        ReDim ElementShapeFunctions.Segments(0)
+        ElementShapeFunctions.BuildSegments(4)
     End Sub
 End Module

@@ -135,12 +135,144 @@ Friend Module ElementShapeFunctions
         Next
     End Sub
 
-    Public Sub BuildSegments()
+    ''' <summary>
+    ''' Cuts every bolt of the embedded model type into one segment per plane element it crosses:
+    ''' its line (XValues(1), YValues(1))-(XValues(2), YValues(2)) is clipped against each element
+    ''' (corner nodes 1 to cornerCount, a convex polygon), and each piece of positive length becomes
+    ''' an entry of Segments (index 0 unused). Triangles (Mode 1 and 2) have 3 corners; BeamGeometry
+    ''' calls this with 4 for quadrilaterals.
+    ''' </summary>
+    Public Sub BuildSegments(Optional ByVal cornerCount As Short = 3)
+        Dim bolt, elem, corner As Integer
+        Dim x1, y1, dx, dy, tIn, tOut, area, ax, ay, bx, by, normalDist, slope As Double
+        Dim xs(4), ys(4) As Double
         ReDim Segments(0)
+        For bolt = 1 To UBound(ModelData.BoltElements)
+            If ModelData.BoltElements(bolt).ModelType = ResourceStrings.GetString(19648) Then
+                x1 = ModelData.BoltElements(bolt).XValues(1)
+                y1 = ModelData.BoltElements(bolt).YValues(1)
+                dx = ModelData.BoltElements(bolt).XValues(2) - x1
+                dy = ModelData.BoltElements(bolt).YValues(2) - y1
+                For elem = 1 To UBound(ModelData.Elements)
+                    area = 0
+                    For corner = 1 To cornerCount
+                        xs(corner) = ModelData.Nodes(ModelData.Elements(elem).Nodes(corner)).XCoordinate
+                        ys(corner) = ModelData.Nodes(ModelData.Elements(elem).Nodes(corner)).YCoordinate
+                    Next
+                    For corner = 1 To cornerCount
+                        area += xs(corner) * ys(corner Mod cornerCount + 1) - xs(corner Mod cornerCount + 1) * ys(corner)
+                    Next
+                    ' Cyrus-Beck: each edge keeps the part of the line on the inner side.
+                    tIn = 0
+                    tOut = 1
+                    For corner = 1 To cornerCount
+                        ax = xs(corner)
+                        ay = ys(corner)
+                        bx = xs(corner Mod cornerCount + 1)
+                        by = ys(corner Mod cornerCount + 1)
+                        normalDist = Math.Sign(area) * ((bx - ax) * (y1 - ay) - (by - ay) * (x1 - ax))
+                        slope = Math.Sign(area) * ((bx - ax) * dy - (by - ay) * dx)
+                        If slope = 0 Then
+                            If normalDist < 0 Then tOut = -1
+                        ElseIf slope > 0 Then
+                            tIn = Math.Max(tIn, -normalDist / slope)
+                        Else
+                            tOut = Math.Min(tOut, -normalDist / slope)
+                        End If
+                    Next
+                    If (tOut - tIn) * Math.Sqrt(dx ^ 2 + dy ^ 2) > 0.000001 Then
+                        ReDim Preserve Segments(UBound(Segments) + 1)
+                        With Segments(UBound(Segments))
+                            .PlaneElem = elem
+                            .X1 = x1 + tIn * dx
+                            .Y1 = y1 + tIn * dy
+                            .X2Coordinate = x1 + tOut * dx
+                            .Y2Coordinate = y1 + tOut * dy
+                            .lung = (tOut - tIn) * Math.Sqrt(dx ^ 2 + dy ^ 2)
+                            .Beta = Math.Atan((.Y2Coordinate - .Y1) / (.X2Coordinate - .X1))
+                            .MaterialType = ModelData.BoltElements(bolt).MaterialType
+                            .YoungModulus = ModelData.BeamMaterials(.MaterialType).YoungModulus
+                            .area = ModelData.BeamMaterials(.MaterialType).area
+                            .Stage = ModelData.BoltElements(bolt).Stage
+                            .Behaviour = ModelData.BoltElements(bolt).Behaviour
+                            .Yielded = False
+                        End With
+                    End If
+                Next
+            End If
+        Next
     End Sub
 
+    ''' <summary>
+    ''' Zeroes matrix and adds the bar stiffness of every segment lying in this plane element, active
+    ''' at this stage and not yielded, mapped to the element's degrees of freedom through the shape
+    ''' functions at the segment's two ends.
+    ''' </summary>
     Public Sub AssembleElements(ByRef element As Integer, ByRef matrix As Double(,), ByRef stage As Integer)
+        Dim bar As Double(,) = New Double(4, 4) {}
+        Dim mapped As Double(,) = New Double(16, 16) {}
+        Dim idx, row, col As Integer
         Array.Clear(matrix, 0, matrix.Length)
+        For idx = 1 To UBound(Segments)
+            If Segments(idx).PlaneElem = element And Segments(idx).Stage <= stage And Not Segments(idx).Yielded Then
+                BuildBarStiffness(Segments(idx).YoungModulus, Segments(idx).area, Segments(idx).lung, Segments(idx).Beta, bar)
+                Select Case SolverState.Mode
+                    Case 1, 2
+                        BuildTriangleMatrices(bar, mapped, element, Segments(idx).X1, Segments(idx).Y1, Segments(idx).X2Coordinate, Segments(idx).Y2Coordinate)
+                    Case 3
+                        BuildQuad4Matrices(bar, mapped, element, Segments(idx).X1, Segments(idx).Y1, Segments(idx).X2Coordinate, Segments(idx).Y2Coordinate)
+                    Case 4
+                        BuildQuad8Matrices(bar, mapped, element, Segments(idx).X1, Segments(idx).Y1, Segments(idx).X2Coordinate, Segments(idx).Y2Coordinate)
+                End Select
+                For row = 1 To UBound(matrix, 1)
+                    For col = 1 To UBound(matrix, 2)
+                        matrix(row, col) += mapped(row, col)
+                    Next
+                Next
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Triangle counterpart of BuildQuad4Matrices: the area coordinates of (x1, y1) and (x2, y2) in
+    ''' element elementIndex give the shape matrix N (rows 1-2 the first point, rows 3-4 the second;
+    ''' linear for Mode 1, quadratic for Mode 2), and result = N transposed * sourceMatrix * N.
+    ''' </summary>
+    Public Sub BuildTriangleMatrices(ByRef sourceMatrix As Double(,), ByRef result As Double(,), ByRef elementIndex As Integer, ByRef x1 As Double, ByRef y1 As Double, ByRef x2 As Double, ByRef y2 As Double)
+        Dim xn(3), yn(3), shapeValues(6) As Double
+        Dim nodeCount As Integer = If(SolverState.Mode = 1, 3, 6)
+        Dim dofCount As Integer = 2 * nodeCount
+        Dim shapeMatrix As Double(,) = New Double(4, dofCount) {}
+        Dim transposed As Double(,) = New Double(dofCount, 4) {}
+        Dim product As Double(,) = New Double(dofCount, 4) {}
+        Dim px, py, xi, eta, zeta, denominator As Double
+        Dim point, k, four As Integer
+        For k = 1 To 3
+            xn(k) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(k)).XCoordinate
+            yn(k) = ModelData.Nodes(ModelData.Elements(elementIndex).Nodes(k)).YCoordinate
+        Next
+        denominator = -xn(1) * yn(2) + xn(1) * yn(3) + xn(3) * yn(2) + xn(2) * yn(1) - xn(2) * yn(3) - xn(3) * yn(1)
+        For point = 0 To 1
+            px = If(point = 0, x1, x2)
+            py = If(point = 0, y1, y2)
+            xi = (-yn(2) * px + xn(3) * yn(2) + yn(3) * px + xn(2) * py - xn(2) * yn(3) - xn(3) * py) / denominator
+            eta = (yn(1) * px - xn(3) * yn(1) - yn(3) * px - xn(1) * py + xn(1) * yn(3) + xn(3) * py) / denominator
+            zeta = 1 - xi - eta
+            If nodeCount = 3 Then
+                shapeValues(1) = xi : shapeValues(2) = eta : shapeValues(3) = zeta
+            Else
+                shapeValues(1) = xi * (2 * xi - 1) : shapeValues(2) = eta * (2 * eta - 1) : shapeValues(3) = zeta * (2 * zeta - 1)
+                shapeValues(4) = 4 * xi * eta : shapeValues(5) = 4 * eta * zeta : shapeValues(6) = 4 * zeta * xi
+            End If
+            For k = 1 To nodeCount
+                shapeMatrix(2 * point + 1, 2 * k - 1) = shapeValues(k)
+                shapeMatrix(2 * point + 2, 2 * k) = shapeValues(k)
+            Next
+        Next
+        four = 4
+        FiniteElementMath.CopyTransposedMatrix(transposed, shapeMatrix, four, dofCount)
+        FiniteElementMath.MultiplyMatrices(transposed, sourceMatrix, product, dofCount, four, four)
+        FiniteElementMath.MultiplyMatrices(product, shapeMatrix, result, dofCount, four, dofCount)
     End Sub
 
 End Module
