@@ -42,6 +42,8 @@ Public Module ExampleModel
     Public MaxIter As Short = 50
     Public Tol As Single = 0.001
     Public BackupGroundWaterTable(,) As Object
+    Public PorePressureEffect As Boolean = False
+    Public WaterInfluence As Short = 1
 
     ''' <summary>The token the hidden-string stand-in returns for string N.</summary>
     Public Function ResourceToken(ByVal n As Integer) As String
@@ -120,6 +122,27 @@ Public Module ExampleModel
         ReDim Prescribed(0)
     End Sub
 
+    ''' <summary>The steady-state runs: permeable soil, a water table from 1.5 m at the left to 1 m at
+    ''' the right, and fixed heads of 1.8 m on the left side and 0.6 m on the right side.</summary>
+    Public Sub UseWaterTable()
+        ReDim HydraulicMaterials(1)
+        HydraulicMaterials(1).Permeability_X = 0.0001 : HydraulicMaterials(1).Permeability_Y = 0.0001 : HydraulicMaterials(1).Number = 1
+        ReDim GWT(2)
+        For i As Integer = 1 To 2
+            GWT(i).Name = i : GWT(i).XCoordinate = Width * (i - 1) : GWT(i).YCoordinate = 2 - 0.5 * i
+            GWT(i).StageStart = 1 : GWT(i).StageEnd = 1
+        Next
+        ReDim FixedPotentials(0)
+        For n As Integer = 1 To UBound(Nodes)
+            If Nodes(n).XCoordinate = 0 OrElse Nodes(n).XCoordinate = Width Then
+                ReDim Preserve FixedPotentials(UBound(FixedPotentials) + 1)
+                With FixedPotentials(UBound(FixedPotentials))
+                    .Name = n : .Val_Renamed = If(Nodes(n).XCoordinate = 0, 1.8, 0.6) : .StageStart = 1 : .StageEnd = 1
+                End With
+            End If
+        Next
+    End Sub
+
     ''' <summary>Hands the whole model to Solver.</summary>
     Public Function CreateSolver(ByVal analysis As Solver.TipiAnalisi) As Solver
         Dim noD(0) As Double, noI(0) As Integer, noS(0) As Single, noSh(0) As Short
@@ -127,10 +150,10 @@ Public Module ExampleModel
             Stages, Geosynthetics, Bolts, LinerNodes, LinerElements, FixedNodes, FixedPotentials, Prescribed, Springs,
             SeismicStages, Loads, DistributedLoads, GravitationalLoads, SinkLoads, GWT, Prop,
             NoRegions:=1, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=1,
-            GravityLoads:=GravityLoads, SteadyState:=False, Penalty_Seepage:=1.0E+20, Air_Type:=0, PorePressureEffect:=False,
+            GravityLoads:=GravityLoads, SteadyState:=False, Penalty_Seepage:=1.0E+20, Air_Type:=0, PorePressureEffect:=PorePressureEffect,
             ResetDisplacementsToZero:=False, PseudoHorizontalAccelerationFactor:=0, PseudoVerticalAccelerationFactor:=0,
             SeismicForceEvaluation:=0, NMODES:=3, SeismicModalShape:=1, AverageInterfaces:=0, WaterStrategy:=WaterStrategy,
-            WaterInfluence:=1, PHI_C_REDUCTION:=0, LoadIncrement:=1, MaxIter:=MaxIter, Tol:=Tol, NoIncrements:=NoIncrements,
+            WaterInfluence:=WaterInfluence, PHI_C_REDUCTION:=0, LoadIncrement:=1, MaxIter:=MaxIter, Tol:=Tol, NoIncrements:=NoIncrements,
             InitFos:=1, AdjustLoadFactor:=False, ItersD:=10, UpdateStiffness:=1, MohrCoulomb_ReturnAlgorithm:=1,
             VonMisses_ReturnAlgorithm:=1, YieldSurfaceReturnErrorTolerance:=0.0001, MaxPlasticIterations:=50, StageStart:=1,
             GWTAnalysis:=False, UnitWeightPoreWater:=9.81, noIteration_FreeSurface:=10, InsertReactions:=False,

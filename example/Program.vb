@@ -28,6 +28,7 @@ Module Program
         ExampleModel.Build()
         If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
+        If analysis >= Solver.TipiAnalisi.SteadyStateAnalysisFull Then ExampleModel.UseWaterTable()
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
         Subscribe(s)
         s.Calcola(New CancellationTokenSource().Token)
@@ -35,6 +36,8 @@ Module Program
         Console.WriteLine("Analysis: " & analysis.ToString())
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then
             PrintModes(r)
+        ElseIf analysis >= Solver.TipiAnalisi.SteadyStateAnalysisFull Then
+            PrintPorePressures(r)
         Else
             PrintDisplacements(r)
         End If
@@ -47,6 +50,16 @@ Module Program
         Console.WriteLine("Node      X        Y        ux (cm)      uy (cm)")
         For n As Integer = 1 To UBound(ExampleModel.Nodes) Step 2
             Console.WriteLine(String.Format("{0,4} {1,8:F3} {2,8:F3} {3,12:G5} {4,12:G5}", n, ExampleModel.Nodes(n).XCoordinate, ExampleModel.Nodes(n).YCoordinate, d(n + 1, 1), d(n + 1, 2)))
+        Next
+    End Sub
+
+    ''' <summary>Stage 1 of the seepage grid: head (column 1) and pore pressure (column 3) by node.</summary>
+    Private Sub PrintPorePressures(ByVal r As Solver.RisultatiAnalisi)
+        Dim w = r.Frm_Displacements_VSFlexGrid2
+        If w Is Nothing Then Console.WriteLine("No pore pressures.") : Return
+        Console.WriteLine("Node      X        Y     head (m)   u (kPa)")
+        For n As Integer = 1 To UBound(ExampleModel.Nodes)
+            Console.WriteLine(String.Format("{0,4} {1,8:F3} {2,8:F3} {3,10:F4} {4,10:F3}", n, ExampleModel.Nodes(n).XCoordinate, ExampleModel.Nodes(n).YCoordinate, w(n + 1, 1), w(n + 1, 3)))
         Next
     End Sub
 
