@@ -29,6 +29,7 @@ Module Program
         If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
         If analysis = Solver.TipiAnalisi.LinearAnalysis OrElse analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseBolt()
+        If analysis >= Solver.TipiAnalisi.SteadyStateAnalysisFull Then ExampleModel.UseWaterTable()
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
         Subscribe(s)
         s.Calcola(New CancellationTokenSource().Token)
@@ -36,6 +37,8 @@ Module Program
         Console.WriteLine("Analysis: " & analysis.ToString())
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then
             PrintModes(r)
+        ElseIf analysis >= Solver.TipiAnalisi.SteadyStateAnalysisFull Then
+            PrintPorePressures(r)
         Else
             PrintDisplacements(r)
         End If
@@ -57,6 +60,16 @@ Module Program
         Dim forces = r.Frm_GaussSTresses_VSFlexGrid3
         For i As Integer = 1 To UBound(segments)
             Console.WriteLine(String.Format("Segment {0} in element {1}: ({2:F3}, {3:F3})-({4:F3}, {5:F3}), axial force {6}", i, segments(i).PlaneElem, segments(i).X1, segments(i).Y1, segments(i).X2Coordinate, segments(i).Y2Coordinate, If(forces Is Nothing, "-", forces(i + 1, 1))))
+        Next
+    End Sub
+
+    ''' <summary>Stage 1 of the seepage grid: head (column 1) and pore pressure (column 3) by node.</summary>
+    Private Sub PrintPorePressures(ByVal r As Solver.RisultatiAnalisi)
+        Dim w = r.Frm_Displacements_VSFlexGrid2
+        If w Is Nothing Then Console.WriteLine("No pore pressures.") : Return
+        Console.WriteLine("Node      X        Y     head (m)   u (kPa)")
+        For n As Integer = 1 To UBound(ExampleModel.Nodes)
+            Console.WriteLine(String.Format("{0,4} {1,8:F3} {2,8:F3} {3,10:F4} {4,10:F3}", n, ExampleModel.Nodes(n).XCoordinate, ExampleModel.Nodes(n).YCoordinate, w(n + 1, 1), w(n + 1, 3)))
         Next
     End Sub
 
