@@ -341,7 +341,7 @@ Sub BuildPairTable(ByRef elementCount As Int32, ByRef elementNodes(,) As Int32, 
     Next elem
 
     ' The pairing loop below relies on rows with the same node pair ending up next to each other.
-    TriangleOps.sortq(4 * elementCount, 4, edges)
+    TriangleOps.Sort2i(4 * elementCount, 4, edges)
 
     ' -1 marks a side with no partner, which the nb < 0 tests in ComputeCounts and ComputeLabels
     ' read as an unshared face.
@@ -369,4 +369,17 @@ Sub BuildPairTable(ByRef elementCount As Int32, ByRef elementNodes(,) As Int32, 
         End If
     End While
 End Sub
+' Control-flow keys of the state machines in Triangulator.3 (see ControlFlowKeys.vb).
+Function ShiftTable(ByVal site As Int32) As Int32
+    Select Case site
+        Case 152 : Return -8
+        Case 163 : Return 15
+    End Select
+End Function
+Function MaskValue(ByVal site As Int32) As Int32
+    Select Case site
+        Case 183 : Return -28
+        Case 187 : Return 26
+    End Select
+End Function
 End Module

@@ -30,6 +30,9 @@ Friend Module TriangulationDriver
         Dim nodesPerElement As Int16
         Dim coordDims As Int16
 
+        meshNodeCount = UBound(Module_VariabiliPubbliche.cy)
+        meshElementCount = UBound(Module_VariabiliPubbliche.cz)
+
         If (meshNodeCount = 0) Then
 
             Return (False)
@@ -58,8 +61,8 @@ Friend Module TriangulationDriver
 
         For i = 1 To nodeCount
 
-            coords(1, i) = Module_VariabiliPubbliche.cy(i).a
-            coords(2, i) = Module_VariabiliPubbliche.cy(i).db
+            coords(1, i) = Module_VariabiliPubbliche.cy(i).XCoordinate
+            coords(2, i) = Module_VariabiliPubbliche.cy(i).YCoordinate
 
         Next
 
@@ -94,7 +97,7 @@ Friend Module TriangulationDriver
 
                 ReDim neighbours(4, elementCount)
 
-                Kernel3.c(elementCount, connectivity, neighbours)
+                ArrayRoutines.BuildPairTable(elementCount, connectivity, neighbours)
 
             Case 4
 
@@ -166,10 +169,10 @@ Friend Module TriangulationDriver
 
         For i = 1 To nodeCount
 
-            ' Resets each node's c field to its position, which now matches the new numbering.
-            Module_VariabiliPubbliche.cy(i).c = i
-            Module_VariabiliPubbliche.cy(i).a = coords(1, i)
-            Module_VariabiliPubbliche.cy(i).db = coords(2, i)
+            ' Resets each node's Name to its position, which now matches the new numbering.
+            Module_VariabiliPubbliche.cy(i).Name = i
+            Module_VariabiliPubbliche.cy(i).XCoordinate = coords(1, i)
+            Module_VariabiliPubbliche.cy(i).YCoordinate = coords(2, i)
 
         Next
 

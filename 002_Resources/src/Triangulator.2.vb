@@ -183,7 +183,7 @@ Partial Friend Class Triangulator
                                 If scores(inner + scoresOffset - 1) > best Then
                                     ' best rises as pairs are found, so each later pair must beat
                                     ' the best so far.
-                                    score = CombineScores(values(order(inner + orderOffset) + valuesOffset - 1) - limit,
+                                    score = MinOf3(values(order(inner + orderOffset) + valuesOffset - 1) - limit,
                                                           scores(outer + scoresOffset - 1), scores(inner + scoresOffset - 1))
                                     If score > best Then
                                         best = score
@@ -422,10 +422,10 @@ Partial Friend Class Triangulator
         End If
 
         nodeC = links(nodeRow, links(nextRow, newEdgeA))
-        areas(newEdgeA) = TriangleArea(coords(1, nodeB), coords(2, nodeB), coords(1, nodeA), coords(2, nodeA), coords(1, nodeC), coords(2, nodeC))
+        areas(newEdgeA) = VertexAngle(coords(1, nodeB), coords(2, nodeB), coords(1, nodeA), coords(2, nodeA), coords(1, nodeC), coords(2, nodeC))
         areas(edgeA) = areas(edgeA) - areas(newEdgeA)
         nodeC = links(nodeRow, links(nextRow, newEdgeB))
-        areas(newEdgeB) = TriangleArea(coords(1, nodeA), coords(2, nodeA), coords(1, nodeB), coords(2, nodeB), coords(1, nodeC), coords(2, nodeC))
+        areas(newEdgeB) = VertexAngle(coords(1, nodeA), coords(2, nodeA), coords(1, nodeB), coords(2, nodeB), coords(1, nodeC), coords(2, nodeC))
         areas(edgeB) = areas(edgeB) - areas(newEdgeB)
         regionCount = regionCount + 1
 

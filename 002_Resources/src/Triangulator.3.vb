@@ -5,7 +5,7 @@ Partial Friend Class Triangulator
     ''' the nearest crossing left and right of that node, adds two nodes at nodeCount+2 and
     ''' nodeCount+3, and adds link entries elementCount+3 to elementCount+5. Error codes: 3 means no
     ''' node room, 5 means no link room, 218 means one side has no crossing, and 219 means the value
-    ''' from c is out of range.
+    ''' from VertexAngle is out of range.
     ''' </summary>
     Public Sub TraceContour(ByRef element As Int32, ByRef lowerBound As Double, ByRef upperBound As Double, ByRef nodeCount As Int32, ByRef elementCount As Int32, ByRef nodeLimit As Int32, ByRef elementLimit As Int32, ByRef levelCount As Int32, ByRef stackSize As Int32, ByRef coords As Double(,), ByRef firstEdge As Int32(), ByRef links As Int32(,), ByRef areas As Double(), ByRef stack As Int32(), ByVal stackOffset As Int32, ByRef workValues As Double())
         Dim nodeB As Int32, visitEdge As Int32, oldEdge As Int32, newEdge As Int32
@@ -46,9 +46,9 @@ Partial Friend Class Triangulator
         Do
             edge = links(rowNext, edge)
             currY = coords(2, links(rowNode, edge))
-            ' maxStep is built, through i, from the absolute vertical steps between consecutive
+            ' maxStep is built, through MaxOf2, from the absolute vertical steps between consecutive
             ' cycle nodes. It sets the width of the band below.
-            maxStep = Me.i(maxStep, Math.Abs((currY - prevY)))
+            maxStep = MaxOf2(maxStep, Math.Abs((currY - prevY)))
             prevY = currY
         Loop While (edge <> startEdge)
         ' The band is baseY ± Tolerance*maxStep. For example, baseY 2, Tolerance 0.01 and maxStep
@@ -201,9 +201,9 @@ Partial Friend Class Triangulator
         newFirst = (elementCount + 3)
         newSecond = (elementCount + 4)
         newThird = (elementCount + 5)
-        ' The value c gives for the left point, base node and right point must lie within Center ±
+        ' The value VertexAngle gives for the left point, base node and right point must lie within Center ±
         ' Tolerance, or the routine stops with 219 before any link is rewritten.
-        areas(newSecond) = Me.c(leftX, leftY, baseX, baseY, rightX, rightY)
+        areas(newSecond) = VertexAngle(leftX, leftY, baseX, baseY, rightX, rightY)
         Dim areaFlag As Int32
         If ((areas(newSecond) < (Center - Tolerance)) Or ((Center + Tolerance) < areas(newSecond))) Then
             areaFlag = 0
@@ -258,7 +258,7 @@ L0:
                 GoTo L0
             Case -203
                 node = links(rowNode, rightNext)
-                areas(newThird) = Me.c(baseX, baseY, rightX, rightY, coords(1, node), coords(2, node))
+                areas(newThird) = VertexAngle(baseX, baseY, rightX, rightY, coords(1, node), coords(2, node))
                 state = -7
                 GoTo L0
             Case -202
@@ -269,7 +269,7 @@ L0:
                 GoTo L0
             Case -201
                 node = links(rowNode, leftEdge)
-                areas(newFirst) = Me.c(coords(1, node), coords(2, node), leftX, leftY, baseX, baseY)
+                areas(newFirst) = VertexAngle(coords(1, node), coords(2, node), leftX, leftY, baseX, baseY)
                 state = -1
                 GoTo L0
             Case -200
@@ -404,19 +404,19 @@ L7:
                 links(rowNeighbor, links(rowNeighbor, newEdge)) = newEdge
             End If
             thirdNode = links(rowNode, links(rowNext, oldEdge))
-            ' The new pieces' values from c are subtracted from their parents, so each parent plus
+            ' The new pieces' values from VertexAngle are subtracted from their parents, so each parent plus
             ' its piece keeps the earlier total. For example, 6 - 2 leaves 4.
-            areas(oldEdge) = Me.c(coords(1, nodeB), coords(2, nodeB), coords(1, node), coords(2, node), coords(1, thirdNode), coords(2, thirdNode))
+            areas(oldEdge) = VertexAngle(coords(1, nodeB), coords(2, nodeB), coords(1, node), coords(2, node), coords(1, thirdNode), coords(2, thirdNode))
             areas(element) = (areas(element) - areas(oldEdge))
             thirdNode = links(rowNode, links(rowNext, newEdge))
-            areas(newEdge) = Me.c(coords(1, node), coords(2, node), coords(1, nodeB), coords(2, nodeB), coords(1, thirdNode), coords(2, thirdNode))
+            areas(newEdge) = VertexAngle(coords(1, node), coords(2, node), coords(1, nodeB), coords(2, nodeB), coords(1, thirdNode), coords(2, thirdNode))
             areas(visitEdge) = (areas(visitEdge) - areas(newEdge))
         End If
     End Sub
 
     ''' <summary>
     ''' Swaps the shared diagonal of two triangles, given as columns with corner rows 1 to 3. The
-    ''' swap happens only when p returns 1. Outer neighbours that are at or below limit and not yet
+    ''' swap happens only when DiagonalTest returns 1. Outer neighbours that are at or below limit and not yet
     ''' queued are pushed onto the list threaded through marks.
     ''' </summary>
     Public Sub RebuildAdjacency(ByRef columns As Int32(), ByRef rows As Int32(), ByRef limit As Int32, ByRef listHead As Int32, ByRef count As Int32, ByRef coords As Double(,), ByRef vertexTable As Int32(,), ByRef neighborTable As Int32(,), ByRef marks As Int32(), ByVal markOffset As Int32)
@@ -483,7 +483,7 @@ L4:
         GoTo L0
 L5:
         ' Any result other than 1 returns without writing the vertex or neighbour tables.
-        If (Me.p(coords(1, vertexD), coords(2, vertexD), coords(1, vertexB), coords(2, vertexB), coords(1, vertexC), coords(2, vertexC), coords(1, vertexA), coords(2, vertexA)) <> 1) Then
+        If (DiagonalTest(coords(1, vertexD), coords(2, vertexD), coords(1, vertexB), coords(2, vertexB), coords(1, vertexC), coords(2, vertexC), coords(1, vertexA), coords(2, vertexA)) <> 1) Then
             GoTo L19
         End If
         state = 15
@@ -609,9 +609,9 @@ L19:
             GoTo L1
         End If
 L0:
-        ' pointCount is built, through i, from the list lengths listStart(r+1) - listStart(r).
+        ' pointCount is built, through MaxOf2, from the list lengths listStart(r+1) - listStart(r).
         ' listStart therefore needs regionCount+1 entries.
-        pointCount = CInt(Me.i(pointCount, (listStart((region + 1 + listStartOffset - 1)) - listStart((region + listStartOffset - 1)))))
+        pointCount = CInt(MaxOf2(pointCount, (listStart((region + 1 + listStartOffset - 1)) - listStart((region + listStartOffset - 1)))))
         region = (region + 1)
 L1:
         If (region <= loopEnd1) Then
@@ -1152,7 +1152,7 @@ L9:
         nextEdge = links(rowNext, (0 - edgeIndex))
         level = Center
 L10:
-        ' The node after the edge gives the third point passed to c together with the two end
+        ' The node after the edge gives the third point passed to VertexAngle together with the two end
         ' points.
         node = links(rowNode, nextEdge)
         GoTo L12
@@ -1160,13 +1160,13 @@ L11:
         state2 = state2 Xor 215
         Select Case state2
             Case -209
-                area = Me.c(x1, y1, x2, y2, coords(1, node), coords(2, node))
+                area = VertexAngle(x1, y1, x2, y2, coords(1, node), coords(2, node))
                 state2 = -25
                 GoTo L11
             Case -208
-                ' o receives the start value, the change to the end value, the level minus the
+                ' MinOf4 receives the start value, the change to the end value, the level minus the
                 ' area, and the area.
-                result = Me.o(startValue, (endValue - startValue), (level - area), area)
+                result = MinOf4(startValue, (endValue - startValue), (level - area), area)
                 state2 = -26
                 GoTo L11
             Case -207

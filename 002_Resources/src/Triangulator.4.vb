@@ -354,7 +354,7 @@ Partial Friend Class Triangulator
 
         segmentCount = 0
         threshold = Center - Tolerance
-        BuildCycles(nodeTotal, cycleCount, edgeTotal, faceTotal, cycleValues, coords, cycleFirst, links, chainStart, chainLength)
+        SubdivideBoundary(nodeTotal, cycleCount, edgeTotal, faceTotal, cycleValues, coords, cycleFirst, links, chainStart, chainLength)
 
         If ErrorCode = 0 Then
             For cycle = 1 To cycleCount

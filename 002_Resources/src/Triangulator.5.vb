@@ -140,7 +140,7 @@ Partial Friend Class Triangulator
             ErrorCode = 9
             Return
         End If
-        ' ImproveLinks uses 3*chainCount slots from linkWork plus more from linkWorkEnd, up to
+        ' LinkNodes uses 3*chainCount slots from linkWork plus more from linkWorkEnd, up to
         ' slot linkStart+4*chainCount-1.
         If intWorkSize < linkStart + 4 * chainCount - 1 Then
             ErrorCode = 6
@@ -175,7 +175,7 @@ Partial Friend Class Triangulator
                     block(row, col) = segments(row, col + segmentCount)
                 Next
             Next
-            ImproveLinks(visible, linkCount, chainCount, nodes, block, links, linkWork, intWork, linkWorkEnd)
+            LinkNodes(visible, linkCount, chainCount, nodes, block, links, linkWork, intWork, linkWorkEnd)
             For row = 1 To block.GetLength(0) - 1
                 For col = 1 To block.GetLength(1) - 1
                     segments(row, col + segmentCount) = block(row, col)
@@ -427,8 +427,8 @@ Partial Friend Class Triangulator
                     order(tail + orderOffset) = index
                 Next
             Else
-                maxLeft = Larger(leftX, prevLeft)
-                minRight = Smaller(rightX, prevRight)
+                maxLeft = MaxOf2(leftX, prevLeft)
+                minRight = MinOf2(rightX, prevRight)
                 If prevLeft = maxLeft Then
                     lowerStart = prevFirst
                     position = (prevLeft - leftX) / spacing

@@ -605,7 +605,7 @@ Partial Friend Class Triangulator
                     End If
                     angleAtLower = VertexAngle(xs(upperPoint + xBase), ys(upperPoint + yBase), xs(lowerPoint + xBase), ys(lowerPoint + yBase), xs(lowerPoint + 1 + xBase), ys(lowerPoint + 1 + yBase))
                     angleAtUpper = VertexAngle(xs(lowerPoint + xBase), ys(lowerPoint + yBase), xs(upperPoint + xBase), ys(upperPoint + yBase), xs(upperPoint + 1 + xBase), ys(upperPoint + 1 + yBase))
-                    score = MinOfFour(angleAtLower, lowerLimit - angleAtLower, angleAtUpper, upperLimit - angleAtUpper)
+                    score = MinOf4(angleAtLower, lowerLimit - angleAtLower, angleAtUpper, upperLimit - angleAtUpper)
                     If best <= score Then
                         best = score
                         first = lowerPoint

@@ -147,7 +147,7 @@ Partial Friend Class Triangulator
         Cursor = Cursor + 1
         Do
             previousAngle = currentAngle
-            currentAngle = AngleAt(xs(Cursor + xBase - 1), ys(Cursor + yBase - 1), pointX, pointY, xs(0 + xBase - 1), ys(0 + yBase - 1))
+            currentAngle = VertexAngle(xs(Cursor + xBase - 1), ys(Cursor + yBase - 1), pointX, pointY, xs(0 + xBase - 1), ys(0 + yBase - 1))
             gap = currentAngle - previousAngle
             ' Two hull points in nearly the same direction: only the nearer one is kept,
             ' overwriting the current output slot without advancing it.
@@ -224,7 +224,7 @@ Partial Friend Class Triangulator
             edgeDy = ys(previous + yBase - 1) - originY
             ' The collinearity limit scales with the largest coordinate difference, so the test is
             ' relative to the size of the input.
-            limit = Tolerance * MaxOfFour(Math.Abs(pointDx), Math.Abs(pointDy), Math.Abs(edgeDx), Math.Abs(edgeDy))
+            limit = Tolerance * MaxOf4(Math.Abs(pointDx), Math.Abs(pointDy), Math.Abs(edgeDx), Math.Abs(edgeDy))
             det = pointDx * edgeDy - edgeDx * pointDy
             If Math.Abs(det) <= limit Then
                 ' the vectors are almost collinear
@@ -250,7 +250,7 @@ Partial Friend Class Triangulator
                     pointDy = ys(pointIndex + yBase - 1) - originY
                     edgeDx = ys(0 + yBase - 1) - originY
                     edgeDy = originX - xs(0 + xBase - 1)
-                    limit = Tolerance * MaxOfFour(Math.Abs(pointDx), Math.Abs(pointDy), Math.Abs(edgeDx), Math.Abs(edgeDy))
+                    limit = Tolerance * MaxOf4(Math.Abs(pointDx), Math.Abs(pointDy), Math.Abs(edgeDx), Math.Abs(edgeDy))
                     det = pointDx * edgeDy - edgeDx * pointDy
                     If Math.Abs(det) <= limit Then
                         ErrorCode = 212

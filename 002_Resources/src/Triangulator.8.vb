@@ -424,11 +424,11 @@ Partial Friend Class Triangulator
         second = 1
         third = 2
         ' Indices here run from 1 to count, hence the -1 on every offset.
-        area = TriangleArea(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+        area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
         ' Moves third on while the triangle on edge (count, 1) keeps growing by more than the
         ' tolerance factor. stopIndex is the vertex where that growth ends.
         Do
-            nextArea = TriangleArea(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + 1 + xOffset - 1), ys(third + 1 + yOffset - 1))
+            nextArea = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + 1 + xOffset - 1), ys(third + 1 + yOffset - 1))
             If nextArea <= area * upperFactor Then
                 Exit Do
             End If
@@ -437,10 +437,10 @@ Partial Friend Class Triangulator
         Loop
         stopIndex = third
         minDistance = 0.0
-        area = TriangleArea(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+        area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
         Do
             nextIndex = NextCyclicIndex(third + 1, 1, count)
-            nextArea = TriangleArea(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(nextIndex + xOffset - 1), ys(nextIndex + yOffset - 1))
+            nextArea = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(nextIndex + xOffset - 1), ys(nextIndex + yOffset - 1))
             ' Three cases. If the area grows, only third moves. If it shrinks, only the edge
             ' (first, second) moves. If it stays within the tolerance band, both move.
             If nextArea > area * upperFactor Then
@@ -459,7 +459,7 @@ Partial Friend Class Triangulator
                 pointC = second
                 first = second
                 second = first + 1
-                area = TriangleArea(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+                area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
             Else
                 pointA = third
                 pointB = first
@@ -467,7 +467,7 @@ Partial Friend Class Triangulator
                 third = third + 1
                 first = second
                 second = first + 1
-                area = TriangleArea(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+                area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
             End If
             ' A scan that passes stopIndex or the last vertex cannot end normally, so it stops
             ' with ErrorCode 201.

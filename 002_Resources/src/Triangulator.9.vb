@@ -21,7 +21,7 @@ Partial Friend Class Triangulator
         dx2 = x4 - x3
         dy2 = y4 - y3
 
-        limit = Tolerance * Me.k(Math.Abs(dx1), Math.Abs(dy1), Math.Abs(dx2), Math.Abs(dy2))
+        limit = Tolerance * MaxOf4(Math.Abs(dx1), Math.Abs(dy1), Math.Abs(dx2), Math.Abs(dy2))
 
         det = dy1 * dx2 - dx1 * dy2
 
@@ -84,7 +84,7 @@ Partial Friend Class Triangulator
         a2 = y4 - y3
         b2 = x3 - x4
 
-        limit = Tolerance * Me.k(Math.Abs(a1), Math.Abs(b1), Math.Abs(a2), Math.Abs(b2))
+        limit = Tolerance * MaxOf4(Math.Abs(a1), Math.Abs(b1), Math.Abs(a2), Math.Abs(b2))
 
         det = a1 * b2 - a2 * b1
 

@@ -603,4 +603,36 @@ Partial Friend Class Triangulator
     Public Function MinOf4(ByVal first As Double, ByVal second As Double, ByVal third As Double, ByVal fourth As Double) As Double
         MinOf4 = Min(MinOf3(first, second, third), fourth)
     End Function
+
+    ''' <summary>
+    ''' The interior angle at B of the corner A, B, C: from ray B to C counter-clockwise to ray B
+    ''' to A, in [0, 2*pi). Collinear points with B between A and C give pi (Center); A or C on B
+    ''' gives 0. For example, A (0,1), B (0,0), C (1,0) give pi/2.
+    ''' </summary>
+    Public Function VertexAngle(ByRef xa As Double, ByRef ya As Double, ByRef xb As Double, ByRef yb As Double, ByRef xc As Double, ByRef yc As Double) As Double
+        Dim ax As Double = xa - xb, ay As Double = ya - yb
+        Dim cx As Double = xc - xb, cy As Double = yc - yb
+        If (ax = 0.0 And ay = 0.0) Or (cx = 0.0 And cy = 0.0) Then Return 0.0
+        VertexAngle = Atan2(cx * ay - cy * ax, cx * ax + cy * ay)
+        If VertexAngle < 0.0 Then VertexAngle += 2.0 * Center
+    End Function
+
+    ''' <summary>
+    ''' For the quadrilateral 0, 1, 2, 3 (counter-clockwise) with diagonal 1-3: returns 1 when
+    ''' diagonal 0-2 should replace it by the empty-circumcircle criterion, -1 when 1-3 stays, and 0
+    ''' when the four points lie on one circle (within Tolerance).
+    ''' </summary>
+    Public Function DiagonalTest(ByRef x0 As Double, ByRef y0 As Double, ByRef x1 As Double, ByRef y1 As Double, ByRef x2 As Double, ByRef y2 As Double, ByRef x3 As Double, ByRef y3 As Double) As Integer
+        ' The angles at 0 and 2 face diagonal 1-3, which must go when they add up to more than pi,
+        ' that is when sin(angle0 + angle2) < 0. Sines and cosines are scaled by the side lengths.
+        Dim cos0 As Double = (x1 - x0) * (x3 - x0) + (y1 - y0) * (y3 - y0)
+        Dim sin0 As Double = (x1 - x0) * (y3 - y0) - (x3 - x0) * (y1 - y0)
+        Dim cos2 As Double = (x3 - x2) * (x1 - x2) + (y3 - y2) * (y1 - y2)
+        Dim sin2 As Double = (x3 - x2) * (y1 - y2) - (x1 - x2) * (y3 - y2)
+        Dim sinSum As Double = sin0 * cos2 + cos0 * sin2
+        Dim limit As Double = Tolerance * (Abs(sin0 * cos2) + Abs(cos0 * sin2))
+        If sinSum < -limit Then Return 1
+        If sinSum > limit Then Return -1
+        Return 0
+    End Function
 End Class

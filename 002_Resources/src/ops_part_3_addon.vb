@@ -225,6 +225,11 @@ Module TriangulationIndexer
 
     End Sub
 
+    ' Control-flow key of ComputeIntegral's dispatch (see ControlFlowKeys.vb).
+    Public Function GetStateKey(ByVal site As Integer) As Integer
+        If site = 134 Then Return -3
+    End Function
+
 End Module
 
 ''' <summary>
