@@ -120,6 +120,40 @@ Public Module ExampleModel
         ReDim Prescribed(0)
     End Sub
 
+    ''' <summary>
+    ''' Renumbers the mesh as the application does: stores it in Module_VariabiliPubbliche (d, cy,
+    ''' cz), calls TriangulationDriver.Triangulate and takes back cy and cz, and LSB from e = half
+    ''' band + 1 in nodes. Supports and loads follow their nodes, found again by their coordinates.
+    ''' </summary>
+    Public Sub Renumber()
+        Dim old() As Node_Type = CType(Nodes.Clone(), Node_Type())
+        Module_VariabiliPubbliche.d = ElementType
+        Module_VariabiliPubbliche.cy = Nodes
+        Module_VariabiliPubbliche.cz = Elements
+        TriangulationDriver.Triangulate()
+        Nodes = Module_VariabiliPubbliche.cy
+        Elements = Module_VariabiliPubbliche.cz
+        ' The dense band solver (SolutionType 1) counts its band in equations, two per node.
+        LSB = 2 * Module_VariabiliPubbliche.e
+        Dim newOf(UBound(old)) As Integer
+        For n As Integer = 1 To UBound(old)
+            For i As Integer = 1 To UBound(Nodes)
+                If Nodes(i).XCoordinate = old(n).XCoordinate AndAlso Nodes(i).YCoordinate = old(n).YCoordinate Then newOf(n) = i
+            Next
+        Next
+        For i As Integer = 1 To UBound(Prescribed) : Prescribed(i).Name = newOf(Prescribed(i).Name) : Next
+        For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).Name = newOf(FixedNodes(i).Name) : Next
+        For i As Integer = 1 To UBound(Loads) : Loads(i).Name = newOf(Loads(i).Name) : Next
+    End Sub
+
+    ''' <summary>The half band width of the mesh: the largest difference of two node numbers in one element.</summary>
+    Public Function HalfBand(ByVal elements() As Element_Type) As Integer
+        For el As Integer = 1 To UBound(elements)
+            Dim nodesOf = elements(el).Nodes.Skip(1).Where(Function(n) n > 0)
+            HalfBand = Math.Max(HalfBand, nodesOf.Max() - nodesOf.Min())
+        Next
+    End Function
+
     ''' <summary>Hands the whole model to Solver.</summary>
     Public Function CreateSolver(ByVal analysis As Solver.TipiAnalisi) As Solver
         Dim noD(0) As Double, noI(0) As Integer, noS(0) As Single, noSh(0) As Short

@@ -26,6 +26,9 @@ Module Program
         Dim analysis As Solver.TipiAnalisi = Solver.TipiAnalisi.LinearAnalysis
         If args.Length > 0 Then analysis = [Enum].Parse(Of Solver.TipiAnalisi)(args(0))
         ExampleModel.Build()
+        Dim bandBefore As Integer = ExampleModel.HalfBand(ExampleModel.Elements)
+        ExampleModel.Renumber()
+        Console.WriteLine("Half band width: " & bandBefore & " before renumbering, " & ExampleModel.HalfBand(ExampleModel.Elements) & " after (e = " & Module_VariabiliPubbliche.e & ", LSB = " & ExampleModel.LSB & ")")
         If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
