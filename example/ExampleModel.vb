@@ -148,10 +148,12 @@ Public Module ExampleModel
 
     ''' <summary>The half band width of the mesh: the largest difference of two node numbers in one element.</summary>
     Public Function HalfBand(ByVal elements() As Element_Type) As Integer
+        Dim band As Integer
         For el As Integer = 1 To UBound(elements)
             Dim nodesOf = elements(el).Nodes.Skip(1).Where(Function(n) n > 0)
-            HalfBand = Math.Max(HalfBand, nodesOf.Max() - nodesOf.Min())
+            band = Math.Max(band, nodesOf.Max() - nodesOf.Min())
         Next
+        Return band
     End Function
 
     ''' <summary>Hands the whole model to Solver.</summary>
