@@ -42,6 +42,20 @@ Public Module ExampleModel
     Public MaxIter As Short = 50
     Public Tol As Single = 0.001
     Public BackupGroundWaterTable(,) As Object
+    ' Time-history settings, empty unless UseEarthquake fills them.
+    Public SeismicInput As Short = 1
+    Public Earthquakes As Integer = 0
+    Public DampingMethod As String = ""
+    Public DTIM(0) As Double
+    Public nStep(0) As Integer
+    Public PGATime(0) As Single
+    Public GroundAccelerations As New List(Of Single())
+    Public GOverGmax(0, 0) As Double
+    Public DampingCurve(0, 0) As Double
+    Public StrainCurve(0, 0) As Double
+    Public PrescribedAccelerations(0) As PrescribedAccelerations_Type
+    Public DynamicLoads(0) As Loads_Type
+    Public MonitorisedNodes(0) As Short
 
     ''' <summary>The token the hidden-string stand-in returns for string N.</summary>
     Public Function ResourceToken(ByVal n As Integer) As String
@@ -120,6 +134,45 @@ Public Module ExampleModel
         ReDim Prescribed(0)
     End Sub
 
+    ''' <summary>
+    ''' The time-history analyses: one record of two cycles of a 5 Hz cosine at 0.1 g after 0.05 s
+    ''' of rest (DTIM 0.01 s, 61 steps), driving the base horizontally through the penalty mass
+    ''' (SeismicInput 2) while it is fixed vertically; the top middle node is monitored; Rayleigh
+    ''' damping of the material (Prop rows 9, 10) or from its damping ratio at the first frequency,
+    ''' and the G/Gmax and damping curves for the equivalent-linear runs.
+    ''' </summary>
+    Public Sub UseEarthquake()
+        Dim record(60) As Single
+        For k As Integer = 5 To 44
+            record(k) = CSng(0.981 * Math.Cos(2 * Math.PI * 5 * 0.01 * (k - 5)))
+        Next
+        Earthquakes = 1 : SeismicInput = 2 : DampingMethod = ResourceToken(18871)
+        DTIM = {0, 0.01} : nStep = {0, 61} : PGATime = {0, 0.6F}
+        GroundAccelerations = New List(Of Single()) From {Nothing, record}
+        MonitorisedNodes = {0, CShort(Rows * (Columns + 1) + Columns \ 2 + 1)}
+        ReDim PrescribedAccelerations(0)
+        For i As Integer = 1 To UBound(Prescribed)
+            AddFixedNode(Prescribed(i).Name, "", ResourceToken(19805))
+            ReDim Preserve PrescribedAccelerations(i)
+            PrescribedAccelerations(i).Name = Prescribed(i).Name : PrescribedAccelerations(i).StageStart = 1
+            PrescribedAccelerations(i).StageEnd = 1 : PrescribedAccelerations(i).TributaryLength = Width / Columns
+        Next
+        ReDim Prescribed(0)
+        Prop(9, 1) = 1.5 : Prop(10, 1) = 0.001
+        Materials(1).GMax = 30000 / 2.6 : Materials(1).DampingRatio = 0.02
+        ReDim StrengthMaterials(1)
+        GOverGmax = New Double(,) {{0, 0, 0, 0, 0}, {4, 1, 0.8, 0.4, 0.1}}
+        DampingCurve = New Double(,) {{0, 0, 0, 0, 0}, {0, 2, 5, 12, 20}}
+        StrainCurve = New Double(,) {{0, 0, 0, 0, 0}, {0, 0.00001, 0.0001, 0.001, 0.01}}
+    End Sub
+
+    ''' <summary>The dynamic analysis adds a horizontal load of 10 kN at the second top node, following the record.</summary>
+    Public Sub UseDynamicLoads()
+        ReDim DynamicLoads(1)
+        DynamicLoads(1).Name = Rows * (Columns + 1) + 2 : DynamicLoads(1).XCoordinate = 10
+        DynamicLoads(1).StageStart = 1 : DynamicLoads(1).StageEnd = 1
+    End Sub
+
     ''' <summary>Hands the whole model to Solver.</summary>
     Public Function CreateSolver(ByVal analysis As Solver.TipiAnalisi) As Solver
         Dim noD(0) As Double, noI(0) As Integer, noS(0) As Single, noSh(0) As Short
@@ -134,14 +187,14 @@ Public Module ExampleModel
             InitFos:=1, AdjustLoadFactor:=False, ItersD:=10, UpdateStiffness:=1, MohrCoulomb_ReturnAlgorithm:=1,
             VonMisses_ReturnAlgorithm:=1, YieldSurfaceReturnErrorTolerance:=0.0001, MaxPlasticIterations:=50, StageStart:=1,
             GWTAnalysis:=False, UnitWeightPoreWater:=9.81, noIteration_FreeSurface:=10, InsertReactions:=False,
-            PenaltyMass:=1.0E+20, SeismicInput:=1, MaterialBedRock:=1, Number_OF_EARTHQUAKES:=0,
+            PenaltyMass:=1.0E+20, SeismicInput:=SeismicInput, MaterialBedRock:=1, Number_OF_EARTHQUAKES:=Earthquakes,
             RigidBodyDisplacements:=False, RelativeDisplacements:=False, MODEL_MASS_TYPE:=MassType, UpdateFrequency:=False,
-            MAXITERATIONS_ELA:=5, TOLERANCE_ELA:=0.05, ReducingFactor_ELA:=0.65, DampingMethod:="", nDamping:=2,
-            ETOL:=0.000001, MAX_ITER:=100, Beta_W:=0.25, Gamma_W:=0.5, THETA:=1, fk:=0, fm:=0, DTIM:=noD, nStep:=noI,
-            SeismicTypeAnalysis:=1, PGATime:=noS, GroundAccelerations:=New List(Of Single()), G_su_Gmax:=New Double(0, 0) {},
-            Dynamic_DampingRatio:=New Double(0, 0) {}, Dynamic_EffectiveShearStrain:=New Double(0, 0) {},
-            G_PrescribedAccelerations:=New PrescribedAccelerations_Type(0) {}, G_AbsorbentBoundaries:=New AbsorbentBoundary_Type(0) {},
-            G_DynamicLoads:=New Loads_Type(0) {}, MonitorisedNodes:=noSh, SpectrumType:=ESpectrumType.Ec8,
+            MAXITERATIONS_ELA:=5, TOLERANCE_ELA:=0.05, ReducingFactor_ELA:=0.65, DampingMethod:=DampingMethod, nDamping:=2,
+            ETOL:=0.000001, MAX_ITER:=100, Beta_W:=0.25, Gamma_W:=0.5, THETA:=1, fk:=0, fm:=0, DTIM:=DTIM, nStep:=nStep,
+            SeismicTypeAnalysis:=1, PGATime:=PGATime, GroundAccelerations:=GroundAccelerations, G_su_Gmax:=GOverGmax,
+            Dynamic_DampingRatio:=DampingCurve, Dynamic_EffectiveShearStrain:=StrainCurve,
+            G_PrescribedAccelerations:=PrescribedAccelerations, G_AbsorbentBoundaries:=New AbsorbentBoundary_Type(0) {},
+            G_DynamicLoads:=DynamicLoads, MonitorisedNodes:=MonitorisedNodes, SpectrumType:=ESpectrumType.Ec8,
             frm_ModalAnalysis_Combo1_Text:=ModalCombo, F0spectrum:=2.5, SoilFactor:=1, TBSpectrum:=0.15, TCSpectrum:=0.4,
             TDSpectrum:=2, ViscousDampingFactor:=1, DesignAG:=0.25, backup_Frm_GroundWaterTable_VSFlexGrid2:=BackupGroundWaterTable)
     End Function

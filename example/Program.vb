@@ -3,6 +3,7 @@ Imports DaltaBex
 
 Module Program
     Public EventCount As Integer
+    Public Iterations As Integer
 
     Public Sub OnValue(ByVal sender As Object, ByVal val As Integer)
         EventCount += 1
@@ -28,13 +29,18 @@ Module Program
         ExampleModel.Build()
         If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
+        If analysis >= Solver.TipiAnalisi.SeismicAnalysis_VariableDamping AndAlso analysis <= Solver.TipiAnalisi.DynamicAnalysis Then ExampleModel.UseEarthquake()
+        If analysis = Solver.TipiAnalisi.DynamicAnalysis Then ExampleModel.UseDynamicLoads()
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
         Subscribe(s)
+        AddHandler s.GetRSLEventManager.ProIteration_ValChanged_Event, Sub(sender As Object, v As Integer) Iterations = v
         s.Calcola(New CancellationTokenSource().Token)
         Dim r As Solver.RisultatiAnalisi = s.GeneraRisultati()
         Console.WriteLine("Analysis: " & analysis.ToString())
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then
             PrintModes(r)
+        ElseIf r.frm_TimeHistoryNodes_Grids_ind0 IsNot Nothing Then
+            PrintTimeHistory(r)
         Else
             PrintDisplacements(r)
         End If
@@ -47,6 +53,15 @@ Module Program
         Console.WriteLine("Node      X        Y        ux (cm)      uy (cm)")
         For n As Integer = 1 To UBound(ExampleModel.Nodes) Step 2
             Console.WriteLine(String.Format("{0,4} {1,8:F3} {2,8:F3} {3,12:G5} {4,12:G5}", n, ExampleModel.Nodes(n).XCoordinate, ExampleModel.Nodes(n).YCoordinate, d(n + 1, 1), d(n + 1, 2)))
+        Next
+    End Sub
+
+    Private Sub PrintTimeHistory(ByVal r As Solver.RisultatiAnalisi)
+        Dim g = r.frm_TimeHistoryNodes_Grids_ind0(0)
+        Console.WriteLine("Monitored node " & g(3, 0) & ", earthquake 1, runs: " & Iterations)
+        Console.WriteLine(" step   t (s)       ux (m)     ax (m/s2)")
+        For k As Integer = 1 To UBound(g, 2) \ 6 Step 3
+            Console.WriteLine(String.Format("{0,5} {1,7:F2} {2,12:G4} {3,12:G4}", k, g(1, 6 * k - 5), g(3, 6 * k - 5), g(3, 6 * k - 1)))
         Next
     End Sub
 

@@ -2149,12 +2149,380 @@ Module AnalysisState
 
     End Sub
 
-    Public Sub SubSeismicAnalysis_VarDamping(ByRef massType As Short)
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' result = matrix * vector for a symmetric skyline matrix laid out as InitializeElementArrays
+    ''' builds it: columnHeights(j) is the address of diagonal j, and entry (i, j) with i &lt;= j
+    ''' sits j - i places before it.
+    ''' </summary>
+    Public Sub MultiplySkyline(ByRef matrix As Double(), ByRef columnHeights As Integer(), ByRef vector As Double(), ByRef result As Double(), ByRef equationCount As Integer)
+
+        Dim row, col As Integer
+
+        For row = 1 To equationCount
+            result(row) = 0
+        Next
+
+        For col = 1 To equationCount
+            result(col) = result(col) + matrix(columnHeights(col)) * vector(col)
+            For row = col - (columnHeights(col) - columnHeights(col - 1)) + 1 To col - 1
+                result(row) = result(row) + matrix(columnHeights(col) - col + row) * vector(col)
+                result(col) = result(col) + matrix(columnHeights(col) - col + row) * vector(row)
+            Next
+        Next
+
     End Sub
 
+
+    ''' <summary>
+    ''' First circular frequency of the stage, from the band stiffness and lumped mass of
+    ''' RunAnalysis with the given Young's moduli, fixed nodes and springs, solved as the modal
+    ''' driver does. It feeds the Rayleigh damping built from damping ratios.
+    ''' </summary>
+    Public Sub ComputeFrequency(ByRef gaussCount As Short, ByRef elementCount As Integer, ByRef equationCount As Integer, ByRef steering As Integer(,), ByRef xDof As Integer(), ByRef yDof As Integer(), ByRef stage As Integer, ByRef youngModuli As Double(), ByRef frequency As Double)
+
+        Dim stiffness(,), mass(,) As Double
+        Dim lumpedMass(equationCount), offDiagonal(equationCount), scale(equationCount) As Double
+        Dim heights(equationCount) As Integer
+        Dim bandwidth, bandPlusOne, blockWidth, status, row, col As Integer
+
+        ' The standard form needs the lumped mass, whatever mass type the time integration uses.
+        RunAnalysis(gaussCount, elementCount, equationCount, stiffness, mass, lumpedMass, heights, steering, xDof, yDof, stage, 2, bandwidth, youngModuli)
+        FemKernels.ApplyNodalLoads(SolverState.Step, stiffness, xDof, yDof)
+
+        For row = 1 To equationCount
+            scale(row) = 1 / Sqrt(lumpedMass(row))
+        Next
+
+        For row = 1 To equationCount
+            blockWidth = If(row <= equationCount - bandwidth, bandwidth + 1, equationCount - row + 1)
+            For col = 1 To blockWidth
+                stiffness(row, col) = stiffness(row, col) * scale(row) * scale(row + col - 1)
+            Next
+        Next
+
+        bandPlusOne = bandwidth + 1
+        LinearAlgebraKernels.BandReduce(stiffness, lumpedMass, offDiagonal, equationCount, bandPlusOne)
+        status = 1
+        LinearAlgebraKernels.TridiagonalEigenvalues(lumpedMass, offDiagonal, ConfigState.Moment, status, equationCount, ConfigState.Seed)
+
+        ' The eigenvalues come back in ascending order, so the first is the square of the lowest
+        ' circular frequency.
+        frequency = Sqrt(lumpedMass(1))
+        DaltaBex.Solver.RslEventManager.RaiseLblOKEigenTextChanged(CStr(frequency))
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Seismic (Head 8) and dynamic (Head 10) time history with equivalent-linear iterations:
+    ''' each record is run again with the shear moduli and damping ratios that its strains give,
+    ''' until they settle or MAXITERATIONS_ELA runs are done.
+    ''' </summary>
+    Public Sub SubSeismicAnalysis_VarDamping(ByRef massType As Short)
+        RunTimeHistory(massType, True)
+    End Sub
+
+
+    ''' <summary>
+    ''' Seismic time history (Head 9) with the materials' own Rayleigh damping (Prop rows 9 and
+    ''' 10): one run per record.
+    ''' </summary>
     Public Sub SubSeismicAnalysis_ConstantDamping(ByRef massType As Short)
-        Throw New NotImplementedException()
+        RunTimeHistory(massType, False)
+    End Sub
+
+
+    ''' <summary>
+    ''' For each stage and each earthquake, integrates M a + C v + K u = F over nStep - 1 steps of
+    ''' DTIM with Newmark (beta, gamma) in Wilson's theta form (theta 1 is plain Newmark). F comes
+    ''' from the ground-acceleration record at the prescribed-acceleration nodes and from the
+    ''' dynamic loads; springs, the penalty mass of SeismicInput 2 and the absorbent dashpots
+    ''' enter K, M and C. Steps 1 to nStep - 1 of the monitored nodes go to MatrixList, the last
+    ''' stresses and strains to ResultGrid2 and ResultGrid8, the final displacements to MatrixB.
+    ''' </summary>
+    Private Sub RunTimeHistory(ByRef massType As Short, ByVal variableDamping As Boolean)
+
+        Dim stage, earthquake, iteration, stepIndex, lastStep, stageOffset As Integer
+        Dim nodeCount, elementCount, equationCount, idx, elem As Integer
+        Dim linerNode As Short
+        Dim gaussCount, elementDofs, dampingSource As Short
+        Dim xDof(), yDof(), steering(,), columnHeights() As Integer
+        Dim stiffness(), mass(), dampingMatrix(), workspace(), effective() As Double
+        Dim youngModuli(), shearModuli(), dampingRatios(), changes(), maxShearStrain(), maxShearStress() As Double
+        Dim strains(,,), stresses(,,) As Double
+        Dim displacements(), velocities(), accelerations(), increment(), forces(), previousForces(), rhs(), work(), product() As Double
+        Dim nodeDisplacements(), nodeVelocities(), nodeAccelerations(), nodeValues() As Double
+        Dim linerDisplacements(,), linerVelocities(,), linerAccelerations(,), linerRotations(,), linerRotationVelocities(,), linerRotationAccelerations(,) As Double
+        Dim frequency, stepSize, thetaStep, time, norm, thetaAcceleration, newAcceleration As Double
+        Dim a0, a1, a2, a3, a4, a5 As Double
+        Dim finished, converged As Boolean
+        Dim beta As Double = SolverState.Density
+        Dim gamma As Double = SolverState.Viscosity
+        Dim theta As Double = Tolerance
+        Dim material As Short
+
+        ' ResultGrid1 carries the counts that SystemAssembler.AnalysisState reads, as Esegui sets
+        ' them for the static drivers.
+        ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
+        ModelData.ResultGrid1(2, 1) = SolverState.Size
+        ModelData.ResultGrid1(3, 1) = SolverState.Count
+
+        ' The stress grids take one block per stage and earthquake (Counter1 to Counter4 as
+        ' Solver.New sets them for these analyses), with the row layout of RunSolver.
+        Select Case SolverState.Mode
+            Case 1
+                elementDofs = 6
+                gaussCount = 1
+                ModelData.ResultGrid2 = New Object(SolverState.Size + 2 - 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(3.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(SolverState.Size + 2 - 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(3.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+            Case 2
+                elementDofs = 12
+                gaussCount = 3
+                ModelData.ResultGrid2 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(6.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(6.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+            Case 3
+                elementDofs = 8
+                gaussCount = 4
+                ModelData.ResultGrid2 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+            Case 4
+                elementDofs = 16
+                gaussCount = 4
+                ModelData.ResultGrid2 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(CInt(8.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(CInt(8.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+        End Select
+
+        steering = New Integer(SolverState.Size, elementDofs) {}
+        youngModuli = New Double(SolverState.Size) {}
+        shearModuli = New Double(SolverState.Size) {}
+        dampingRatios = New Double(SolverState.Size) {}
+        changes = New Double(SolverState.Size) {}
+        nodeDisplacements = New Double(2 * SolverState.LayerCount) {}
+        nodeVelocities = New Double(2 * SolverState.LayerCount) {}
+        nodeAccelerations = New Double(2 * SolverState.LayerCount) {}
+        nodeValues = New Double(2 * SolverState.LayerCount) {}
+        linerDisplacements = New Double(UBound(ModelData.LinerElements, 1), 4) {}
+        linerVelocities = New Double(UBound(ModelData.LinerElements, 1), 4) {}
+        linerAccelerations = New Double(UBound(ModelData.LinerElements, 1), 4) {}
+        linerRotations = New Double(UBound(ModelData.LinerElements, 1), 2) {}
+        linerRotationVelocities = New Double(UBound(ModelData.LinerElements, 1), 2) {}
+        linerRotationAccelerations = New Double(UBound(ModelData.LinerElements, 1), 2) {}
+        workspace = New Double(0) {}
+
+        ' Constant damping takes the Rayleigh coefficients of Prop rows 9 and 10; variable damping
+        ' derives them from the damping ratios and the first frequency (DampingMethod).
+        dampingSource = If(variableDamping, CShort(2), CShort(1))
+        ' ElementMatrixAssembler2.AnalysisSettings shifts the plane-strain block by the earthquake
+        ' for Heads 8 and 10 only, so the strain history does the same.
+        Dim maxIterations As Integer = If(variableDamping, CInt(SolverState.Priority), 1)
+
+        If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
+            ElementShapeFunctions.BuildSegments()
+        Else
+            BeamGeometry.BuildSegments()
+        End If
+
+        DaltaBex.Solver.RslEventManager.RaiseProStageMinChanged(1)
+        DaltaBex.Solver.RslEventManager.RaiseProStageMaxChanged(UBound(ModelData.Stages, 1))
+        DaltaBex.Solver.RslEventManager.RaiseProEarthquakeMinChanged(1)
+        DaltaBex.Solver.RslEventManager.RaiseProEarthquakeMaxChanged(SolverState.Radius)
+        DaltaBex.Solver.RslEventManager.RaiseProIterationMinChanged(1)
+        DaltaBex.Solver.RslEventManager.RaiseProIterationMaxChanged(maxIterations)
+
+        For stage = 1 To UBound(ModelData.Stages, 1)
+
+            DaltaBex.Solver.RslEventManager.RaiseProStageValChanged(stage)
+            DaltaBex.Solver.RslEventManager.RaiseLblStageNumberTextChanged(CStr(stage))
+
+            ' Numbering of the stage, as the static drivers do it.
+            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
+            SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+            xDof = New Integer(nodeCount) {}
+            yDof = New Integer(nodeCount) {}
+            equationCount = 2 * nodeCount
+            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, xDof, yDof, stage)
+            SystemAssembler.NumberDegreesOfFreedom(nodeCount, equationCount, xDof, yDof)
+            SolverState.Total = equationCount
+            SystemAssembler.BuildElementDofArrays(SolverState.Total, xDof, yDof)
+
+            ' Liner nodes of the active liners add 3 equations, or 1 when they share a soil node.
+            For idx = 1 To UBound(ModelData.NodeLiners, 1)
+                linerNode = CShort(ModelData.NodeLiners(idx).LocalNode)
+                For elem = 1 To UBound(ModelData.LinerElements, 1)
+                    If ModelData.LinerElements(elem).Stage <= stage Then
+                        If linerNode = ModelData.LinerElements(elem).LNodes(1) Or linerNode = ModelData.LinerElements(elem).LNodes(2) Then
+                            If ModelData.NodeNumbers(ModelData.NodeLiners(idx).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(idx).GlobalNode > UBound(ModelData.Nodes, 1) Then
+                                equationCount += 3
+                            Else
+                                equationCount += 1
+                            End If
+                            Exit For
+                        End If
+                    End If
+                Next
+            Next
+
+            columnHeights = New Integer(equationCount) {}
+            displacements = New Double(equationCount) {}
+            velocities = New Double(equationCount) {}
+            accelerations = New Double(equationCount) {}
+            increment = New Double(equationCount) {}
+            forces = New Double(equationCount) {}
+            previousForces = New Double(equationCount) {}
+            rhs = New Double(equationCount) {}
+            work = New Double(equationCount) {}
+            product = New Double(equationCount) {}
+
+            For earthquake = 1 To SolverState.Radius
+
+                DaltaBex.Solver.RslEventManager.RaiseProEarthquakeValChanged(earthquake)
+                DaltaBex.Solver.RslEventManager.RaiseLblEarthquakeValueTextChanged(CStr(earthquake))
+
+                stepSize = NodalForces(earthquake)
+                lastStep = ElementStages(earthquake) - 1
+                stageOffset = If(variableDamping, earthquake, 1)
+
+                ' Every record starts again from the materials' own stiffness and damping.
+                For elem = 1 To elementCount
+                    material = ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType
+                    youngModuli(elem) = SolverState.Matrix(1, material)
+                    shearModuli(elem) = youngModuli(elem) / (2 * (1 + ModelData.Materials(material).PoissonRatio))
+                    dampingRatios(elem) = ModelData.Materials(material).DampingRatio
+                Next
+
+                For iteration = 1 To maxIterations
+
+                    DaltaBex.Solver.RslEventManager.RaiseProIterationValChanged(iteration)
+                    DaltaBex.Solver.RslEventManager.RaiseLblIterValueTextChanged(CStr(iteration))
+
+                    ' The first frequency is found once per record, or at every iteration when
+                    ' UpdateFrequency asks for it.
+                    If variableDamping And (iteration = 1 Or SolverState.IsVisible) Then
+                        ComputeFrequency(gaussCount, elementCount, equationCount, steering, xDof, yDof, stage, youngModuli, frequency)
+                    End If
+
+                    InitializeElementArrays(dampingSource, gaussCount, elementCount, equationCount, stiffness, mass, dampingMatrix, workspace, columnHeights, steering, xDof, yDof, stage, massType, dampingRatios, frequency, youngModuli)
+
+                    ' fm and fk add a global Rayleigh damping on top of the element one.
+                    For idx = 1 To columnHeights(equationCount)
+                        dampingMatrix(idx) = dampingMatrix(idx) + Damping * mass(idx) + TimeStep * stiffness(idx)
+                    Next
+
+                    AccumulateNodalLoads(SolverState.Step, columnHeights, stiffness, mass, dampingMatrix, xDof, yDof, stage, SolverState.Momentum)
+                    ApplySupportPenalty(SolverState.Level, columnHeights, stiffness, xDof, yDof, stage)
+
+                    ' Newmark constants over the step theta * DTIM; the effective stiffness is
+                    ' factored once per run.
+                    thetaStep = theta * stepSize
+                    a0 = 1 / (beta * thetaStep ^ 2)
+                    a1 = gamma / (beta * thetaStep)
+                    a2 = 1 / (beta * thetaStep)
+                    a3 = 1 / (2 * beta) - 1
+                    a4 = gamma / beta - 1
+                    a5 = thetaStep * (gamma / (2 * beta) - 1)
+                    effective = New Double(columnHeights(equationCount)) {}
+                    For idx = 1 To columnHeights(equationCount)
+                        effective(idx) = stiffness(idx) + a0 * mass(idx) + a1 * dampingMatrix(idx)
+                    Next
+                    LinearAlgebraKernels.CholeskyFactor(effective, columnHeights, equationCount)
+
+                    ' The run starts at rest; strains, stresses and their maxima restart with it.
+                    For idx = 0 To equationCount
+                        displacements(idx) = 0
+                        velocities(idx) = 0
+                        accelerations(idx) = 0
+                        previousForces(idx) = 0
+                    Next
+                    strains = New Double(4, SolverState.Size, gaussCount) {}
+                    stresses = New Double(4, SolverState.Size, gaussCount) {}
+                    maxShearStrain = New Double(elementCount) {}
+                    maxShearStress = New Double(elementCount) {}
+                    finished = False
+
+                    DaltaBex.Solver.RslEventManager.RaiseProTimeHistoryMinChanged(1)
+                    DaltaBex.Solver.RslEventManager.RaiseProTimeHistoryMaxChanged(lastStep)
+
+                    For stepIndex = 1 To lastStep
+
+                        time = stepIndex * stepSize
+                        DaltaBex.Solver.RslEventManager.RaiseProTimeHistoryValChanged(stepIndex)
+                        DaltaBex.Solver.RslEventManager.RaiseLblCyclesTextChanged(CStr(stepIndex))
+                        DaltaBex.Solver.RslEventManager.RaiseLblTimeValueTextChanged(CStr(time))
+
+                        ' Once the record has ended the model vibrates freely.
+                        For idx = 0 To equationCount
+                            forces(idx) = 0
+                        Next
+                        If Not finished Then
+                            AccumulateSoilForces(stage, xDof, yDof, forces, stepIndex, SolverState.Momentum, earthquake, stepSize, SolverState.Pivot, finished, time)
+                            AccumulateDistributedLoads(UBound(ModelData.ExtraLoads, 1), xDof, yDof, forces, stage, stepIndex, finished, time, earthquake)
+                        End If
+
+                        For idx = 1 To equationCount
+                            work(idx) = a0 * displacements(idx) + a2 * velocities(idx) + a3 * accelerations(idx)
+                        Next
+                        MultiplySkyline(mass, columnHeights, work, rhs, equationCount)
+                        For idx = 1 To equationCount
+                            work(idx) = a1 * displacements(idx) + a4 * velocities(idx) + a5 * accelerations(idx)
+                        Next
+                        MultiplySkyline(dampingMatrix, columnHeights, work, product, equationCount)
+                        For idx = 1 To equationCount
+                            rhs(idx) = rhs(idx) + product(idx) + previousForces(idx) + theta * (forces(idx) - previousForces(idx))
+                        Next
+
+                        LinearAlgebraKernels.CholeskySolve(effective, rhs, columnHeights, equationCount)
+
+                        ' rhs now holds the displacements at t + theta * DTIM. The acceleration
+                        ' found there is brought back to t + DTIM, and velocity and displacement
+                        ' follow from Newmark's formulas.
+                        For idx = 1 To equationCount
+                            thetaAcceleration = a0 * (rhs(idx) - displacements(idx)) - a2 * velocities(idx) - a3 * accelerations(idx)
+                            newAcceleration = accelerations(idx) + (thetaAcceleration - accelerations(idx)) / theta
+                            increment(idx) = stepSize * velocities(idx) + stepSize ^ 2 * ((0.5 - beta) * accelerations(idx) + beta * newAcceleration)
+                            velocities(idx) = velocities(idx) + stepSize * ((1 - gamma) * accelerations(idx) + gamma * newAcceleration)
+                            accelerations(idx) = newAcceleration
+                            displacements(idx) = displacements(idx) + increment(idx)
+                            previousForces(idx) = forces(idx)
+                        Next
+
+                        UpdateStrainHistory(stageOffset, SolverState.Rank, increment, xDof, yDof, elementCount, steering, strains, stresses, stage, maxShearStrain, maxShearStress, stepIndex = lastStep)
+                        CollectNodeDisplacements(nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, displacements, velocities, accelerations, SolverState.LayerCount, xDof, yDof, stage)
+                        RecordStageResults(SolverState.LayerCount, xDof, yDof, nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, time, stepIndex, stage, earthquake)
+
+                    Next
+
+                    If Not variableDamping Then Exit For
+
+                    ' Equivalent-linear update from the largest shear strains of this run, scaled
+                    ' by ReducingFactor_ELA, and the absolute test of the modulus changes against
+                    ' TOLERANCE_ELA.
+                    InterpolateStressStrain(elementCount, maxShearStrain, SolverState.Velocity, shearModuli, dampingRatios, youngModuli, changes)
+                    converged = CheckConvergence(changes, shearModuli, SolverState.Pressure, norm)
+                    DaltaBex.Solver.RslEventManager.RaiseLblErrorValueTextChanged(CStr(norm))
+                    If converged Then Exit For
+
+                Next
+
+                ' Final displacements of the record, in centimetres, in its MatrixB column pair.
+                FiniteElementMath.ZeroVector(nodeValues, 2 * SolverState.LayerCount)
+                AddNodalDisplacements(nodeValues, displacements, SolverState.LayerCount, xDof, yDof)
+                ElementSolver.BuildConnectivityTable(SolverState.LayerCount, xDof, yDof, nodeValues, earthquake)
+                ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, stage, If(variableDamping, earthquake, 0))
+
+            Next
+
+        Next
+
+        DaltaBex.Solver.RslEventManager.RaiseLblStageNumberTextChanged("")
+
     End Sub
 
 End Module
