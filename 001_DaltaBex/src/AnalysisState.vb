@@ -1381,10 +1381,10 @@ Module AnalysisState
             For item = 1 To count
                 If ModelData.ExtraLoads(item).StageStart <= stage And ModelData.ExtraLoads(item).StageEnd >= stage Then
                     nodeName = ModelData.ExtraLoads(item).Name
-                    ' Forces are assigned, not added, scaled by the current sample. SoilLayers is
-                    ' a List, so index 1 is its second record whatever layer is passed.
-                    forces(xDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).XCoordinate * SoilLayers(1)(stepIndex)
-                    forces(yDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).YCoordinate * SoilLayers(1)(stepIndex)
+                    ' Forces are assigned, not added, scaled by the current sample of this
+                    ' layer's record, the same record AccumulateSoilForces reads.
+                    forces(xDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).XCoordinate * SoilLayers(layer)(stepIndex)
+                    forces(yDof(ModelData.NodeNumbers(nodeName).LocalName)) = ModelData.ExtraLoads(item).YCoordinate * SoilLayers(layer)(stepIndex)
                 End If
             Next
         End If
