@@ -1514,9 +1514,10 @@ Module AnalysisState
             ModelData.MatrixList(resultIndex - 1)(idx + 2, 6 + column) = accelerations(2 * nodeIndex)
         Next
 
-        ' Liner columns also shift by 2 * ElementStages(resultIndex) per stage. Liner rows use the
-        ' liner's own index plus 2, not the count of active liners.
-        column = 6 * stepIndex - 6 + 2 * ElementStages(resultIndex) * (stage - 1)
+        ' Liner columns also shift by 6 * ElementStages(resultIndex) per stage, one six-column
+        ' block per step, so the stages sit side by side in the grid sized below. Liner rows use
+        ' the liner's own index plus 2, not the count of active liners.
+        column = 6 * stepIndex - 6 + 6 * ElementStages(resultIndex) * (stage - 1)
 
         linerCount = 0
         For idx = 1 To UBound(ModelData.LinerElements, 1)
