@@ -2321,8 +2321,7 @@ Module AnalysisState
         ' Constant damping takes the Rayleigh coefficients of Prop rows 9 and 10; variable damping
         ' derives them from the damping ratios and the first frequency (DampingMethod).
         dampingSource = If(variableDamping, CShort(2), CShort(1))
-        ' ElementMatrixAssembler2.AnalysisSettings shifts the plane-strain block by the earthquake
-        ' for Heads 8 and 10 only, so the strain history does the same.
+        ' Variable damping runs each record up to MAXITERATIONS_ELA times, constant damping once.
         Dim maxIterations As Integer = If(variableDamping, CInt(SolverState.Priority), 1)
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
@@ -2389,6 +2388,8 @@ Module AnalysisState
 
                 stepSize = NodalForces(earthquake)
                 lastStep = ElementStages(earthquake) - 1
+                ' ElementMatrixAssembler2.AnalysisSettings shifts the plane-strain block by the
+                ' earthquake for Heads 8 and 10 only, so the strain history does the same.
                 stageOffset = If(variableDamping, earthquake, 1)
 
                 ' Every record starts again from the materials' own stiffness and damping.
