@@ -13,37 +13,40 @@ Public Module ExampleModel
     Public Elements() As Element_Type
     Public ElementType As Short = 1
     Public LSB As Integer
-    Public Materials(1) As Material_Type
-    Public HydraulicMaterials(0) As Hydraulic_Material_Type
-    Public StrengthMaterials(0) As Strength_Material_Type
-    Public BeamMaterials(0) As BeamMaterial_Type
-    Public Stages(1) As Staged_Type
-    Public Geosynthetics(0) As Geosynthetic_Element_Type
-    Public Bolts(0) As Bolt_Element_Type
-    Public LinerNodes(0) As NodeLiner_Type
-    Public LinerElements(0) As Liner_Element_Type
-    Public FixedNodes(0) As FixedNodes_Type
-    Public FixedPotentials(0) As FixedPotentials_Type
-    Public Prescribed(0) As PrescribedDisplacements_Type
-    Public Springs(0) As Springs_Type
-    Public SeismicStages(1) As Staged_Construction_Seismic
-    Public Loads(0) As Loads_Type
-    Public DistributedLoads(0) As Distributed_Loads_Type
-    Public GravitationalLoads(1) As GravitationalLoads
-    Public SinkLoads(0) As SinkLoads_Type
-    Public GWT(0) As GWT_Type
-    Public Prop(15, 1) As Single
-    Public SolutionType As Short = 2
-    Public GravityLoads As Boolean = False
-    Public WaterStrategy As Short = 2
-    Public MassType As Short = 2
-    Public ModalCombo As String = ResourceToken(20257)
-    Public NoIncrements As Short = 1
-    Public MaxIter As Short = 50
-    Public Tol As Single = 0.001
+    ' The model and its settings: Build gives each its default.
+    Public Materials() As Material_Type
+    Public StrengthMaterials() As Strength_Material_Type
+    Public HydraulicMaterials() As Hydraulic_Material_Type
+    Public BeamMaterials() As BeamMaterial_Type
+    Public Stages() As Staged_Type
+    Public Geosynthetics() As Geosynthetic_Element_Type
+    Public Bolts() As Bolt_Element_Type
+    Public LinerNodes() As NodeLiner_Type
+    Public LinerElements() As Liner_Element_Type
+    Public FixedNodes() As FixedNodes_Type
+    Public FixedPotentials() As FixedPotentials_Type
+    Public Prescribed() As PrescribedDisplacements_Type
+    Public Springs() As Springs_Type
+    Public SeismicStages() As Staged_Construction_Seismic
+    Public Loads(), DynamicLoads() As Loads_Type
+    Public DistributedLoads() As Distributed_Loads_Type
+    Public GravitationalLoads() As GravitationalLoads
+    Public SinkLoads() As SinkLoads_Type
+    Public GWT() As GWT_Type
+    Public PrescribedAccelerations() As PrescribedAccelerations_Type
+    Public Prop(,) As Single
+    Public SolutionType, WaterStrategy, MassType, NoIncrements, MaxIter, WaterInfluence, SeismicInput As Short
+    Public GravityLoads, PorePressureEffect As Boolean
+    Public ModalCombo, DampingMethod As String
+    Public Tol As Single
     Public BackupGroundWaterTable(,) As Object
-    Public PorePressureEffect As Boolean = False
-    Public WaterInfluence As Short = 1
+    Public Earthquakes As Integer
+    Public DTIM() As Double
+    Public nStep() As Integer
+    Public PGATime() As Single
+    Public GroundAccelerations As List(Of Single())
+    Public GOverGmax(,), DampingCurve(,), StrainCurve(,) As Double
+    Public MonitorisedNodes() As Short
 
     ''' <summary>The token the hidden-string stand-in returns for string N.</summary>
     Public Function ResourceToken(ByVal n As Integer) As String
@@ -59,6 +62,9 @@ Public Module ExampleModel
         SolutionType = 2 : GravityLoads = False : WaterStrategy = 2 : MassType = 2 : ModalCombo = ResourceToken(20257)
         NoIncrements = 1 : MaxIter = 50 : Tol = 0.001 : BackupGroundWaterTable = Nothing
         PorePressureEffect = False : WaterInfluence = 1
+        SeismicInput = 1 : Earthquakes = 0 : DampingMethod = "" : GroundAccelerations = New List(Of Single())
+        ReDim DTIM(0), nStep(0), PGATime(0), GOverGmax(0, 0), DampingCurve(0, 0), StrainCurve(0, 0)
+        ReDim PrescribedAccelerations(0), DynamicLoads(0), MonitorisedNodes(0)
         ReDim Nodes((Columns + 1) * (Rows + 1))
         For j = 0 To Rows
             For i = 0 To Columns
@@ -195,6 +201,50 @@ Public Module ExampleModel
         Return band
     End Function
 
+    ''' <summary>
+    ''' The time-history analyses: one record of two cycles of a 5 Hz cosine at 0.1 g after 0.05 s
+    ''' of rest (DTIM 0.01 s, 61 steps), driving the base horizontally through the penalty mass
+    ''' (SeismicInput 2) while it is fixed vertically; the top middle node is monitored; Rayleigh
+    ''' damping of the material (Prop rows 9, 10) or from its damping ratio at the first frequency,
+    ''' and the G/Gmax and damping curves for the equivalent-linear runs.
+    ''' </summary>
+    Public Sub UseEarthquake()
+        Dim record(60) As Single
+        For k As Integer = 5 To 44
+            record(k) = CSng(0.981 * Math.Cos(2 * Math.PI * 5 * 0.01 * (k - 5)))
+        Next
+        Earthquakes = 1 : SeismicInput = 2 : DampingMethod = ResourceToken(18871)
+        DTIM = {0, 0.01} : nStep = {0, 61} : PGATime = {0, 0.6F}
+        GroundAccelerations = New List(Of Single()) From {Nothing, record}
+        MonitorisedNodes = {0, CShort(NodeAt(Width / 2, Height))}
+        ReDim PrescribedAccelerations(0)
+        For i As Integer = 1 To UBound(Prescribed)
+            AddFixedNode(Prescribed(i).Name, "", ResourceToken(19805))
+            ReDim Preserve PrescribedAccelerations(i)
+            PrescribedAccelerations(i).Name = Prescribed(i).Name : PrescribedAccelerations(i).StageStart = 1
+            PrescribedAccelerations(i).StageEnd = 1 : PrescribedAccelerations(i).TributaryLength = Width / Columns
+        Next
+        ReDim Prescribed(0)
+        Prop(9, 1) = 1.5 : Prop(10, 1) = 0.001
+        Materials(1).GMax = 30000 / 2.6 : Materials(1).DampingRatio = 0.02
+        ReDim StrengthMaterials(1)
+        GOverGmax = New Double(,) {{0, 0, 0, 0, 0}, {4, 1, 0.8, 0.4, 0.1}}
+        DampingCurve = New Double(,) {{0, 0, 0, 0, 0}, {0, 2, 5, 12, 20}}
+        StrainCurve = New Double(,) {{0, 0, 0, 0, 0}, {0, 0.00001, 0.0001, 0.001, 0.01}}
+    End Sub
+
+    ''' <summary>The dynamic analysis adds a horizontal load of 10 kN at the second top node, following the record.</summary>
+    Public Sub UseDynamicLoads()
+        ReDim DynamicLoads(1)
+        DynamicLoads(1).Name = NodeAt(Width / Columns, Height) : DynamicLoads(1).XCoordinate = 10
+        DynamicLoads(1).StageStart = 1 : DynamicLoads(1).StageEnd = 1
+    End Sub
+
+    ''' <summary>The number of the node at (x, y), whether or not the mesh was renumbered.</summary>
+    Public Function NodeAt(ByVal x As Double, ByVal y As Double) As Integer
+        Return Array.FindIndex(Nodes, Function(n) n.XCoordinate = x AndAlso n.YCoordinate = y)
+    End Function
+
     ''' <summary>Hands the whole model to Solver.</summary>
     Public Function CreateSolver(ByVal analysis As Solver.TipiAnalisi) As Solver
         Dim noD(0) As Double, noI(0) As Integer, noS(0) As Single, noSh(0) As Short
@@ -209,14 +259,14 @@ Public Module ExampleModel
             InitFos:=1, AdjustLoadFactor:=False, ItersD:=10, UpdateStiffness:=1, MohrCoulomb_ReturnAlgorithm:=1,
             VonMisses_ReturnAlgorithm:=1, YieldSurfaceReturnErrorTolerance:=0.0001, MaxPlasticIterations:=50, StageStart:=1,
             GWTAnalysis:=False, UnitWeightPoreWater:=9.81, noIteration_FreeSurface:=10, InsertReactions:=False,
-            PenaltyMass:=1.0E+20, SeismicInput:=1, MaterialBedRock:=1, Number_OF_EARTHQUAKES:=0,
+            PenaltyMass:=1.0E+20, SeismicInput:=SeismicInput, MaterialBedRock:=1, Number_OF_EARTHQUAKES:=Earthquakes,
             RigidBodyDisplacements:=False, RelativeDisplacements:=False, MODEL_MASS_TYPE:=MassType, UpdateFrequency:=False,
-            MAXITERATIONS_ELA:=5, TOLERANCE_ELA:=0.05, ReducingFactor_ELA:=0.65, DampingMethod:="", nDamping:=2,
-            ETOL:=0.000001, MAX_ITER:=100, Beta_W:=0.25, Gamma_W:=0.5, THETA:=1, fk:=0, fm:=0, DTIM:=noD, nStep:=noI,
-            SeismicTypeAnalysis:=1, PGATime:=noS, GroundAccelerations:=New List(Of Single()), G_su_Gmax:=New Double(0, 0) {},
-            Dynamic_DampingRatio:=New Double(0, 0) {}, Dynamic_EffectiveShearStrain:=New Double(0, 0) {},
-            G_PrescribedAccelerations:=New PrescribedAccelerations_Type(0) {}, G_AbsorbentBoundaries:=New AbsorbentBoundary_Type(0) {},
-            G_DynamicLoads:=New Loads_Type(0) {}, MonitorisedNodes:=noSh, SpectrumType:=ESpectrumType.Ec8,
+            MAXITERATIONS_ELA:=5, TOLERANCE_ELA:=0.05, ReducingFactor_ELA:=0.65, DampingMethod:=DampingMethod, nDamping:=2,
+            ETOL:=0.000001, MAX_ITER:=100, Beta_W:=0.25, Gamma_W:=0.5, THETA:=1, fk:=0, fm:=0, DTIM:=DTIM, nStep:=nStep,
+            SeismicTypeAnalysis:=1, PGATime:=PGATime, GroundAccelerations:=GroundAccelerations, G_su_Gmax:=GOverGmax,
+            Dynamic_DampingRatio:=DampingCurve, Dynamic_EffectiveShearStrain:=StrainCurve,
+            G_PrescribedAccelerations:=PrescribedAccelerations, G_AbsorbentBoundaries:=New AbsorbentBoundary_Type(0) {},
+            G_DynamicLoads:=DynamicLoads, MonitorisedNodes:=MonitorisedNodes, SpectrumType:=ESpectrumType.Ec8,
             frm_ModalAnalysis_Combo1_Text:=ModalCombo, F0spectrum:=2.5, SoilFactor:=1, TBSpectrum:=0.15, TCSpectrum:=0.4,
             TDSpectrum:=2, ViscousDampingFactor:=1, DesignAG:=0.25, backup_Frm_GroundWaterTable_VSFlexGrid2:=BackupGroundWaterTable)
     End Function
