@@ -42,6 +42,9 @@ Public Module ExampleModel
     Public MaxIter As Short = 50
     Public Tol As Single = 0.001
     Public BackupGroundWaterTable(,) As Object
+    Public NoRegions As Integer = 1
+    Public LoadIncrement As Double = 1
+    Public PhiCReduction As Short = 0
 
     ''' <summary>The token the hidden-string stand-in returns for string N.</summary>
     Public Function ResourceToken(ByVal n As Integer) As String
@@ -120,17 +123,51 @@ Public Module ExampleModel
         ReDim Prescribed(0)
     End Sub
 
+    ''' <summary>
+    ''' Nonlinear analyses: the soil gets strength (undrained 25, c 10, phi 20) with the failure
+    ''' criterion token the chosen solver compares (von Mises for bearing capacity, Mohr-Coulomb
+    ''' otherwise), supports as fixed nodes, 5 increments of 1/5 of the load (or safety factors 1
+    ''' to 1.8 reducing c and phi); the staged run adds stage 2, which excavates the top right
+    ''' quarter (region 2) and loads the top again.
+    ''' </summary>
+    Public Sub UseStrengthMaterial(ByVal analysis As Solver.TipiAnalisi)
+        Dim vonMises As Boolean = analysis = Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity
+        ReDim StrengthMaterials(1)
+        StrengthMaterials(1).Number = 1
+        If WaterStrategy = 1 Then
+            StrengthMaterials(1).FailureCriteria = ResourceToken(If(vonMises, 20464, 20456))
+        ElseIf analysis = Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability Then
+            StrengthMaterials(1).FailureCriteria = ResourceToken(18786)
+        Else
+            StrengthMaterials(1).FailureCriteria = ResourceToken(If(vonMises, 20244, 20255))
+        End If
+        Prop(5, 1) = 25 : Prop(6, 1) = 10 : Prop(7, 1) = 20
+        NoIncrements = 5 : LoadIncrement = 5 : PhiCReduction = 1
+        UseFixedNodes()
+        If analysis <> Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction Then Return
+        ReDim Preserve Stages(2) : ReDim Preserve GravitationalLoads(2) : ReDim Preserve SeismicStages(2)
+        Stages(2).Initialize() : GravitationalLoads(2).Initialize()
+        Stages(2).Name = 2 : GravitationalLoads(2).Name = 2 : SeismicStages(2).Name = 2
+        Stages(2).Region(2) = ResourceToken(19606)
+        NoRegions = 2
+        For i As Integer = UBound(Elements) - Columns + 1 To UBound(Elements)
+            Elements(i).RegionType = 2
+        Next
+        For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).StageEnd = 2 : Next
+        For i As Integer = 1 To UBound(Loads) : Loads(i).StageEnd = 2 : Next
+    End Sub
+
     ''' <summary>Hands the whole model to Solver.</summary>
     Public Function CreateSolver(ByVal analysis As Solver.TipiAnalisi) As Solver
         Dim noD(0) As Double, noI(0) As Integer, noS(0) As Single, noSh(0) As Short
         Return New Solver(analysis, Nodes, Elements, Materials, HydraulicMaterials, StrengthMaterials, BeamMaterials,
             Stages, Geosynthetics, Bolts, LinerNodes, LinerElements, FixedNodes, FixedPotentials, Prescribed, Springs,
             SeismicStages, Loads, DistributedLoads, GravitationalLoads, SinkLoads, GWT, Prop,
-            NoRegions:=1, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=1,
+            NoRegions:=NoRegions, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=1,
             GravityLoads:=GravityLoads, SteadyState:=False, Penalty_Seepage:=1.0E+20, Air_Type:=0, PorePressureEffect:=False,
             ResetDisplacementsToZero:=False, PseudoHorizontalAccelerationFactor:=0, PseudoVerticalAccelerationFactor:=0,
             SeismicForceEvaluation:=0, NMODES:=3, SeismicModalShape:=1, AverageInterfaces:=0, WaterStrategy:=WaterStrategy,
-            WaterInfluence:=1, PHI_C_REDUCTION:=0, LoadIncrement:=1, MaxIter:=MaxIter, Tol:=Tol, NoIncrements:=NoIncrements,
+            WaterInfluence:=1, PHI_C_REDUCTION:=PhiCReduction, LoadIncrement:=LoadIncrement, MaxIter:=MaxIter, Tol:=Tol, NoIncrements:=NoIncrements,
             InitFos:=1, AdjustLoadFactor:=False, ItersD:=10, UpdateStiffness:=1, MohrCoulomb_ReturnAlgorithm:=1,
             VonMisses_ReturnAlgorithm:=1, YieldSurfaceReturnErrorTolerance:=0.0001, MaxPlasticIterations:=50, StageStart:=1,
             GWTAnalysis:=False, UnitWeightPoreWater:=9.81, noIteration_FreeSurface:=10, InsertReactions:=False,

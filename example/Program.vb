@@ -28,6 +28,9 @@ Module Program
         ExampleModel.Build()
         If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
+        Dim nonlinear As Boolean = analysis = Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity OrElse analysis = Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability OrElse analysis = Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction
+        If nonlinear AndAlso args.Length > 1 Then ExampleModel.WaterStrategy = CShort(args(1))
+        If nonlinear Then ExampleModel.UseStrengthMaterial(analysis)
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
         Subscribe(s)
         s.Calcola(New CancellationTokenSource().Token)
@@ -38,6 +41,7 @@ Module Program
         Else
             PrintDisplacements(r)
         End If
+        If nonlinear Then PrintSteps(r)
         Console.WriteLine("Progress events: " & EventCount)
     End Sub
 
@@ -47,6 +51,15 @@ Module Program
         Console.WriteLine("Node      X        Y        ux (cm)      uy (cm)")
         For n As Integer = 1 To UBound(ExampleModel.Nodes) Step 2
             Console.WriteLine(String.Format("{0,4} {1,8:F3} {2,8:F3} {3,12:G5} {4,12:G5}", n, ExampleModel.Nodes(n).XCoordinate, ExampleModel.Nodes(n).YCoordinate, d(n + 1, 1), d(n + 1, 2)))
+        Next
+    End Sub
+
+    ''' <summary>ResultGrid18: one row per increment or safety factor.</summary>
+    Private Sub PrintSteps(ByVal r As Solver.RisultatiAnalisi)
+        Dim g = r.Frm_NonlinearRepot_VSFlexGrid1
+        Console.WriteLine("Step   factor  iterations  max displacement (cm)  status")
+        For i As Integer = 1 To UBound(g, 1)
+            Console.WriteLine(String.Format("{0,4} {1,8} {2,11} {3,22} {4,7}", i, g(i, 0), g(i, 1), g(i, 2), g(i, 3)))
         Next
     End Sub
 

@@ -47,12 +47,12 @@ Partial Module ElementSolver
         Dim lastLoad As Short
 
         ' Prescribed entries are written before the loads are added. A point load on the same
-        ' degree of freedom therefore ends up added to the prescribed value. Only the x degree of
-        ' freedom of each prescribed node is written, and prescribed values are not scaled by
-        ' factor.
+        ' degree of freedom therefore ends up added to the prescribed value. Prescribed values are
+        ' not scaled by factor.
         For i = 1 To lastPrescribed
             node = CShort(ModelData.PrescribedDisplacements(i).Name)
             values(dofX(node)) = prescribed(dofX(node))
+            values(dofY(node)) = prescribed(dofY(node))
         Next i
 
         lastLoad = CShort(loadCount)

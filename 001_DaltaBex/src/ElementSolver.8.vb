@@ -119,7 +119,7 @@ Partial Module ElementSolver
         Next i
 
         ModelData.ResultGrid4 = Nothing
-        ModelData.ResultGrid13 = Nothing
+        ModelData.ResultGrid12 = Nothing
         stage = ConfigState.Tier
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
@@ -144,7 +144,7 @@ Partial Module ElementSolver
             Next i
         End If
 
-        ReDim ModelData.ResultGrid13(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
+        ReDim ModelData.ResultGrid12(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
         ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
         ReDim ModelData.NodeNumbers(SolverState.LayerCount)
 

@@ -371,8 +371,12 @@ Partial Module ElementSolver
                 If SolverState.IsLocked And iStage = 1 Then
                     FiniteElementMath.ZeroVector(TotalDispl, 2 * SolverState.LayerCount)
                 End If
-                FindMaxAbs(TotalDispl, lZE, maxDelta)
-                ReDim Preserve ModelData.ResultGrid18(ijh, UBound(ModelData.ResultGrid18, 2))
+                FindMaxAbs(TotalDispl, 2 * SolverState.LayerCount, maxDelta)
+                ' The grid is resized to ijh rows: rows are stored one after another, so copying the
+                ' old cells in order keeps the rows both grids have.
+                Dim oldGrid(,) As Object = ModelData.ResultGrid18
+                ReDim ModelData.ResultGrid18(ijh, UBound(oldGrid, 2))
+                Array.Copy(oldGrid, ModelData.ResultGrid18, Math.Min(oldGrid.Length, ModelData.ResultGrid18.Length))
                 ' Rows are indexed by increment only, so each stage writes over the rows of the
                 ' previous stage. Column 0 is the load fraction, column 1 the iteration count,
                 ' column 2 the largest total displacement and column 3 the status text.

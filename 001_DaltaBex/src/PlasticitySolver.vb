@@ -387,9 +387,11 @@ Module PlasticitySolver
 
                 ComputeElementStresses(stage, stiffness, diagonalPointers, displacements, elementCount, steering, stresses, converged, iteration, maxIterations, internalForces, factors(stepIndex), strainState, segmentForces, boltForces, geoForces)
 
-                FemKernels.AccumulateStageLoads(SolverState.Step, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
+                ' Springs and supports go only into a rebuilt matrix (Gate = 1); otherwise stiffness
+                ' already holds the factor.
+                If ConfigState.Gate = 1 Then FemKernels.AccumulateStageLoads(SolverState.Step, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
 
-                If SolverState.Level <> 0 Then
+                If SolverState.Level <> 0 And ConfigState.Gate = 1 Then
                     FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
                 End If
 
@@ -423,9 +425,13 @@ Module PlasticitySolver
                 End If
             Loop While converged = 0 And iteration <> maxIterations
 
-            ElementSolver.FindMaxAbs(nodalDisplacements, equationCount, maxDisplacement)
+            ElementSolver.FindMaxAbs(nodalDisplacements, 2 * SolverState.LayerCount, maxDisplacement)
 
-            ReDim Preserve ModelData.ResultGrid18(stepIndex, UBound(ModelData.ResultGrid18, 2))
+            ' Resized to stepIndex rows; rows are stored one after another, so an in-order copy
+            ' keeps the earlier rows.
+            Dim oldGrid(,) As Object = ModelData.ResultGrid18
+            ReDim ModelData.ResultGrid18(stepIndex, UBound(oldGrid, 2))
+            Array.Copy(oldGrid, ModelData.ResultGrid18, Math.Min(oldGrid.Length, ModelData.ResultGrid18.Length))
             ' Column 0 holds the factor, column 1 the iterations used, column 2 the peak
             ' displacement and column 3 the status text.
             ModelData.ResultGrid18(stepIndex, 0) = Math.Round(factors(stepIndex), 4)
@@ -767,7 +773,6 @@ Module PlasticitySolver
                 If ConfigState.Gate = 1 Then
                     FiniteElementMath.ScaleMatrix(elementMatrix, volumeFactor, dofCount, dofCount)
                     FiniteElementMath.AddMatrices(elementStiffness, elementMatrix, dofCount, dofCount)
-                    FemKernels.MatrixBuilder(stiffness, elementStiffness, steering, diagonalPointers, dofCount, el)
                 End If
 
                 ' The updated total stress replaces the stored one, so stresses carry over between
@@ -789,6 +794,9 @@ Module PlasticitySolver
                     elementForces(dof) = elementForces(dof) + forceRow(1, dof) * volumeFactor
                 Next dof
             Next idx
+
+            ' The element's tangent is assembled once, when all its points are summed.
+            If ConfigState.Gate = 1 Then FemKernels.MatrixBuilder(stiffness, elementStiffness, steering, diagonalPointers, dofCount, el)
 
             For idx = 1 To dofCount
                 If steering(el, idx) <> 0 Then
