@@ -1,0 +1,84 @@
+Imports System.Threading
+Imports DaltaBex
+Imports Example
+Imports Xunit
+
+Public Class NonlinearTests
+    Private Shared Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
+        Dim s As Solver = ExampleModel.CreateSolver(analysis)
+        s.Calcola(CancellationToken.None)
+        Return s.GeneraRisultati()
+    End Function
+
+    ''' <summary>
+    ''' Runs the example's nonlinear model and checks ResultGrid18: five rows, each with the
+    ''' solver's converged token, the last one's largest displacement equal to the largest of the
+    ''' last stage in the displacement grid.
+    ''' </summary>
+    Private Shared Function RunNonlinear(ByVal analysis As Solver.TipiAnalisi, ByVal waterStrategy As Short, ByVal converged As String) As Double(,)
+        ExampleModel.WaterStrategy = waterStrategy
+        ExampleModel.UseStrengthMaterial(analysis)
+        Dim r = Run(analysis)
+        Dim g = r.Frm_NonlinearRepot_VSFlexGrid1
+        Dim d = r.Frm_Displacements_VSFlexGrid1
+        Dim last As Integer = 2 * (UBound(ExampleModel.Stages) - 1)
+        Dim largest As Double = 0
+        Assert.Equal(5, UBound(g, 1))
+        For i As Integer = 1 To 5
+            Assert.Equal(converged, CStr(g(i, 3)))
+        Next
+        For n As Integer = 1 To UBound(ExampleModel.Nodes)
+            largest = Math.Max(largest, Math.Max(Math.Abs(d(n + 1, last + 1)), Math.Abs(d(n + 1, last + 2))))
+        Next
+        Assert.Equal(largest, CDbl(g(5, 2)), 0.00001)
+        Return d
+    End Function
+
+    ''' <summary>Top left corner settlement after the last stage over the LinearAnalysis one.</summary>
+    Private Shared Function ToLinear(ByVal d(,) As Double) As Double
+        Dim c As Integer = 2 * UBound(ExampleModel.Stages)
+        ExampleModel.SolutionType = 2
+        Return d(12, c) / Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1(12, c)
+    End Function
+
+    <Fact>
+    Public Sub BearingCapacityWaterStrategy1YieldsUnderFullLoad()
+        ExampleModel.Build()
+        Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, "#20109")) > 1.3)
+    End Sub
+
+    <Fact>
+    Public Sub BearingCapacityWaterStrategy2YieldsUnderFullLoad()
+        ExampleModel.Build()
+        Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, "#19814")) > 1.3)
+    End Sub
+
+    <Fact>
+    Public Sub SlopeStabilityWaterStrategy1ReducesStrength()
+        ExampleModel.Build()
+        Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 1, "#20109")) > 1.1)
+    End Sub
+
+    <Fact>
+    Public Sub SlopeStabilityWaterStrategy2ReducesStrength()
+        ExampleModel.Build()
+        Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, "#18940")) > 1.1)
+    End Sub
+
+    <Fact>
+    Public Sub StagedConstructionWaterStrategy1ExcavatesInStage2()
+        ExampleModel.Build()
+        Dim d = RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction, 1, "#20109")
+        ' Node 15 goes with the excavated region: stage 2 leaves it where stage 1 did.
+        Assert.Equal(d(16, 2), d(16, 4))
+        Assert.True(ToLinear(d) > 1.05)
+    End Sub
+
+    <Fact>
+    Public Sub StagedConstructionWaterStrategy2ExcavatesInStage2()
+        ExampleModel.Build()
+        Dim d = RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction, 2, "#19814")
+        Assert.Equal(d(16, 2), d(16, 4))
+        Assert.True(ToLinear(d) > 1.05)
+    End Sub
+End Class
