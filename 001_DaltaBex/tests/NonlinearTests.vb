@@ -81,4 +81,18 @@ Public Class NonlinearTests
         Assert.Equal(d(16, 2), d(16, 4))
         Assert.True(ToLinear(d) > 1.05)
     End Sub
+
+    <Fact>
+    Public Sub BearingCapacityCarriesAPrescribedVerticalDisplacement()
+        ExampleModel.Build()
+        ExampleModel.WaterStrategy = 2
+        ExampleModel.UseStrengthMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity)
+        ReDim ExampleModel.Prescribed(1)
+        With ExampleModel.Prescribed(1)
+            .Name = 13 : .X = ExampleModel.ResourceToken(19983) : .Y = "-0.002" : .StageStart = 1 : .StageEnd = 1
+        End With
+        Dim d = Run(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity).Frm_Displacements_VSFlexGrid1
+        ' Prescribed values are not scaled, so each of the 5 increments moves the node by 0.2 cm.
+        Assert.Equal(-1.0, d(14, 2), 4)
+    End Sub
 End Class
