@@ -95,4 +95,19 @@ Public Class NonlinearTests
         ' Prescribed values are not scaled, so each of the 5 increments moves the node by 0.2 cm.
         Assert.Equal(-1.0, d(14, 2), 4)
     End Sub
+
+    <Fact>
+    Public Sub SlopeStabilityWithoutTangentRebuildKeepsItsFactorWithASpring()
+        ExampleModel.Build()
+        ExampleModel.WaterStrategy = 1
+        ExampleModel.UseStrengthMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability)
+        ReDim ExampleModel.Springs(1)
+        With ExampleModel.Springs(1)
+            .Name = 13 : .YCoordinate = 1000 : .StageStart = 1 : .StageEnd = 1
+        End With
+        Dim s As Solver = ExampleModel.CreateSolver(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability)
+        ConfigState.Gate = 0
+        s.Calcola(CancellationToken.None)
+        Assert.Equal("#20109", CStr(s.GeneraRisultati().Frm_NonlinearRepot_VSFlexGrid1(1, 3)))
+    End Sub
 End Class
