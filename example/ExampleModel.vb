@@ -76,6 +76,7 @@ Public Module ExampleModel
         Materials(1).YoungModulus = 30000 : Materials(1).PoissonRatio = 0.3 : Materials(1).Number = 1
         Prop(1, 1) = 30000 : Prop(2, 1) = 0.3 : Prop(3, 1) = 1 : Prop(4, 1) = 18
         ReDim Stages(1) : ReDim GravitationalLoads(1) : ReDim SeismicStages(1) : NoRegions = 1
+        ReDim Springs(0) : ReDim Geosynthetics(0) : ReDim BeamMaterials(0)
         For i = 0 To 1
             Stages(i).Initialize() : GravitationalLoads(i).Initialize()
         Next

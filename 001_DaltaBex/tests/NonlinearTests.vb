@@ -110,4 +110,20 @@ Public Class NonlinearTests
         s.Calcola(CancellationToken.None)
         Assert.Equal("#20109", CStr(s.GeneraRisultati().Frm_NonlinearRepot_VSFlexGrid1(1, 3)))
     End Sub
+
+    <Fact>
+    Public Sub SlopeStabilityWaterStrategy2RunsWithAGeosynthetic()
+        ExampleModel.Build()
+        ExampleModel.WaterStrategy = 2
+        ExampleModel.UseStrengthMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability)
+        ReDim ExampleModel.Geosynthetics(1) : ReDim ExampleModel.BeamMaterials(1)
+        ExampleModel.Geosynthetics(1).Initialize()
+        With ExampleModel.Geosynthetics(1)
+            .Nodes(1) = 6 : .Nodes(2) = 7 : .MaterialType = 1 : .Name = 1 : .Stage = 1
+        End With
+        With ExampleModel.BeamMaterials(1)
+            .YoungModulus = 1000000 : .area = 0.001 : .YieldStrength = 1000 : .Number = 1
+        End With
+        Assert.Equal("#18940", CStr(Run(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability).Frm_NonlinearRepot_VSFlexGrid1(5, 3)))
+    End Sub
 End Class
