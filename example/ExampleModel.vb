@@ -40,7 +40,9 @@ Public Module ExampleModel
     Public ModalCombo, DampingMethod As String
     Public Tol As Single
     Public BackupGroundWaterTable(,) As Object
-    Public Earthquakes As Integer
+    Public Earthquakes, NoRegions As Integer
+    Public LoadIncrement As Double
+    Public PhiCReduction As Short
     Public DTIM() As Double
     Public nStep() As Integer
     Public PGATime() As Single
@@ -61,7 +63,7 @@ Public Module ExampleModel
         ReDim DistributedLoads(0), GravitationalLoads(1), SinkLoads(0), GWT(0), Prop(15, 1)
         SolutionType = 2 : GravityLoads = False : WaterStrategy = 2 : MassType = 2 : ModalCombo = ResourceToken(20257)
         NoIncrements = 1 : MaxIter = 50 : Tol = 0.001 : BackupGroundWaterTable = Nothing
-        PorePressureEffect = False : WaterInfluence = 1
+        PorePressureEffect = False : WaterInfluence = 1 : NoRegions = 1 : LoadIncrement = 1 : PhiCReduction = 0
         SeismicInput = 1 : Earthquakes = 0 : DampingMethod = "" : GroundAccelerations = New List(Of Single())
         ReDim DTIM(0), nStep(0), PGATime(0), GOverGmax(0, 0), DampingCurve(0, 0), StrainCurve(0, 0)
         ReDim PrescribedAccelerations(0), DynamicLoads(0), MonitorisedNodes(0)
@@ -240,6 +242,40 @@ Public Module ExampleModel
         DynamicLoads(1).StageStart = 1 : DynamicLoads(1).StageEnd = 1
     End Sub
 
+    ''' <summary>
+    ''' Nonlinear analyses: the soil gets strength (undrained 25, c 10, phi 20) with the failure
+    ''' criterion token the chosen solver compares (von Mises for bearing capacity, Mohr-Coulomb
+    ''' otherwise), supports as fixed nodes, 5 increments of 1/5 of the load (or safety factors 1
+    ''' to 1.8 reducing c and phi); the staged run adds stage 2, which excavates the top right
+    ''' quarter (region 2) and loads the top again.
+    ''' </summary>
+    Public Sub UseStrengthMaterial(ByVal analysis As Solver.TipiAnalisi)
+        Dim vonMises As Boolean = analysis = Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity
+        ReDim StrengthMaterials(1)
+        StrengthMaterials(1).Number = 1
+        If WaterStrategy = 1 Then
+            StrengthMaterials(1).FailureCriteria = ResourceToken(If(vonMises, 20464, 20456))
+        ElseIf analysis = Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability Then
+            StrengthMaterials(1).FailureCriteria = ResourceToken(18786)
+        Else
+            StrengthMaterials(1).FailureCriteria = ResourceToken(If(vonMises, 20244, 20255))
+        End If
+        Prop(5, 1) = 25 : Prop(6, 1) = 10 : Prop(7, 1) = 20
+        NoIncrements = 5 : LoadIncrement = 5 : PhiCReduction = 1
+        UseFixedNodes()
+        If analysis <> Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction Then Return
+        ReDim Preserve Stages(2) : ReDim Preserve GravitationalLoads(2) : ReDim Preserve SeismicStages(2)
+        Stages(2).Initialize() : GravitationalLoads(2).Initialize()
+        Stages(2).Name = 2 : GravitationalLoads(2).Name = 2 : SeismicStages(2).Name = 2
+        Stages(2).Region(2) = ResourceToken(19606)
+        NoRegions = 2
+        For i As Integer = UBound(Elements) - Columns + 1 To UBound(Elements)
+            Elements(i).RegionType = 2
+        Next
+        For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).StageEnd = 2 : Next
+        For i As Integer = 1 To UBound(Loads) : Loads(i).StageEnd = 2 : Next
+    End Sub
+
     ''' <summary>The number of the node at (x, y), whether or not the mesh was renumbered.</summary>
     Public Function NodeAt(ByVal x As Double, ByVal y As Double) As Integer
         Return Array.FindIndex(Nodes, Function(n) n.XCoordinate = x AndAlso n.YCoordinate = y)
@@ -251,11 +287,11 @@ Public Module ExampleModel
         Return New Solver(analysis, Nodes, Elements, Materials, HydraulicMaterials, StrengthMaterials, BeamMaterials,
             Stages, Geosynthetics, Bolts, LinerNodes, LinerElements, FixedNodes, FixedPotentials, Prescribed, Springs,
             SeismicStages, Loads, DistributedLoads, GravitationalLoads, SinkLoads, GWT, Prop,
-            NoRegions:=1, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=1,
+            NoRegions:=NoRegions, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=1,
             GravityLoads:=GravityLoads, SteadyState:=False, Penalty_Seepage:=1.0E+20, Air_Type:=0, PorePressureEffect:=PorePressureEffect,
             ResetDisplacementsToZero:=False, PseudoHorizontalAccelerationFactor:=0, PseudoVerticalAccelerationFactor:=0,
             SeismicForceEvaluation:=0, NMODES:=3, SeismicModalShape:=1, AverageInterfaces:=0, WaterStrategy:=WaterStrategy,
-            WaterInfluence:=WaterInfluence, PHI_C_REDUCTION:=0, LoadIncrement:=1, MaxIter:=MaxIter, Tol:=Tol, NoIncrements:=NoIncrements,
+            WaterInfluence:=WaterInfluence, PHI_C_REDUCTION:=PhiCReduction, LoadIncrement:=LoadIncrement, MaxIter:=MaxIter, Tol:=Tol, NoIncrements:=NoIncrements,
             InitFos:=1, AdjustLoadFactor:=False, ItersD:=10, UpdateStiffness:=1, MohrCoulomb_ReturnAlgorithm:=1,
             VonMisses_ReturnAlgorithm:=1, YieldSurfaceReturnErrorTolerance:=0.0001, MaxPlasticIterations:=50, StageStart:=1,
             GWTAnalysis:=False, UnitWeightPoreWater:=9.81, noIteration_FreeSurface:=10, InsertReactions:=False,

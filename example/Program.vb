@@ -30,7 +30,10 @@ Module Program
         Dim bandBefore As Integer = ExampleModel.HalfBand(ExampleModel.Elements)
         ExampleModel.Renumber()
         Console.WriteLine("Half band width: " & bandBefore & " before renumbering, " & ExampleModel.HalfBand(ExampleModel.Elements) & " after (e = " & Module_VariabiliPubbliche.e & ", LSB = " & ExampleModel.LSB & ")")
-        If args.Length > 1 Then ExampleModel.SolutionType = CShort(args(1))
+        Dim nonlinear As Boolean = analysis = Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity OrElse analysis = Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability OrElse analysis = Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction
+        If args.Length > 1 AndAlso nonlinear Then ExampleModel.WaterStrategy = CShort(args(1))
+        If args.Length > 1 AndAlso Not nonlinear Then ExampleModel.SolutionType = CShort(args(1))
+        If nonlinear Then ExampleModel.UseStrengthMaterial(analysis)
         If analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseFixedNodes()
         If analysis = Solver.TipiAnalisi.LinearAnalysis OrElse analysis = Solver.TipiAnalisi.ModalAnalysis Then ExampleModel.UseBolt()
         If analysis >= Solver.TipiAnalisi.SteadyStateAnalysisFull Then ExampleModel.UseWaterTable()
@@ -51,6 +54,7 @@ Module Program
         Else
             PrintDisplacements(r)
         End If
+        If nonlinear Then PrintSteps(r)
         PrintSegments(r)
         Console.WriteLine("Progress events: " & EventCount)
     End Sub
@@ -88,6 +92,15 @@ Module Program
         Console.WriteLine(" step   t (s)       ux (m)     ax (m/s2)")
         For k As Integer = 1 To UBound(g, 2) \ 6 Step 3
             Console.WriteLine(String.Format("{0,5} {1,7:F2} {2,12:G4} {3,12:G4}", k, g(1, 6 * k - 5), g(3, 6 * k - 5), g(3, 6 * k - 1)))
+        Next
+    End Sub
+
+    ''' <summary>ResultGrid18: one row per increment or safety factor.</summary>
+    Private Sub PrintSteps(ByVal r As Solver.RisultatiAnalisi)
+        Dim g = r.Frm_NonlinearRepot_VSFlexGrid1
+        Console.WriteLine("Step   factor  iterations  max displacement (cm)  status")
+        For i As Integer = 1 To UBound(g, 1)
+            Console.WriteLine(String.Format("{0,4} {1,8} {2,11} {3,22} {4,7}", i, g(i, 0), g(i, 1), g(i, 2), g(i, 3)))
         Next
     End Sub
 
