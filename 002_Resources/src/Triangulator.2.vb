@@ -76,6 +76,89 @@ Partial Friend Class Triangulator
     End Sub
 
     ''' <summary>
+    ''' Lists the vertices of each polygon in cycle order from hvl: ivrt(xivrt(p) .. xivrt(p + 1) - 1)
+    ''' for polygon p, so xivrt has npolg + 1 entries, and area(p) is the polygon's area. With hflag it
+    ''' also sets the squared length floors read by SelectPeakIndex and ComputeCentroidMoments:
+    ''' widsq(p), the squared width of polygon p over its vertices below Center - Tolerance; edgval(i),
+    ''' the squared length of the edge from ivrt(i) to the next vertex; vrtval(v), the smallest edgval
+    ''' of the edges at vertex v. Each array is addressed as a(k + offset - 1). wk holds one polygon's
+    ''' x values and then its y values, so ErrorCode 7 means maxwk is below twice a polygon's size.
+    ''' </summary>
+    Public Sub BuildInitialMesh(ByRef hflag As Boolean, ByRef nvc As Integer, ByRef npolg As Integer, ByRef maxwk As Integer,
+                                ByRef vcl As Double(,), ByRef hvl As Integer(), ByRef pvl As Integer(,), ByRef iang As Double(),
+                                ByRef ivrt As Integer(), ByVal ivrtOff As Integer, ByRef xivrt As Integer(), ByVal xivrtOff As Integer,
+                                ByRef widsq As Double(), ByVal widsqOff As Integer, ByRef edgval As Double(), ByVal edgvalOff As Integer,
+                                ByRef vrtval As Double(), ByVal vrtvalOff As Integer, ByRef area As Double(), ByRef wk As Double(), ByVal wkOff As Integer)
+        Dim vertexRow As Integer = 1
+        Dim nextRow As Integer = 3
+        Dim polygon, edge, position, first, count, kept, index, vertex, nextVertex, edgeStart, edgeEnd As Integer
+        Dim lengthSq As Double
+        Dim limit As Double = Center - Tolerance
+
+        If hflag Then
+            For vertex = 1 To nvc
+                vrtval(vertex + vrtvalOff - 1) = Double.MaxValue
+            Next
+        End If
+
+        position = 1
+        For polygon = 1 To npolg
+            xivrt(polygon + xivrtOff - 1) = position
+            first = position
+            edge = hvl(polygon)
+            Do
+                ivrt(position + ivrtOff - 1) = pvl(vertexRow, edge)
+                position += 1
+                edge = pvl(nextRow, edge)
+            Loop While edge <> hvl(polygon)
+            count = position - first
+
+            ' x values in wk(1 .. count) and y values in wk(count + 1 .. 2 * count), past wkOff - 1.
+            If 2 * count > maxwk Then
+                ErrorCode = 7
+                Return
+            End If
+            For index = 1 To count
+                vertex = ivrt(first + index - 1 + ivrtOff - 1)
+                wk(index + wkOff - 1) = vcl(1, vertex)
+                wk(count + index + wkOff - 1) = vcl(2, vertex)
+            Next
+            area(polygon) = 0.5 * Helpers(count, wk, wkOff, wk, count + wkOff)
+
+            If hflag Then
+                For index = first To position - 1
+                    vertex = ivrt(index + ivrtOff - 1)
+                    If index = position - 1 Then
+                        nextVertex = ivrt(first + ivrtOff - 1)
+                    Else
+                        nextVertex = ivrt(index + 1 + ivrtOff - 1)
+                    End If
+                    lengthSq = (vcl(1, nextVertex) - vcl(1, vertex)) ^ 2 + (vcl(2, nextVertex) - vcl(2, vertex)) ^ 2
+                    edgval(index + edgvalOff - 1) = lengthSq
+                    vrtval(vertex + vrtvalOff - 1) = Min(vrtval(vertex + vrtvalOff - 1), lengthSq)
+                    vrtval(nextVertex + vrtvalOff - 1) = Min(vrtval(nextVertex + vrtvalOff - 1), lengthSq)
+                Next
+
+                ' Only the corners below Center - Tolerance go to SearchNearestEdge, as ClipPolygon
+                ' and ComputeSubtreeSums pass only those to FindEndpoints.
+                kept = 0
+                edge = hvl(polygon)
+                Do
+                    If iang(edge) < limit Then
+                        kept += 1
+                        wk(kept + wkOff - 1) = vcl(1, pvl(vertexRow, edge))
+                        wk(count + kept + wkOff - 1) = vcl(2, pvl(vertexRow, edge))
+                    End If
+                    edge = pvl(nextRow, edge)
+                Loop While edge <> hvl(polygon)
+                SearchNearestEdge(kept, wk, wkOff, wk, count + wkOff, edgeStart, edgeEnd, widsq(polygon + widsqOff - 1))
+                If ErrorCode <> 0 Then Return
+            End If
+        Next
+        xivrt(npolg + 1 + xivrtOff - 1) = position
+    End Sub
+
+    ''' <summary>
     ''' order holds 0-based positions. values and xs, ys take 1-based node numbers through offset -
     ''' 1. A single best node is tried first, then pairs. secondIndex -1 marks a single result.
     ''' </summary>

@@ -326,6 +326,67 @@ Partial Friend Class Triangulator
         Next
     End Sub
 
+    ''' <summary>
+    ''' Hash table of edges for BuildIndexTable. The key of (a, b) is (min*n + max) Mod tableSize, the
+    ''' bucket heads are heads(0 .. tableSize - 1), and each entry is a column of entries: rows 1 and 2
+    ''' the end nodes (smaller first), row 3 the value, row 4 the next entry in the chain. A found edge
+    ''' returns its value in match and its entry goes onto the free list (row 4, head freeHead). An
+    ''' edge not found is stored, from the free list or else at last + 1, and match is 0. ErrorCode 1
+    ''' means the table is full.
+    ''' </summary>
+    Public Sub LookupEdge(ByRef a As Integer, ByRef b As Integer, ByRef value As Integer, ByRef n As Integer, ByRef tableSize As Integer,
+                          ByRef capacity As Integer, ByRef freeHead As Integer, ByRef last As Integer, ByRef heads As Integer(),
+                          ByRef entries As Integer(,), ByRef match As Integer)
+
+        Dim low, high, bucket, entry, previous As Integer
+
+        If a < b Then
+            low = a
+            high = b
+        Else
+            low = b
+            high = a
+        End If
+        bucket = (low * n + high) Mod tableSize
+        previous = 0
+        entry = heads(bucket)
+
+        Do While entry <> 0
+            If entries(1, entry) = low And entries(2, entry) = high Then
+                ' The pair is complete, so the entry leaves its chain for the free list.
+                match = entries(3, entry)
+                If previous = 0 Then
+                    heads(bucket) = entries(4, entry)
+                Else
+                    entries(4, previous) = entries(4, entry)
+                End If
+                entries(4, entry) = freeHead
+                freeHead = entry
+                Return
+            End If
+            previous = entry
+            entry = entries(4, entry)
+        Loop
+
+        If freeHead <> 0 Then
+            entry = freeHead
+            freeHead = entries(4, freeHead)
+        Else
+            If last >= capacity Then
+                ErrorCode = 1
+                Return
+            End If
+            last += 1
+            entry = last
+        End If
+        entries(1, entry) = low
+        entries(2, entry) = high
+        entries(3, entry) = value
+        entries(4, entry) = heads(bucket)
+        heads(bucket) = entry
+        match = 0
+    End Sub
+
     Public Sub ComputeSubtreeSums(ByRef nodeTotal As Integer,
                                   ByRef cycleCount As Integer,
                                   ByRef edgeTotal As Integer,

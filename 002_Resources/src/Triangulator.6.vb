@@ -661,7 +661,7 @@ Partial Friend Class Triangulator
             End If
         Next
         yOffset = workBase + pointCount + 1
-        FindExtremePair(kept, work, workBase + 1, work, yOffset, first, second, side)
+        FindEndpoints(kept, work, workBase + 1, work, yOffset, first, second, side)
         If ErrorCode = 0 Then
             ' first and second are positions in the kept list, ordered so first < second.
             If first > second Then

@@ -491,4 +491,75 @@ Partial Friend Class Triangulator
         Loop While Not (first = stopIndex And third = count)
     End Sub
 #End Region
+
+#Region "Ninth Subroutine FindEndpoints"
+    ''' <summary>
+    ''' Diameter of a convex polygon whose vertex i (1 to count, counter-clockwise) lies at
+    ''' xs(i + xOffset - 1): i1 and i2 are the two vertices farthest apart and diamSq their squared
+    ''' distance. The walk round the polygon is the one of SearchNearestEdge; each vertex reached
+    ''' opposite an edge is measured against both ends of that edge. A walk that overruns stops with
+    ''' ErrorCode 200.
+    ''' </summary>
+    Public Sub FindEndpoints(ByRef count As Integer, ByRef xs As Double(), xOffset As Integer, ByRef ys As Double(), yOffset As Integer, ByRef i1 As Integer, ByRef i2 As Integer, ByRef diamSq As Double)
+        Dim first As Integer, second As Integer, third As Integer, nextIndex As Integer, stopIndex As Integer
+        Dim area As Double, nextArea As Double
+        Dim lowerFactor As Double = 1.0 - Tolerance
+        Dim upperFactor As Double = 1.0 + Tolerance
+        first = count
+        second = 1
+        third = 2
+        area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+        Do
+            nextArea = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + 1 + xOffset - 1), ys(third + 1 + yOffset - 1))
+            If nextArea <= area * upperFactor Then
+                Exit Do
+            End If
+            area = nextArea
+            third = third + 1
+        Loop
+        stopIndex = third
+        diamSq = 0.0
+        MeasurePair(first, third, xs, xOffset, ys, yOffset, i1, i2, diamSq)
+        MeasurePair(second, third, xs, xOffset, ys, yOffset, i1, i2, diamSq)
+        Do
+            nextIndex = NextCyclicIndex(third + 1, 1, count)
+            nextArea = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(nextIndex + xOffset - 1), ys(nextIndex + yOffset - 1))
+            ' The same three cases as SearchNearestEdge: the far vertex moves, the edge moves, or
+            ' both move when the edge and the far edge are parallel.
+            If nextArea > area * upperFactor Then
+                third = third + 1
+                area = nextArea
+            ElseIf nextArea < area * lowerFactor Then
+                first = second
+                second = first + 1
+                area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+            Else
+                third = third + 1
+                first = second
+                second = first + 1
+                area = Orientation(xs(first + xOffset - 1), ys(first + yOffset - 1), xs(second + xOffset - 1), ys(second + yOffset - 1), xs(third + xOffset - 1), ys(third + yOffset - 1))
+            End If
+            If first > stopIndex Or third > count Then
+                ErrorCode = 200
+                Return
+            End If
+            ' The vertex before the far one is measured too, for when both moved past parallel edges.
+            If third - 1 > second Then MeasurePair(second, third - 1, xs, xOffset, ys, yOffset, i1, i2, diamSq)
+            MeasurePair(first, third, xs, xOffset, ys, yOffset, i1, i2, diamSq)
+            MeasurePair(second, third, xs, xOffset, ys, yOffset, i1, i2, diamSq)
+        Loop While Not (first = stopIndex And third = count)
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the pair (first, second) in i1, i2 when its squared distance beats diamSq.
+    ''' </summary>
+    Private Sub MeasurePair(ByVal first As Integer, ByVal second As Integer, ByRef xs As Double(), xOffset As Integer, ByRef ys As Double(), yOffset As Integer, ByRef i1 As Integer, ByRef i2 As Integer, ByRef diamSq As Double)
+        Dim distance As Double = (xs(first + xOffset - 1) - xs(second + xOffset - 1)) ^ 2 + (ys(first + yOffset - 1) - ys(second + yOffset - 1)) ^ 2
+        If distance > diamSq Then
+            diamSq = distance
+            i1 = first
+            i2 = second
+        End If
+    End Sub
+#End Region
 End Class

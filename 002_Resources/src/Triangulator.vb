@@ -212,6 +212,172 @@ Partial Friend Class Triangulator
     End Sub
 
     ''' <summary>
+    ''' Mode 1 of GenerateMesh: one outer loop (counter-clockwise) and nhole holes (clockwise), given
+    ''' one after another in vcl with their sizes in nvbc, make polygon 1 with vertex i on edge i. pvl
+    ''' rows: 1 vertex, 2 polygon, 3 successor edge, 4 twin edge (0, none). hvl(1) is the outer head
+    ''' edge and hvl(npolg + h) the head of hole h, whose edges also belong to polygon 1. iang(i) is the
+    ''' interior angle at vertex i, and holv gets the top and bottom edges of the holes from BuildHull.
+    ''' Error codes: 4 means hvl is too small, 5 pvl, 6 holv.
+    ''' </summary>
+    Public Sub InitializeBoundary(ByRef nhole As Integer, ByRef nvbc() As Integer, ByRef vcl(,) As Double, ByRef maxhv As Integer, ByRef maxpv As Integer, ByRef maxho As Integer,
+                                  ByRef nvc As Integer, ByRef npolg As Integer, ByRef nvert As Integer, ByRef nhola As Integer, ByRef regnum() As Integer,
+                                  ByRef hvl() As Integer, ByRef pvl(,) As Integer, ByRef iang() As Double, ByRef holv() As Integer)
+        Dim loopIdx, first, last, vertex As Integer
+
+        If nhole + 1 > maxhv Then
+            ErrorCode = 4
+            Return
+        End If
+        If nvc > maxpv Then
+            ErrorCode = 5
+            Return
+        End If
+        If nhole + nhole > maxho Then
+            ErrorCode = 6
+            Return
+        End If
+        npolg = 1
+        nvert = nvc
+        nhola = 0
+        regnum(1) = 1
+
+        first = 1
+        For loopIdx = 1 To nhole + 1
+            last = first + nvbc(loopIdx) - 1
+            hvl(loopIdx) = first
+            For vertex = first To last
+                pvl(1, vertex) = vertex
+                pvl(2, vertex) = 1
+                pvl(3, vertex) = vertex + 1
+                pvl(4, vertex) = 0
+            Next
+            pvl(3, last) = first
+            first = last + 1
+        Next
+        SetVertexAngles(nvert, vcl, pvl, iang)
+        If nhole > 0 Then BuildHull(nhole, vcl, hvl, npolg + 1, pvl, holv)
+    End Sub
+
+    ''' <summary>
+    ''' Mode 2 of GenerateMesh: ncur closed curves, each of nvbc(c) entries of ivrt taken one after
+    ''' another, with region code icur(c). A counter-clockwise curve makes a polygon with that code, a
+    ''' clockwise one a hole of the first polygon with the same code. A negative entry -v is vertex v
+    ''' where the edge to the next vertex is shared with another curve: the two are matched in the
+    ''' hash table (LookupEdge, tableSize buckets, edgeCount entries) and become twin edges. Edge k is
+    ''' ivrt entry k, and the rest is set as by InitializeBoundary; work(c) keeps the polygon of curve c,
+    ''' or minus its hole number. Error codes in errorValue: 3 means nvc is over capacity, 4 hvl is
+    ''' too small, 5 pvl, 6 holv.
+    ''' </summary>
+    Public Sub GenerateFromBoundary(ByRef nvc As Integer, ByRef vcl(,) As Double, ByRef capacity As Integer, ByRef ncur As Integer, ByRef nvbc() As Integer,
+                                    ByRef icur() As Integer, ByRef ivrt() As Integer, ByRef maxhv As Integer, ByRef maxpv As Integer, ByRef maxho As Integer,
+                                    ByRef npolg As Integer, ByRef nvert As Integer, ByRef nhole As Integer, ByRef nhola As Integer, ByRef regnum() As Integer,
+                                    ByRef hvl() As Integer, ByRef pvl(,) As Integer, ByRef iang() As Double, ByRef holv() As Integer, ByRef tableSize As Integer,
+                                    ByRef edgeCount As Integer, ByRef heads() As Integer, ByRef entries(,) As Integer, ByRef work() As Integer, ByRef errorValue As Integer)
+        Dim curve, first, last, entry, vertex, nextVertex, polygon, freeHead, lastEntry, match As Integer
+        Dim twiceArea As Double
+
+        If nvc > capacity Then
+            errorValue = 3
+            Return
+        End If
+        npolg = 0
+        nhole = 0
+        nhola = 0
+        nvert = 0
+        first = 1
+        For curve = 1 To ncur
+            last = first + nvbc(curve) - 1
+            ' The sign of the curve's area tells an outer boundary from a hole.
+            twiceArea = 0.0
+            For entry = first To last
+                vertex = Abs(ivrt(entry))
+                If entry = last Then nextVertex = Abs(ivrt(first)) Else nextVertex = Abs(ivrt(entry + 1))
+                twiceArea += vcl(1, vertex) * vcl(2, nextVertex) - vcl(1, nextVertex) * vcl(2, vertex)
+            Next
+            If twiceArea > 0.0 Then
+                npolg += 1
+                work(curve) = npolg
+                regnum(npolg) = icur(curve)
+            Else
+                nhole += 1
+                work(curve) = -nhole
+            End If
+            first = last + 1
+        Next
+        nvert = first - 1
+        If npolg + nhole > maxhv Then
+            errorValue = 4
+            Return
+        End If
+        If nvert > maxpv Then
+            errorValue = 5
+            Return
+        End If
+        If nhole + nhole > maxho Then
+            errorValue = 6
+            Return
+        End If
+
+        For entry = 0 To tableSize - 1
+            heads(entry) = 0
+        Next
+        freeHead = 0
+        lastEntry = 0
+        first = 1
+        For curve = 1 To ncur
+            last = first + nvbc(curve) - 1
+            If work(curve) > 0 Then
+                polygon = work(curve)
+                hvl(polygon) = first
+            Else
+                hvl(npolg - work(curve)) = first
+                polygon = 1
+                Do While regnum(polygon) <> icur(curve) And polygon < npolg
+                    polygon += 1
+                Loop
+            End If
+            For entry = first To last
+                pvl(1, entry) = Abs(ivrt(entry))
+                pvl(2, entry) = polygon
+                pvl(3, entry) = entry + 1
+                pvl(4, entry) = 0
+            Next
+            pvl(3, last) = first
+            For entry = first To last
+                If ivrt(entry) < 0 Then
+                    LookupEdge(pvl(1, entry), pvl(1, pvl(3, entry)), entry, nvc, tableSize, edgeCount, freeHead, lastEntry, heads, entries, match)
+                    If match > 0 Then
+                        pvl(4, entry) = match
+                        pvl(4, match) = entry
+                    End If
+                End If
+            Next
+            first = last + 1
+        Next
+        SetVertexAngles(nvert, vcl, pvl, iang)
+        If nhole > 0 Then BuildHull(nhole, vcl, hvl, npolg + 1, pvl, holv)
+    End Sub
+
+    ''' <summary>
+    ''' iang(e) = interior angle at the vertex of edge e, between its predecessor and successor
+    ''' vertices, for the edges 1 to nvert of closed cycles in pvl.
+    ''' </summary>
+    Private Sub SetVertexAngles(ByRef nvert As Integer, ByRef vcl(,) As Double, ByRef pvl(,) As Integer, ByRef iang() As Double)
+        Dim edge, previous, vertex, following As Integer
+        For edge = 1 To nvert
+            following = pvl(1, pvl(3, edge))
+            ' The predecessor of edge is the entry whose successor is edge.
+            previous = pvl(3, edge)
+            Do While pvl(3, previous) <> edge
+                previous = pvl(3, previous)
+            Loop
+            previous = pvl(1, previous)
+            vertex = pvl(1, edge)
+            iang(edge) = VertexAngle(vcl(1, previous), vcl(2, previous), vcl(1, vertex), vcl(2, vertex), vcl(1, following), vcl(2, following))
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Returns the smallest entry of the ascending table that is at least target, clamped to
     ''' 17..14011. For example, 200 gives 211 and 20000 gives 14011. target is not modified.
     ''' </summary>
