@@ -121,6 +121,47 @@ Public Module ExampleModel
     End Sub
 
     ''' <summary>
+    ''' Meshes the block's rectangle as the application does, with Triangulator.GenerateMesh (mode 1, one
+    ''' outer loop, about 40 triangles, hflag on): the loop runs counter-clockwise through the boundary
+    ''' nodes of the grid, which keep their coordinates, so supports and loads move to their new node
+    ''' numbers; nodes added on the base and sides get supports. Nodes and Elements become the generated
+    ''' 3-node triangles; Renumber renumbers them.
+    ''' </summary>
+    Public Sub MeshRegion()
+        Dim coords(2, 5000) As Double, tri(3, 8000) As Integer, markers(8000) As Integer, regions(350) As Integer
+        Dim ring = Enumerable.Range(1, UBound(Nodes)).Where(Function(n) Nodes(n).XCoordinate Mod Width = 0 OrElse Nodes(n).YCoordinate Mod Height = 0).
+            OrderBy(Function(n) Math.Atan2(Nodes(n).YCoordinate - Height / 2, Nodes(n).XCoordinate - Width / 2)).ToArray()
+        Dim count As Integer = ring.Length, elementCount, polygonCount As Integer, sizes() As Integer = {0, count}, newOf(UBound(Nodes)) As Integer
+        For k As Integer = 1 To count
+            coords(1, k) = Nodes(ring(k - 1)).XCoordinate : coords(2, k) = Nodes(ring(k - 1)).YCoordinate : newOf(ring(k - 1)) = k
+        Next
+        Call New Triangulator().GenerateMesh(count, coords, elementCount, tri, 1.0, 30.0, 20.0, 0.5, 1.5, 50, 40, 1, sizes, markers, markers, 1, markers, regions, polygonCount)
+        ReDim Nodes(count)
+        For n As Integer = 1 To count
+            Nodes(n).XCoordinate = coords(1, n) : Nodes(n).YCoordinate = coords(2, n) : Nodes(n).Name = n
+        Next
+        ReDim Elements(elementCount)
+        Dim e As Integer = 0
+        While e < elementCount
+            AddTriangle(e, tri(1, e + 1), tri(2, e + 1), tri(3, e + 1))
+        End While
+        For i As Integer = 1 To UBound(Prescribed) : Prescribed(i).Name = newOf(Prescribed(i).Name) : Next
+        For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).Name = newOf(FixedNodes(i).Name) : Next
+        For i As Integer = 1 To UBound(Loads) : Loads(i).Name = newOf(Loads(i).Name) : Next
+        ' Nodes added on the base and on the sides get the supports of the grid's nodes there.
+        For n As Integer = ring.Length + 1 To count
+            If Nodes(n).YCoordinate = 0 Then
+                ReDim Preserve Prescribed(UBound(Prescribed) + 1)
+                With Prescribed(UBound(Prescribed))
+                    .Name = n : .X = "0" : .Y = "0" : .StageStart = 1 : .StageEnd = 1
+                End With
+            ElseIf Nodes(n).XCoordinate Mod Width = 0 Then
+                AddFixedNode(n, ResourceToken(19805), "")
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Renumbers the mesh as the application does: stores it in Module_VariabiliPubbliche (d, cy,
     ''' cz), calls TriangulationDriver.Triangulate and takes back cy and cz, and LSB from e = half
     ''' band + 1 in nodes. Supports and loads follow their nodes, found again by their coordinates.

@@ -26,6 +26,7 @@ Module Program
         Dim analysis As Solver.TipiAnalisi = Solver.TipiAnalisi.LinearAnalysis
         If args.Length > 0 Then analysis = [Enum].Parse(Of Solver.TipiAnalisi)(args(0))
         ExampleModel.Build()
+        ExampleModel.MeshRegion()
         Dim bandBefore As Integer = ExampleModel.HalfBand(ExampleModel.Elements)
         ExampleModel.Renumber()
         Console.WriteLine("Half band width: " & bandBefore & " before renumbering, " & ExampleModel.HalfBand(ExampleModel.Elements) & " after (e = " & Module_VariabiliPubbliche.e & ", LSB = " & ExampleModel.LSB & ")")
