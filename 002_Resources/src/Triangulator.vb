@@ -264,8 +264,8 @@ Partial Friend Class Triangulator
     ''' clockwise one a hole of the first polygon with the same code. A negative entry -v is vertex v
     ''' where the edge to the next vertex is shared with another curve: the two are matched in the
     ''' hash table (LookupEdge, tableSize buckets, edgeCount entries) and become twin edges. Edge k is
-    ''' ivrt entry k, and the rest is set as by InitializeBoundary; work(c) keeps the polygon of curve c,
-    ''' or minus its hole number. Error codes in errorValue: 3 means nvc is over capacity, 4 hvl is
+    ''' ivrt entry k, and the rest is set as by InitializeBoundary (nhola stays 0: every clockwise curve
+    ''' is a hole joined by ExploreBranches); work(c) keeps the polygon of curve c, or minus its hole number. Error codes in errorValue: 3 means nvc is over capacity, 4 hvl is
     ''' too small, 5 pvl, 6 holv.
     ''' </summary>
     Public Sub GenerateFromBoundary(ByRef nvc As Integer, ByRef vcl(,) As Double, ByRef capacity As Integer, ByRef ncur As Integer, ByRef nvbc() As Integer,
