@@ -194,7 +194,15 @@ Public Module ExampleModel
         End While
         For i As Integer = 1 To UBound(Prescribed) : Prescribed(i).Name = newOf(Prescribed(i).Name) : Next
         For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).Name = newOf(FixedNodes(i).Name) : Next
-        For i As Integer = 1 To UBound(Loads) : Loads(i).Name = newOf(Loads(i).Name) : Next
+        ' The top load (its total kept) is spread over every top node by its tributary length.
+        Dim total As Double = Loads.Sum(Function(l) l.YCoordinate)
+        Dim top = Enumerable.Range(1, count).Where(Function(n) Nodes(n).YCoordinate = Height).OrderBy(Function(n) Nodes(n).XCoordinate).ToArray()
+        ReDim Loads(top.Length)
+        For i As Integer = 1 To top.Length
+            Dim left As Double = Nodes(top(Math.Max(i - 2, 0))).XCoordinate, right As Double = Nodes(top(Math.Min(i, top.Length - 1))).XCoordinate
+            Loads(i).Name = top(i - 1) : Loads(i).YCoordinate = total * (right - left) / 2 / Width
+            Loads(i).StageStart = 1 : Loads(i).StageEnd = 1
+        Next
         ' Nodes added on the base and on the sides get the supports of the grid's nodes there.
         For n As Integer = ring.Length + 1 To count
             If Nodes(n).YCoordinate = 0 Then
@@ -310,8 +318,9 @@ Public Module ExampleModel
         Stages(2).Name = 2 : GravitationalLoads(2).Name = 2 : SeismicStages(2).Name = 2
         Stages(2).Region(2) = ResourceToken(19606)
         NoRegions = 2
-        For i As Integer = UBound(Elements) - Columns + 1 To UBound(Elements)
-            Elements(i).RegionType = 2
+        For i As Integer = 1 To UBound(Elements)
+            Dim corners = Elements(i).Nodes.Skip(1).Take(3)
+            If corners.Average(Function(n) Nodes(n).XCoordinate) > Width / 2 AndAlso corners.Average(Function(n) Nodes(n).YCoordinate) > Height / 2 Then Elements(i).RegionType = 2
         Next
         For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).StageEnd = 2 : Next
         For i As Integer = 1 To UBound(Loads) : Loads(i).StageEnd = 2 : Next
