@@ -11,7 +11,7 @@ Public Module ExampleModel
     Public Width As Double = 4, Height As Double = 2
     Public Nodes() As Node_Type
     Public Elements() As Element_Type
-    Public ElementType As Short = 1
+    Public ElementType As Short
     Public LSB As Integer
     ' The model and its settings: Build gives each its default.
     Public Materials() As Material_Type
@@ -63,7 +63,7 @@ Public Module ExampleModel
         ReDim DistributedLoads(0), GravitationalLoads(1), SinkLoads(0), GWT(0), Prop(15, 1)
         SolutionType = 2 : GravityLoads = False : WaterStrategy = 2 : MassType = 2 : ModalCombo = ResourceToken(20257)
         NoIncrements = 1 : MaxIter = 50 : Tol = 0.001 : BackupGroundWaterTable = Nothing
-        PorePressureEffect = False : WaterInfluence = 1 : NoRegions = 1 : LoadIncrement = 1 : PhiCReduction = 0
+        PorePressureEffect = False : WaterInfluence = 1 : NoRegions = 1 : LoadIncrement = 1 : PhiCReduction = 0 : ElementType = 1
         SeismicInput = 1 : Earthquakes = 0 : DampingMethod = "" : GroundAccelerations = New List(Of Single())
         ReDim DTIM(0), nStep(0), PGATime(0), GOverGmax(0, 0), DampingCurve(0, 0), StrainCurve(0, 0)
         ReDim PrescribedAccelerations(0), DynamicLoads(0), MonitorisedNodes(0)
