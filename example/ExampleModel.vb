@@ -333,7 +333,6 @@ Public Module ExampleModel
 
     ''' <summary>Hands the whole model to Solver.</summary>
     Public Function CreateSolver(ByVal analysis As Solver.TipiAnalisi) As Solver
-        Dim noD(0) As Double, noI(0) As Integer, noS(0) As Single, noSh(0) As Short
         Return New Solver(analysis, Nodes, Elements, Materials, HydraulicMaterials, StrengthMaterials, BeamMaterials,
             Stages, Geosynthetics, Bolts, LinerNodes, LinerElements, FixedNodes, FixedPotentials, Prescribed, Springs,
             SeismicStages, Loads, DistributedLoads, GravitationalLoads, SinkLoads, GWT, Prop,
