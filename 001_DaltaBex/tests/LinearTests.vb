@@ -5,13 +5,16 @@ Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-Public Class LinearTests
-    Private Shared Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
+''' <summary>Runs the example's model through Solver as the example does and returns the results.</summary>
+Friend Module ExampleRuns
+    Public Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
         Dim s As Solver = ExampleModel.CreateSolver(analysis)
         s.Calcola(CancellationToken.None)
         Return s.GeneraRisultati()
     End Function
+End Module
 
+Public Class LinearTests
     <Fact>
     Public Sub LinearAnalysisSettlesTheTopAndBothSolversAgree()
         ExampleModel.Build()

@@ -4,12 +4,6 @@ Imports Example
 Imports Xunit
 
 Public Class NonlinearTests
-    Private Shared Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
-        Dim s As Solver = ExampleModel.CreateSolver(analysis)
-        s.Calcola(CancellationToken.None)
-        Return s.GeneraRisultati()
-    End Function
-
     ''' <summary>
     ''' Runs the example's nonlinear model and checks ResultGrid18: five rows, each with the
     ''' solver's converged token, the last one's largest displacement equal to the largest of the

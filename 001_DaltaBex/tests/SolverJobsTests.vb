@@ -4,12 +4,6 @@ Imports Example
 Imports Xunit
 
 Public Class SolverJobsTests
-    Private Shared Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
-        Dim s As Solver = ExampleModel.CreateSolver(analysis)
-        s.Calcola(CancellationToken.None)
-        Return s.GeneraRisultati()
-    End Function
-
     Private Shared Function Eigenvalue(ByVal r As Solver.RisultatiAnalisi, ByVal mode As Integer) As Double
         Return CDbl(r.Frm_ModalShapes_VSFlexGrid1(UBound(ExampleModel.Nodes) + 3, 2 * mode))
     End Function

@@ -4,12 +4,6 @@ Imports Example
 Imports Xunit
 
 Public Class SteadyStateTests
-    Private Shared Function Run(ByVal analysis As Solver.TipiAnalisi) As Solver.RisultatiAnalisi
-        Dim s As Solver = ExampleModel.CreateSolver(analysis)
-        s.Calcola(CancellationToken.None)
-        Return s.GeneraRisultati()
-    End Function
-
     <Fact>
     Public Sub OnlyGWTIsHydrostaticAndALinearAnalysisTakesItsPressures()
         ExampleModel.Build()
