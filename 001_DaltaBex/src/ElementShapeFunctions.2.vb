@@ -217,10 +217,9 @@ Partial Friend Module ElementShapeFunctions
                 ' 0, so A = 0, B = 16 and C = 8.
                 B = ay0 * ax3 + ax1 * ay2 - ax2 * ay1 + 4 * X1 * ay3 - ax0 * ay3 - 4 * Y1 * ax3
                 C = ay0 * ax1 + 4 * ay1 * X1 - ay1 * ax0 - 4 * Y1 * ax1
-                ' Any nonzero A, however small, takes the quadratic branch. The tolerance test
-                ' below is reached only when A is exactly zero, as for a parallelogram, where ax3
-                ' and ay3 vanish.
-                If A <> 0 Then
+                ' An A whose size is below the tolerance takes the linear branch, as for a
+                ' parallelogram, where ax3 and ay3 vanish.
+                If Math.Abs(A) >= 1.0E-10 Then
                     root1 = (-B + Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     root2 = (-B - Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     ' root1 is kept when it lies in -1..1. Otherwise root2 is taken without a
@@ -268,7 +267,7 @@ Partial Friend Module ElementShapeFunctions
                 A = ax3 * ay2 - ay3 * ax2
                 B = ay0 * ax3 + ax1 * ay2 - ax2 * ay1 + 4 * X2 * ay3 - ax0 * ay3 - 4 * Y2 * ax3
                 C = ay0 * ax1 + 4 * ay1 * X2 - ay1 * ax0 - 4 * Y2 * ax1
-                If A <> 0 Then
+                If Math.Abs(A) >= 1.0E-10 Then
                     root1 = (-B + Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     root2 = (-B - Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     If root1 >= -1 And root1 <= 1 Then
@@ -344,7 +343,7 @@ Partial Friend Module ElementShapeFunctions
                 A = ax3 * ay2 - ay3 * ax2
                 B = ay0 * ax3 + ax1 * ay2 - ax2 * ay1 + 4 * X1 * ay3 - ax0 * ay3 - 4 * Y1 * ax3
                 C = ay0 * ax1 + 4 * ay1 * X1 - ay1 * ax0 - 4 * Y1 * ax1
-                If A <> 0 Then
+                If Math.Abs(A) >= 1.0E-10 Then
                     root1 = (-B + Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     root2 = (-B - Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     If root1 >= -1 And root1 <= 1 Then
@@ -395,7 +394,7 @@ Partial Friend Module ElementShapeFunctions
                 A = ax3 * ay2 - ay3 * ax2
                 B = ay0 * ax3 + ax1 * ay2 - ax2 * ay1 + 4 * X2 * ay3 - ax0 * ay3 - 4 * Y2 * ax3
                 C = ay0 * ax1 + 4 * ay1 * X2 - ay1 * ax0 - 4 * Y2 * ax1
-                If A <> 0 Then
+                If Math.Abs(A) >= 1.0E-10 Then
                     root1 = (-B + Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     root2 = (-B - Math.Sqrt(Math.Pow(B, 2) - 4 * A * C)) / (2 * A)
                     If root1 >= -1 And root1 <= 1 Then
