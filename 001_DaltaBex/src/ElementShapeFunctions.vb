@@ -219,7 +219,7 @@ Partial Module ElementShapeFunctions
         quadC = ySum * xXi + 4 * yXi * x1 - yXi * xSum - 4 * y1 * xXi
         ' Reset so eta has a defined value on every path.
         eta = 0
-        If quadA <> 0 Then
+        If Math.Abs(quadA) >= 0.0000000001 Then
             rootPlus = (-quadB + Sqrt(quadB ^ 2.0F - 4 * quadA * quadC)) / (2 * quadA)
             rootMinus = (-quadB - Sqrt(quadB ^ 2.0F - 4 * quadA * quadC)) / (2 * quadA)
             Dim rootChoice As Integer
@@ -270,7 +270,7 @@ Partial Module ElementShapeFunctions
         quadC = ySum * xXi + 4 * yXi * x2 - yXi * xSum - 4 * y2 * xXi
         ' A separate variable, so the second point never inherits the first point's eta.
         Dim eta2 As Double = 0
-        If quadA <> 0 Then
+        If Math.Abs(quadA) >= 0.0000000001 Then
             rootPlus = (-quadB + Sqrt(quadB ^ 2.0F - 4 * quadA * quadC)) / (2 * quadA)
             rootMinus = (-quadB - Sqrt(quadB ^ 2.0F - 4 * quadA * quadC)) / (2 * quadA)
             Dim rootChoice As Integer
@@ -322,7 +322,7 @@ Partial Module ElementShapeFunctions
         FiniteElementMath.MultiplyMatrices(transposed, sourceMatrix, product, dimB, dimA, dimC)
         dimC = 16
         dimA = 4
-        dimB = 12
+        dimB = 16
         FiniteElementMath.MultiplyMatrices(product, shapeMatrix, result, dimC, dimA, dimB)
     End Sub
     ''' <summary>
