@@ -40,13 +40,14 @@ Partial Module ElementSolver
         m1(2, 4) = 1
         m1(4, 2) = 1
         m1(4, 4) = 1
-        ' With zero mean stress, m1 is left as unscaled ones and m2, m3 stay all zero.
-        If 9 * sigm = 0 Then Exit Sub
-        For i = 1 To 4
-            For j = 1 To 4
-                m1(i, j) = m1(i, j) / (9 * sigm)
-            Next j
-        Next i
+        ' With zero mean stress, m1 is left as unscaled ones.
+        If 9 * sigm <> 0 Then
+            For i = 1 To 4
+                For j = 1 To 4
+                    m1(i, j) = m1(i, j) / (9 * sigm)
+                Next j
+            Next i
+        End If
         m2(1, 1) = 0.666666666666
         m2(2, 2) = 0.666666666666
         m2(4, 4) = 0.666666666666
