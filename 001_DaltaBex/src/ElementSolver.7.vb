@@ -209,7 +209,7 @@ Partial Module ElementSolver
                 qa = axXiEta * ayEta - ayXiEta * axEta
                 qb = sumY1 * axXiEta + axXi * ayEta - axEta * ayXi + 4.0# * x1 * ayXiEta - ax0 * ayXiEta - 4.0# * Y1 * axXiEta
                 qc = sumY1 * axXi + 4.0# * ayXi * x1 - ayXi * ax0 - 4.0# * Y1 * axXi
-                If qa <> 0.0# Then
+                If Abs(qa) >= 1.0E-10 Then
                     root1 = (-qb + Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     root2 = (-qb - Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     Dim rootSel As Integer
@@ -227,7 +227,7 @@ Partial Module ElementSolver
                         eta1 = root2
                     End If
                 ElseIf Abs(qa) < 1.0E-10 Then
-                    ' This branch is reached only when qa is exactly zero, for example in a
+                    ' This branch is reached when qa is zero or nearly zero, for example in a
                     ' parallelogram where the xi*eta terms cancel, so the equation is linear in
                     ' eta. Example: for the square (0,0),(2,0),(2,2),(0,2) and y = 0.5, qb = 16
                     ' and qc = 8, so eta = -0.5. If qb is also zero, the division yields Infinity
@@ -262,7 +262,7 @@ Partial Module ElementSolver
                 qa = axXiEta * ayEta - ayXiEta * axEta
                 qb = sumY2 * axXiEta + axXi * ayEta - axEta * ayXi + 4.0# * x2 * ayXiEta - ax0 * ayXiEta - 4.0# * Y2 * axXiEta
                 qc = sumY2 * axXi + 4.0# * ayXi * x2 - ayXi * ax0 - 4.0# * Y2 * axXi
-                If qa <> 0.0# Then
+                If Abs(qa) >= 1.0E-10 Then
                     root1 = (-qb + Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     root2 = (-qb - Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     Dim rootSel As Integer
@@ -338,7 +338,7 @@ Partial Module ElementSolver
                 qa = axXiEta * ayEta - ayXiEta * axEta
                 qb = sumY1 * axXiEta + axXi * ayEta - axEta * ayXi + 4.0# * x1 * ayXiEta - ax0 * ayXiEta - 4.0# * Y1 * axXiEta
                 qc = sumY1 * axXi + 4.0# * ayXi * x1 - ayXi * ax0 - 4.0# * Y1 * axXi
-                If qa <> 0.0# Then
+                If Abs(qa) >= 1.0E-10 Then
                     root1 = (-qb + Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     root2 = (-qb - Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     Dim rootSel As Integer
@@ -394,7 +394,7 @@ Partial Module ElementSolver
                 qa = axXiEta * ayEta - ayXiEta * axEta
                 qb = sumY2 * axXiEta + axXi * ayEta - axEta * ayXi + 4.0# * x2 * ayXiEta - ax0 * ayXiEta - 4.0# * Y2 * axXiEta
                 qc = sumY2 * axXi + 4.0# * ayXi * x2 - ayXi * ax0 - 4.0# * Y2 * axXi
-                If qa <> 0.0# Then
+                If Abs(qa) >= 1.0E-10 Then
                     root1 = (-qb + Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     root2 = (-qb - Sqrt(qb ^ 2 - 4.0# * qa * qc)) / (2.0# * qa)
                     Dim rootSel As Integer
