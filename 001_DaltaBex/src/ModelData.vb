@@ -119,6 +119,7 @@ Module ModelData
       Counter5 = 0
       ResultGrid18 = Nothing
       ' These lists must be recreated with New before the next Add.
+      VectorList = Nothing
       MatrixList = Nothing
       GridList = Nothing
       PrescribedAccelerations = Nothing
