@@ -453,8 +453,8 @@ Friend Module SpectrumSolver
                     boltConnectivity(boltCount, 11) = dofX(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(3)).LocalName)
                     boltConnectivity(boltCount, 12) = dofY(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(3)).LocalName)
                     FemKernels.ComputeColumnHeights(profile, boltConnectivity, 12, boltCount)
-                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 6) Then
-                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 6)
+                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 12) Then
+                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 12)
                     End If
                 End If
                 If SolverState.Mode = 2 Then
@@ -483,8 +483,8 @@ Friend Module SpectrumSolver
                     boltConnectivity(boltCount, 23) = dofX(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(6)).LocalName)
                     boltConnectivity(boltCount, 24) = dofY(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(6)).LocalName)
                     FemKernels.ComputeColumnHeights(profile, boltConnectivity, 24, boltCount)
-                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 12) Then
-                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 12)
+                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 24) Then
+                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 24)
                     End If
                 End If
                 If SolverState.Mode = 3 Then
@@ -505,8 +505,8 @@ Friend Module SpectrumSolver
                     boltConnectivity(boltCount, 15) = dofX(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(4)).LocalName)
                     boltConnectivity(boltCount, 16) = dofY(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(4)).LocalName)
                     FemKernels.ComputeColumnHeights(profile, boltConnectivity, 16, boltCount)
-                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 8) Then
-                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 8)
+                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 16) Then
+                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 16)
                     End If
                 End If
                 If SolverState.Mode = 4 Then
@@ -543,8 +543,8 @@ Friend Module SpectrumSolver
                     boltConnectivity(boltCount, 31) = dofX(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(8)).LocalName)
                     boltConnectivity(boltCount, 32) = dofY(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(item).PlaneElement(2)).Nodes(8)).LocalName)
                     FemKernels.ComputeColumnHeights(profile, boltConnectivity, 32, boltCount)
-                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 16) Then
-                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 16)
+                    If bandwidth < ComputeBandwidth(boltConnectivity, boltCount, 32) Then
+                        bandwidth = ComputeBandwidth(boltConnectivity, boltCount, 32)
                     End If
                 End If
             End If
