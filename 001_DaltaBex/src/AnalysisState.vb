@@ -2359,7 +2359,7 @@ Module AnalysisState
                 For elem = 1 To UBound(ModelData.LinerElements, 1)
                     If ModelData.LinerElements(elem).Stage <= stage Then
                         If linerNode = ModelData.LinerElements(elem).LNodes(1) Or linerNode = ModelData.LinerElements(elem).LNodes(2) Then
-                            If ModelData.NodeNumbers(ModelData.NodeLiners(idx).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(idx).GlobalNode > UBound(ModelData.Nodes, 1) Then
+                            If ModelData.NodeLiners(idx).GlobalNode > UBound(ModelData.Nodes, 1) OrElse ModelData.NodeNumbers(ModelData.NodeLiners(idx).GlobalNode).LocalName = 0 Then
                                 equationCount += 3
                             Else
                                 equationCount += 1

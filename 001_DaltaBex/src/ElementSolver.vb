@@ -245,7 +245,7 @@ Partial Module ElementSolver
                             ' into NodeNumbers even when it is beyond UBound(Nodes). A liner node
                             ' off the mesh adds 3 unknowns, one on a mesh node adds 1. For
                             ' example, one of each gives nExtra = 4 and lZE = 2 * nNodes + 4.
-                            If ModelData.NodeNumbers(ModelData.NodeLiners(j).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(j).GlobalNode > UBound(ModelData.Nodes) Then
+                            If ModelData.NodeLiners(j).GlobalNode > UBound(ModelData.Nodes) OrElse ModelData.NodeNumbers(ModelData.NodeLiners(j).GlobalNode).LocalName = 0 Then
                                 nExtra = nExtra + 3
                             Else
                                 nExtra = nExtra + 1

@@ -98,7 +98,7 @@ Partial Friend Module PlasticAnalysis
                 For j = 1 To UBound(ModelData.LinerElements, 1)
                     If ModelData.LinerElements(j).Stage <= stage Then
                         If localNode = ModelData.LinerElements(j).LNodes(1) Or localNode = ModelData.LinerElements(j).LNodes(2) Then
-                            If ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) Then
+                            If ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) OrElse ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Then
                                 extraDofs += 3
                             Else
                                 extraDofs += 1

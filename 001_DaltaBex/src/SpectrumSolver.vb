@@ -118,7 +118,7 @@ Friend Module SpectrumSolver
                 For i = 1 To UBound(ModelData.LinerElements)
                     If ModelData.LinerElements(i).Stage <= stage Then
                         If linerNode = ModelData.LinerElements(i).LNodes(1) Or linerNode = ModelData.LinerElements(i).LNodes(2) Then
-                            If ModelData.NodeNumbers(ModelData.NodeLiners(j).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(j).GlobalNode > UBound(ModelData.Nodes) Then
+                            If ModelData.NodeLiners(j).GlobalNode > UBound(ModelData.Nodes) OrElse ModelData.NodeNumbers(ModelData.NodeLiners(j).GlobalNode).LocalName = 0 Then
                                 extraDof = CShort(extraDof + 3)
                             Else
                                 extraDof = CShort(extraDof + 1)

@@ -271,7 +271,7 @@ Friend Module SystemAssembler
             ' Each liner entry has three equations. When its node is a soil node with a local
             ' number, it shares that node's x and y equations and only the third is new. Otherwise
             ' all three are new and follow on from offset.
-            If ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) Then
+            If ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) OrElse ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Then
                 ' The equations for liner i would be 3i-2, 3i-1 and 3i, less the ones already
                 ' taken from soil nodes, shifted by offset.
                 SolverState.Buffer(i) = 3 * i - 2 - skipped + offset

@@ -292,8 +292,8 @@ Friend Module SolverState
         End If
 
         ' segmentForces is allocated only at stage 1, so it carries over from one stage to the
-        ' next. Both result grids are reallocated on every stage, which drops the previous stage's
-        ' contents. With 3 stages the column upper bound is 6 * 3 = 18, giving 19 columns.
+        ' next. Both result grids are also allocated only at stage 1, so every stage's columns
+        ' are kept. With 3 stages the column upper bound is 6 * 3 = 18, giving 19 columns.
         For stage = 1 To CShort(UBound(ModelData.Stages, 1))
             If stage = 1 Then
                 segmentForces = New Double(UBound(ElementShapeFunctions.Segments, 1), 6) {}
@@ -302,10 +302,10 @@ Friend Module SolverState
                         segmentForces(i, j) = 0
                     Next
                 Next
-            End If
 
-            ModelData.ResultGrid12 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
-            ModelData.ResultGrid4 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
+                ModelData.ResultGrid12 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
+                ModelData.ResultGrid4 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
+            End If
 
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))
             ' Node numbering is rebuilt for each stage before the active nodes and elements are
@@ -334,7 +334,7 @@ Friend Module SolverState
                 For j = 1 To CShort(UBound(ModelData.LinerElements, 1))
                     If ModelData.LinerElements(j).Stage <= stage Then
                         If linerNode = ModelData.LinerElements(j).LNodes(1) Or linerNode = ModelData.LinerElements(j).LNodes(2) Then
-                            If ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Or ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) Then
+                            If ModelData.NodeLiners(i).GlobalNode > UBound(ModelData.Nodes, 1) OrElse ModelData.NodeNumbers(ModelData.NodeLiners(i).GlobalNode).LocalName = 0 Then
                                 extraDofs += 3
                             Else
                                 extraDofs += 1
