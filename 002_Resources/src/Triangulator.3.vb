@@ -150,7 +150,7 @@ Partial Friend Class Triangulator
                                 leftSlope = ((currX - prevX) / (currY - prevY))
                             ElseIf (currX = leftX) Then
                                 slope = ((currX - prevX) / (currY - prevY))
-                                If (slope = leftSlope) Then
+                                If (slope > leftSlope) Then
                                     leftEdge = edge
                                     leftY = currY
                                     leftSlope = slope
@@ -584,7 +584,7 @@ L17:
         state2 = ArrayRoutines.ShiftTable(163)
         GoTo L16
 L18:
-        neighborTable(nextRow2, columns(2)) = savedNeighbor
+        neighborTable(nextRow2, columns(2)) = columns(1)
 L19:
     End Sub
 
