@@ -196,8 +196,8 @@ Partial Friend Class Triangulator
         Dim nextRow As Integer = 3
         Dim faceRow As Integer = 4
         Dim threshold As Double = Center + Tolerance
-        Dim cell, nextNode, node As Integer
-        Dim currentMatch As Boolean
+        Dim cell, nextNode, node, scanStart As Integer
+        Dim currentMatch, found As Boolean
 
         For index = 1 To contourCount
             TraceContour(nodes(index), scale, limit, nodeTotal, edgeTotal, faceTotal, pointTotal, intCapacity, realCapacity, coords, cellFirst, links, weights, intWork, intOffset, realWork)
@@ -236,6 +236,8 @@ Partial Friend Class Triangulator
                 End While
 
                 currentMatch = True
+                scanStart = index
+                found = False
                 Do
                     nextNode = links(nextRow, index)
                     If links(nodeRow, links(faceRow, nextNode)) <> cell Then
@@ -243,10 +245,18 @@ Partial Friend Class Triangulator
                     Else
                         nextMatch = True
                     End If
-                    If Not (CDbl(currentMatch) < threshold Or CDbl(nextMatch) < threshold Or weights(nextNode) < threshold) Then Exit Do
+                    If currentMatch AndAlso nextMatch AndAlso weights(nextNode) >= threshold Then
+                        found = True
+                        Exit Do
+                    End If
+                    If nextNode = scanStart Then Exit Do
                     index = nextNode
                     currentMatch = nextMatch
                 Loop
+                If Not found Then
+                    cell += 1
+                    Continue Do
+                End If
 
                 node = nextNode
                 VisitNode(node, scale, limit, nodeTotal, edgeTotal, faceTotal, pointTotal, intCapacity, realCapacity, coords, links, weights, rightNode, leftNode, intWork, intOffset, realWork)
