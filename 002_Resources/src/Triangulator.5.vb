@@ -161,7 +161,7 @@ Partial Friend Class Triangulator
             rightCount = hullCount - endIndex
             BuildLinkTable(visible, endIndex, rightCount, hull, hullOffset, hull, endIndex + hullOffset, linkCount, nodes, rightLinks, links)
             For row = 1 To rightLinks.GetLength(0) - 1
-                For col = 1 To rightLinks.GetLength(1) - 1
+                For col = 1 To chainCount
                     segments(row, col + segmentCount) = rightLinks(row, col)
                 Next
             Next
