@@ -36,6 +36,15 @@ Public Class NonlinearTests
     End Function
 
     <Fact>
+    Public Sub PureShearStillGetsTheFlowMatricesThatDoNotDependOnMeanStress()
+        Dim stress() As Double = {0, 0, 0, 5, 0}
+        Dim m1(4, 4), m2(4, 4), m3(4, 4) As Double
+        ElementSolver.BuildInvariantMatrices(stress, m1, m2, m3)
+        Assert.Equal(2.0, m2(3, 3))
+        Assert.Equal(-10 / 3, m3(3, 4), 12)
+    End Sub
+
+    <Fact>
     Public Sub BearingCapacityWaterStrategy1YieldsUnderFullLoad()
         ExampleModel.Build()
         Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, "#20109")) > 1.3)

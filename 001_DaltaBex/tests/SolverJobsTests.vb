@@ -21,6 +21,12 @@ Public Class SolverJobsTests
         Assert.NotEqual(0.0, CDbl(plain.Frm_ModalShapes_VSFlexGrid1(15 + 2, 2)))
         ExampleModel.UseBolt()
         Assert.True(Eigenvalue(Run(Solver.TipiAnalisi.ModalAnalysis), 1) > first)
+        ' A bolt joining the first and the last triangle spans more equations than either of them.
+        With ExampleModel.Bolts(1)
+            .ModelType = ExampleModel.ResourceToken(18617) : .PlaneElement(1) = 1 : .PlaneElement(2) = UBound(ExampleModel.Elements)
+            .XValues(1) = 0.6 : .YValues(1) = 0.1 : .XValues(2) = 3.4 : .YValues(2) = 1.9
+        End With
+        Assert.True(Eigenvalue(Run(Solver.TipiAnalisi.ModalAnalysis), 1) > first)
     End Sub
 
     <Fact>
@@ -40,6 +46,52 @@ Public Class SolverJobsTests
         Assert.Equal(6, UBound(segments))
         Assert.Equal(Math.Sqrt(10), total, 9)
         Assert.NotEqual(plain(8, 1), r.Frm_Displacements_VSFlexGrid1(8, 1), 6)
+
+        ' A second stage loads the block again: the first stage's segment forces stay in its columns.
+        ReDim Preserve ExampleModel.Stages(2), ExampleModel.GravitationalLoads(2), ExampleModel.SeismicStages(2)
+        ExampleModel.Stages(2).Initialize() : ExampleModel.GravitationalLoads(2).Initialize()
+        ExampleModel.Stages(2).Name = 2 : ExampleModel.GravitationalLoads(2).Name = 2 : ExampleModel.SeismicStages(2).Name = 2
+        For i As Integer = 1 To UBound(ExampleModel.Prescribed) : ExampleModel.Prescribed(i).StageEnd = 2 : Next
+        For i As Integer = 1 To UBound(ExampleModel.FixedNodes) : ExampleModel.FixedNodes(i).StageEnd = 2 : Next
+        For i As Integer = 1 To UBound(ExampleModel.Loads) : ExampleModel.Loads(i).StageEnd = 2 : Next
+        Dim forces = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_GaussSTresses_VSFlexGrid3
+        For i As Integer = 1 To UBound(segments)
+            Assert.Equal(CDbl(r.Frm_GaussSTresses_VSFlexGrid3(i + 1, 1)), CDbl(forces(i + 1, 1)), 9)
+            Assert.Equal(2 * CDbl(forces(i + 1, 1)), CDbl(forces(i + 1, 7)), 9)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Maps a bar matrix through the shape functions of the 8-node rectangle from (x, y) to
+    ''' (x + 0.3, y + 0.5) at its points (-0.5, -0.5) and (0.5, 0.5).
+    ''' </summary>
+    Private Shared Function MapOnRectangle(ByVal x As Double, ByVal y As Double) As Double(,)
+        Dim bar(4, 4) As Double, mapped(16, 16) As Double
+        bar(1, 1) = 1 : bar(1, 3) = -1 : bar(3, 1) = -1 : bar(3, 3) = 1
+        Dim cornersX() As Double = {0, x, x + 0.3, x + 0.3, x, x + 0.15, x + 0.3, x + 0.15, x}
+        Dim cornersY() As Double = {0, y, y, y + 0.5, y + 0.5, y, y + 0.25, y + 0.5, y + 0.25}
+        ModelData.Nodes = New Strutture.Node_Type(8) {}
+        ModelData.Elements = New Strutture.Element_Type(1) {}
+        ModelData.Elements(1).Initialize()
+        For k As Integer = 1 To 8
+            ModelData.Nodes(k).XCoordinate = cornersX(k) : ModelData.Nodes(k).YCoordinate = cornersY(k)
+            ModelData.Elements(1).Nodes(k) = k
+        Next
+        ElementShapeFunctions.BuildQuad8Matrices(bar, mapped, 1, x + 0.075, y + 0.125, x + 0.225, y + 0.375)
+        Return mapped
+    End Function
+
+    <Fact>
+    Public Sub AnEightNodeElementMapsABarIntoAFullSymmetricMatrixWhereverItLies()
+        ' At (0.1, 0.2) rounding leaves the bilinear map's quadratic term tiny but not zero.
+        Dim exact = MapOnRectangle(0, 0), rounded = MapOnRectangle(0.1, 0.2)
+        For i As Integer = 1 To 16
+            For j As Integer = 1 To 16
+                Assert.Equal(exact(i, j), exact(j, i), 12)
+                Assert.Equal(exact(i, j), rounded(i, j), 9)
+            Next
+        Next
+        Assert.NotEqual(0.0, exact(15, 15))
     End Sub
 
     <Fact>
