@@ -369,7 +369,7 @@ Sub BuildPairTable(ByRef elementCount As Int32, ByRef elementNodes(,) As Int32, 
         End If
     End While
 End Sub
-' Control-flow keys of the state machines in Triangulator.3 (see ControlFlowKeys.vb).
+' Control-flow keys of the state machines in Triangulator.Contours (see ControlFlowKeys.vb).
 Function ShiftTable(ByVal site As Int32) As Int32
     Select Case site
         Case 152 : Return -8

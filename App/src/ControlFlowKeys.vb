@@ -1,4 +1,4 @@
-' Control-flow keys of the state machines in Triangulator.3. Each machine XORs the key with its
+' Control-flow keys of the state machines in Triangulator.Contours. Each machine XORs the key with its
 ' own constant before Select Case; the key for an argument opens the first case of that machine
 ' (the one no transition reaches), or, for a key set inside a case, the next case in the only
 ' order that reads every value before it is overwritten. They hide no strings.
