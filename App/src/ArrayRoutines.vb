@@ -341,7 +341,7 @@ Sub BuildPairTable(ByRef elementCount As Int32, ByRef elementNodes(,) As Int32, 
     Next elem
 
     ' The pairing loop below relies on rows with the same node pair ending up next to each other.
-    TriangleOps.Sort2i(4 * elementCount, 4, edges)
+    NodeRenumbering.SortRows(4 * elementCount, 4, edges)
 
     ' -1 marks a side with no partner, which the nb < 0 tests in ComputeCounts and ComputeLabels
     ' read as an unshared face.

@@ -123,7 +123,7 @@ Friend Module TriangulationDriver
 
             Case 3
 
-                Kernel3.a(nodeCount, elementCount, connectivity, neighbours, adjacencyCount, offsets)
+                QuadIndexer.CountNeighbors(nodeCount, elementCount, connectivity, neighbours, adjacencyCount, offsets)
 
             Case 4
 
@@ -145,7 +145,7 @@ Friend Module TriangulationDriver
 
             Case 3
 
-                Kernel3.b(nodeCount, elementCount, connectivity, neighbours, adjacencyCount, offsets, adjacency)
+                QuadIndexer.FillNeighbors(nodeCount, elementCount, connectivity, neighbours, adjacencyCount, offsets, adjacency)
 
             Case 4
 
@@ -157,15 +157,15 @@ Friend Module TriangulationDriver
 
         ' inverse is built from permutation, so this call must come first. The bandwidth and
         ' coordinate calls read both arrays.
-        TriangleOps.e(nodeCount, adjacencyCount, offsets, adjacency, permutation)
+        NodeRenumbering.ReverseCuthillMcKee(nodeCount, adjacencyCount, offsets, adjacency, permutation)
 
         ReDim inverse(nodeCount)
 
-        TriangleOps.j(nodeCount, permutation, inverse)
+        NodeRenumbering.InvertPermutation(nodeCount, permutation, inverse)
 
-        bandwidth = TriangleOps.k(nodeCount, adjacencyCount, offsets, adjacency, permutation, inverse)
+        bandwidth = NodeRenumbering.HalfBandwidth(nodeCount, adjacencyCount, offsets, adjacency, permutation, inverse)
 
-        TriangleOps.l(nodeCount, coords, permutation)
+        NodeRenumbering.PermuteCoordinates(nodeCount, coords, permutation)
 
         For i = 1 To nodeCount
 

@@ -190,7 +190,7 @@ Module TriangulationIndexer
 
         ' Set neighbours
 
-        Sort2i(3 * nt, 4, iwork)
+        SortRows(3 * nt, 4, iwork)
 
         ' Sides still unmatched after pairing keep -1, which marks a side with no neighbouring
         ' triangle.
@@ -500,7 +500,7 @@ Module TriangulationIndexerVariant
 
         ' Set neighbours
 
-        Sort2i(3 * nt, 4, iwork)
+        SortRows(3 * nt, 4, iwork)
 
         For itr = 1 To 3
             For it = 1 To nt

@@ -1059,10 +1059,10 @@ L19:
                     Loop While (cursor <> regionEdge(position))
                     polyX = ((xOffset + workOffset) - 1)
                     polyY = ((yOffset + workOffset) - 1)
-                    ' Half of what Helpers gives for the remaining polygon becomes this region's
+                    ' Half of what TwiceSignedArea gives for the remaining polygon becomes this region's
                     ' area. The rest of the old area goes to index regionCount, as left by
                     ' UpdateLinks.
-                    halfArea = (Helpers(pointCount, work, polyX, work, polyY) * 0.5)
+                    halfArea = (TwiceSignedArea(pointCount, work, polyX, work, polyY) * 0.5)
                     regionAreas(regionCount) = (regionAreas(position) - halfArea)
                     regionAreas(position) = halfArea
                     ' Makes the weight positive again, which ends the loop for this position. The

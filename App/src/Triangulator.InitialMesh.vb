@@ -123,7 +123,7 @@ Partial Friend Class Triangulator
                 wk(index + wkOff - 1) = vcl(1, vertex)
                 wk(count + index + wkOff - 1) = vcl(2, vertex)
             Next
-            area(polygon) = 0.5 * Helpers(count, wk, wkOff, wk, count + wkOff)
+            area(polygon) = 0.5 * TwiceSignedArea(count, wk, wkOff, wk, count + wkOff)
 
             If hflag Then
                 For index = first To position - 1

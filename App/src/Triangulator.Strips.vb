@@ -296,7 +296,7 @@ Partial Friend Class Triangulator
         edgeY = endY - startY
         toPointX = pointX - startX
         toPointY = pointY - startY
-        limit = Tolerance * Reporter(Math.Abs(edgeX), Math.Abs(edgeY), Math.Abs(toPointX), Math.Abs(toPointY), Math.Abs(offset))
+        limit = Tolerance * MaxOf5(Math.Abs(edgeX), Math.Abs(edgeY), Math.Abs(toPointX), Math.Abs(toPointY), Math.Abs(offset))
         cross = edgeY * toPointX - edgeX * toPointY + offset * Math.Sqrt(edgeX * edgeX + edgeY * edgeY)
         If limit < cross Then
             result = 1

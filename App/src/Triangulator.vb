@@ -161,7 +161,7 @@ Partial Friend Class Triangulator
             obtuseCount = 0
             smallestAngle = 2.0 * Center
             For idx = 1 To edgeTotal
-                ' Angles above pi plus Tolerance are reflex; Dispatcher later handles the same
+                ' Angles above pi plus Tolerance are reflex; SplitReflexAngles later handles the same
                 ' set.
                 If edgeAngles(idx) > Center + Tolerance Then obtuseCount += 1
                 smallestAngle = smallestAngle
@@ -170,7 +170,7 @@ Partial Friend Class Triangulator
             smallestAngle = smallestAngle * 180.0 / Center
             startIndex = baseCount
             ExploreBranches(minAngle, maxAngle, nodeCount, segmentCount, edgeTotal, holeCount, extraCount, maxNodes, maxSegments, maxEdges, maxWork - baseCount, maxFront, workList, nodes, boundaryStarts, segmentNodes, edgeTable, edgeAngles, workList, startIndex, frontValues)
-            Dispatcher(minAngle, maxAngle, nodeCount, segmentCount, edgeTotal, maxNodes, maxSegments, maxEdges, maxWork, maxFront, nodes, boundaryStarts, segmentNodes, edgeTable, edgeAngles, workList, frontValues)
+            SplitReflexAngles(minAngle, maxAngle, nodeCount, segmentCount, edgeTotal, maxNodes, maxSegments, maxEdges, maxWork, maxFront, nodes, boundaryStarts, segmentNodes, edgeTable, edgeAngles, workList, frontValues)
 
             If ErrorCode = 0 Then
                 smallestAngle = 2.0 * Center
@@ -566,7 +566,7 @@ Partial Friend Class Triangulator
     ''' xStart and yStart, by summing x_k*(y_{k+1} - y_{k-1}) cyclically. The result is positive for
     ''' counterclockwise order. For example, the unit square (0,0),(1,0),(1,1),(0,1) gives 2.
     ''' </summary>
-    Public Function Helpers(ByRef count As Integer, ByRef xs() As Double, ByVal xStart As Integer, ByRef ys() As Double, ByVal yStart As Integer) As Double
+    Public Function TwiceSignedArea(ByRef count As Integer, ByRef xs() As Double, ByVal xStart As Integer, ByRef ys() As Double, ByVal yStart As Integer) As Double
         Dim k As Integer
         ' The first and last vertices wrap around to their cyclic neighbours.
         Dim total As Double = xs(xStart) * (ys(yStart + 1) - ys(yStart + count - 1)) + xs(xStart + count - 1) * (ys(yStart) - ys(count - 2 + yStart))
@@ -674,7 +674,7 @@ Partial Friend Class Triangulator
     ''' <summary>
     ''' Handles only reflex angles, those above pi plus Tolerance.
     ''' </summary>
-    Public Sub Dispatcher(ByRef minAngle As Double, ByRef maxAngle As Double, ByRef nodeCount As Integer, ByRef segmentCount As Integer, ByRef edgeTotal As Integer, ByRef maxNodes As Integer, ByRef maxSegments As Integer, ByRef maxEdges As Integer, ByRef maxWork As Integer, ByRef maxFront As Integer, ByRef nodes(,) As Double, ByRef segmentStarts() As Integer, ByRef segmentNodes() As Integer, ByRef edgeTable(,) As Integer, ByRef edgeAngles() As Double, ByRef workList() As Integer, ByRef frontValues() As Double)
+    Public Sub SplitReflexAngles(ByRef minAngle As Double, ByRef maxAngle As Double, ByRef nodeCount As Integer, ByRef segmentCount As Integer, ByRef edgeTotal As Integer, ByRef maxNodes As Integer, ByRef maxSegments As Integer, ByRef maxEdges As Integer, ByRef maxWork As Integer, ByRef maxFront As Integer, ByRef nodes(,) As Double, ByRef segmentStarts() As Integer, ByRef segmentNodes() As Integer, ByRef edgeTable(,) As Integer, ByRef edgeAngles() As Double, ByRef workList() As Integer, ByRef frontValues() As Double)
         Dim leftEdge As Integer
         Dim rightEdge As Integer
         Dim visitMode As Integer
@@ -751,14 +751,14 @@ Partial Friend Class Triangulator
     Public Function MaxOf2(ByVal first As Double, ByVal second As Double) As Double
         MaxOf2 = Max(first, second)
     End Function
-    Public Function Messages(ByVal first As Double, ByVal second As Double, ByVal third As Double) As Double
-        Messages = Max(MaxOf2(first, second), third)
+    Public Function MaxOf3(ByVal first As Double, ByVal second As Double, ByVal third As Double) As Double
+        MaxOf3 = Max(MaxOf2(first, second), third)
     End Function
     Public Function MaxOf4(ByVal first As Double, ByVal second As Double, ByVal third As Double, ByVal fourth As Double) As Double
-        MaxOf4 = Max(Messages(first, second, third), fourth)
+        MaxOf4 = Max(MaxOf3(first, second, third), fourth)
     End Function
-    Public Function Reporter(ByVal first As Double, ByVal second As Double, ByVal third As Double, ByVal fourth As Double, ByVal fifth As Double) As Double
-        Reporter = Max(MaxOf4(first, second, third, fourth), fifth)
+    Public Function MaxOf5(ByVal first As Double, ByVal second As Double, ByVal third As Double, ByVal fourth As Double, ByVal fifth As Double) As Double
+        MaxOf5 = Max(MaxOf4(first, second, third, fourth), fifth)
     End Function
     Public Function MinOf2(ByVal first As Double, ByVal second As Double) As Double
         MinOf2 = Min(first, second)

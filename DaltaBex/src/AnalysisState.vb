@@ -2262,7 +2262,7 @@ Module AnalysisState
         Dim theta As Double = Tolerance
         Dim material As Short
 
-        ' ResultGrid1 carries the counts that SystemAssembler.AnalysisState reads, as Esegui sets
+        ' ResultGrid1 carries the counts that SystemAssembler.NumberStageNodes reads, as Esegui sets
         ' them for the static drivers.
         ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
         ModelData.ResultGrid1(2, 1) = SolverState.Size
@@ -2344,7 +2344,7 @@ Module AnalysisState
 
             ' Numbering of the stage, as the static drivers do it.
             ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
-            SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+            SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
             xDof = New Integer(nodeCount) {}
             yDof = New Integer(nodeCount) {}
             equationCount = 2 * nodeCount
@@ -2388,7 +2388,7 @@ Module AnalysisState
 
                 stepSize = NodalForces(earthquake)
                 lastStep = ElementStages(earthquake) - 1
-                ' ElementMatrixAssembler2.AnalysisSettings shifts the plane-strain block by the
+                ' NodalAverages.AverageNodalForces shifts the plane-strain block by the
                 ' earthquake for Heads 8 and 10 only, so the strain history does the same.
                 stageOffset = If(variableDamping, earthquake, 1)
 
@@ -2517,7 +2517,7 @@ Module AnalysisState
                 FiniteElementMath.ZeroVector(nodeValues, 2 * SolverState.LayerCount)
                 AddNodalDisplacements(nodeValues, displacements, SolverState.LayerCount, xDof, yDof)
                 ElementSolver.BuildConnectivityTable(SolverState.LayerCount, xDof, yDof, nodeValues, earthquake)
-                ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, stage, If(variableDamping, earthquake, 0))
+                NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, If(variableDamping, earthquake, 0))
 
             Next
 

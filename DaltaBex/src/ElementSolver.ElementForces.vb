@@ -200,7 +200,7 @@ Partial Module ElementSolver
                         Call FemKernels.MultiplyMatrixVector(Dmat, Erate, Ndi, Ndi, Pload)
                     End If
                 ElseIf Criterio = ResourceStrings.GetString(20255) Then
-                    Call RotatePrincipalStress(SolverState.Matrix(7, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType), SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType), SigM, Dsbar, Theta, F)
+                    Call ComputeYieldFunction(SolverState.Matrix(7, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType), SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType), SigM, Dsbar, Theta, F)
                     If SigmaOld = 1 Or SigmaNewI = SigmaNewS Then
                         Stri(1) = Stress(1) + EpsilonV(1, ModelData.LocalElements(Iel).GlobalName, i)
                         Stri(2) = Stress(2) + EpsilonV(2, ModelData.LocalElements(Iel).GlobalName, i)

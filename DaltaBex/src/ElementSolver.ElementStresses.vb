@@ -250,7 +250,7 @@ Partial Module ElementSolver
 
                     Case ResourceStrings.GetString(18786)
                         ' Uses Phi and Cohesion after any strength reduction.
-                        Call RotatePrincipalStress(Phi, Cohesion, MeanStress, EquivStress, LodeAngle, YieldValue)
+                        Call ComputeYieldFunction(Phi, Cohesion, MeanStress, EquivStress, LodeAngle, YieldValue)
 
                         If Iteration = 1 Or StepIndex = StepCount Then
                             StressVec(1) = StressVec(1) + PorePressure(ModelData.LocalElements(Elem).GlobalName, Idx)

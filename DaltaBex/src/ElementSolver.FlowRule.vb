@@ -76,7 +76,7 @@ Partial Module ElementSolver
         m3(3, 2) = txy / 3
     End Sub
 
-    Public Sub RotatePrincipalStress(ByRef phi As Double, ByRef cohesion As Double, ByRef sigm As Double, ByRef dsbar As Double, ByRef theta As Double, ByRef f As Double)
+    Public Sub ComputeYieldFunction(ByRef phi As Double, ByRef cohesion As Double, ByRef sigm As Double, ByRef dsbar As Double, ByRef theta As Double, ByRef f As Double)
         Dim phiRad As Double
         Dim snph As Double
         Dim csph As Double

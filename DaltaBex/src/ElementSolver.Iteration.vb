@@ -68,7 +68,7 @@ Partial Module ElementSolver
         FiniteElementMath.ZeroVector(nodalTotals, dofCount)
         ReDim nodalValues(dofCount)
         FiniteElementMath.ZeroVector(nodalValues, dofCount)
-        FiniteElementMath.AssembleElementMatrices(gaussStress, gaussStrain, gaussPoints, SolverState.Size)
+        FiniteElementMath.InitializeStresses(gaussStress, gaussStrain, gaussPoints, SolverState.Size)
 
         For i = 1 To UBound(nodalState, 1)
             For j = 1 To UBound(nodalState, 2)
@@ -148,7 +148,7 @@ Partial Module ElementSolver
         ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
         ReDim ModelData.NodeNumbers(SolverState.LayerCount)
 
-        SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+        SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
         ReDim dofIndexX(nodeCount)
         ReDim dofIndexY(nodeCount)
         ReDim stressIncrements(4, gaussPoints, elementCount)
@@ -194,7 +194,7 @@ Partial Module ElementSolver
         FiniteElementMath.ZeroVector(loadVector, dofCount)
         FiniteElementMath.ZeroVector(previousIncrement, dofCount)
         ReDim diagonalPointers(dofCount)
-        ' Rank 3 is set before assembly and is passed again to AnalysisSettings at the end.
+        ' Rank 3 is set before assembly and is passed again to AverageNodalForces at the end.
         SolverState.Rank = 3
         FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Rank, elementCount, dofCount, stiffness, diagonalPointers, loadVector, connectivity, dofIndexX, dofIndexY, SolverState.IsActive, stage, nodalState)
         SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Rank, dofIndexX, dofIndexY, gaussStress, loadVector)
@@ -360,7 +360,7 @@ Partial Module ElementSolver
         ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalTotals, stage, linerStrain, linerStress, displacementIncrement, linerForces)
         ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalTotals, stage, displacementIncrement, geoForces)
         WriteElementResults(SolverState.Mode, elementCount, gaussPoints, gaussStress, gaussStrain, stage)
-        ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, stage, 0)
+        NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, 0)
         gaussStress = Nothing
     End Sub
 

@@ -160,7 +160,7 @@ Partial Module ElementSolver
                 Printf(j, l) = 0
             Next l
         Next j
-        FiniteElementMath.AssembleElementMatrices(Stif, Stiodf, IHR2, SolverState.Size)
+        FiniteElementMath.InitializeStresses(Stif, Stiodf, IHR2, SolverState.Size)
         ReDim LinerForces(UBound(ModelData.LinerElements), 6)
         For j = 1 To UBound(ModelData.LinerElements)
             For l = 1 To 6
@@ -226,7 +226,7 @@ Partial Module ElementSolver
             ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments) + 1, 6 * UBound(ModelData.Stages))
             ' NodeNumbers is rebuilt empty each stage, before AnalysisState runs.
             ReDim ModelData.NodeNumbers(SolverState.LayerCount)
-            SystemAssembler.AnalysisState(iStage, nNodes, nElems)
+            SystemAssembler.NumberStageNodes(iStage, nNodes, nElems)
             ReDim DofX(nNodes)
             ReDim DofY(nNodes)
             ReDim Sti(4, IHR2, nElems)
@@ -404,7 +404,7 @@ Partial Module ElementSolver
             ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements), TotalDispl, iStage, LinerSew, LinerSim, PPj, LinerForces)
             ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements), TotalDispl, iStage, PPj, GeoLoad)
             WriteElementResults(SolverState.Mode, nElems, IHR2, Stif, Stiodf, iStage)
-            ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, iStage, 0)
+            NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, iStage, 0)
             If Not cvergi Then Exit For
         Next iStage
         ' The large per-stage arrays are released once every stage has run or the analysis has

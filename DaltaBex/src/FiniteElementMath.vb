@@ -14,7 +14,7 @@ Module FiniteElementMath
     ''' Tail = 2 it also sets geostatic stress in elements whose region in stage ConfigState.Tier
     ''' matches. Components are 1 = xx, 2 = yy, 3 = xy, 4 = out-of-plane.
     ''' </summary>
-    Public Sub AssembleElementMatrices(ByRef stress(,,) As Double, ByRef strain(,,) As Double, ByRef nGauss As Integer, ByRef nElements As Integer)
+    Public Sub InitializeStresses(ByRef stress(,,) As Double, ByRef strain(,,) As Double, ByRef nGauss As Integer, ByRef nElements As Integer)
         Dim nNodes As Short
         Dim shape() As Double
         Dim coords(,) As Double
@@ -921,10 +921,10 @@ Module FiniteElementMath
     End Sub
 
     ''' <summary>
-    ''' Same stress setup as AssembleElementMatrices, with a fourth index for stages 1 to
+    ''' Same stress setup as InitializeStresses, with a fourth index for stages 1 to
     ''' UBound(ModelData.Stages). Stage index 0 is not touched.
     ''' </summary>
-    Public Sub AssembleElementMatrices3D(ByRef stress(,,,) As Double, ByRef strain(,,,) As Double, ByRef nGauss As Short, ByRef nElements As Integer)
+    Public Sub InitializeStageStresses(ByRef stress(,,,) As Double, ByRef strain(,,,) As Double, ByRef nGauss As Short, ByRef nElements As Integer)
         Dim nNodes As Short
         Dim shape() As Double
         Dim coords(,) As Double

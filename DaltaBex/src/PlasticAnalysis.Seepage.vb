@@ -123,7 +123,7 @@ Partial Friend Module PlasticAnalysis
         For stage = 1 To CShort(UBound(ModelData.Stages, 1))
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))
             ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
-            SystemAssembler.AnalysisState(stage, activeNodes, activeElements)
+            SystemAssembler.NumberStageNodes(stage, activeNodes, activeElements)
             ' The head is the only unknown of a node, so local node i is equation i.
             equations = New Integer(activeNodes) {}
             For i = 1 To activeNodes

@@ -10,7 +10,7 @@ Partial Friend Module PlasticAnalysis
     ''' routines. tolerance is the residual relative to the load applied so far and maxIterations
     ''' caps the iterations per increment; an increment that reaches it ends the run.
     ''' </summary>
-    Public Sub AnalysisState(ByRef stepCount As Short, ByRef tolerance As Single, ByRef maxIterations As Short)
+    Public Sub RunAnalysis(ByRef stepCount As Short, ByRef tolerance As Single, ByRef maxIterations As Short)
         Dim maxDisplacement As Double, ratio As Double, loadFactor As Double, loadStep As Double
         Dim strengthFactor As Double = 1
         Dim segmentLoads(,) As Double, segmentForces(,) As Double
@@ -54,7 +54,7 @@ Partial Friend Module PlasticAnalysis
         ' increment and stage, totalDisplacements the latest increment in m for the members.
         ReDim nodalDisplacements(2 * SolverState.LayerCount)
         ReDim totalDisplacements(2 * SolverState.LayerCount)
-        FiniteElementMath.AssembleElementMatrices(stresses, initialStresses, gaussPoints, SolverState.Size)
+        FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.Size)
 
         ReDim linerResults(UBound(ModelData.LinerElements, 1), 6)
         ReDim linerForces(UBound(ModelData.LinerElements, 1), 6)
@@ -82,7 +82,7 @@ Partial Friend Module PlasticAnalysis
             ReDim ModelData.ResultGrid12(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
             ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
             ReDim ModelData.NodeNumbers(SolverState.LayerCount)
-            SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+            SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
             ReDim ConfigState.Codes(nodeCount)
             ReDim ConfigState.Sequence(nodeCount)
             equationCount = 2 * nodeCount
@@ -258,7 +258,7 @@ Partial Friend Module PlasticAnalysis
             ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalDisplacements, stage, linerEndForces, linerMoments, accumulatedDisplacements, linerResults)
             ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalDisplacements, stage, accumulatedDisplacements, geoLoads)
             ElementSolver.WriteElementResults(SolverState.Mode, elementCount, gaussPoints, stresses, initialStresses, stage)
-            ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, stage, 0)
+            NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, 0)
             If stopped Then Exit For
         Next stage
     End Sub

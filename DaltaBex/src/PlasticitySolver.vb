@@ -82,7 +82,7 @@ Module PlasticitySolver
         ReDim totalDisplacements(equationCount)
         FiniteElementMath.ZeroVector(totalDisplacements, equationCount)
         ReDim accumulatedDisplacements(equationCount)
-        FiniteElementMath.AssembleElementMatrices(stresses, initialStresses, gaussPoints, SolverState.Size)
+        FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.Size)
 
         For i = 1 To UBound(strainState, 1)
             For j = 1 To UBound(strainState, 2)
@@ -167,7 +167,7 @@ Module PlasticitySolver
         ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
         ReDim ModelData.NodeNumbers(SolverState.LayerCount)
 
-        SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+        SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
         ReDim ConfigState.Codes(nodeCount)
         ReDim ConfigState.Sequence(nodeCount)
         ' equationCount switches from the layer-based size used above to 2 per node of this stage.
@@ -336,7 +336,7 @@ Module PlasticitySolver
             iteration = 0
             ' Repeated at the start of every step, before any stress update, so each step works
             ' from the state this call sets up.
-            FiniteElementMath.AssembleElementMatrices(stresses, initialStresses, gaussPoints, SolverState.Size)
+            FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.Size)
 
             Do
                 iteration += 1
@@ -468,7 +468,7 @@ Module PlasticitySolver
         ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalDisplacements, stage, linerEndForces, linerMoments, accumulatedDisplacements, linerResults)
         ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalDisplacements, stage, accumulatedDisplacements, geoLoads)
         ElementSolver.WriteElementResults(SolverState.Mode, elementCount, gaussPoints, stresses, initialStresses, stage)
-        ElementMatrixAssembler2.AnalysisSettings(SolverState.Rank, SolverState.Size, stage, 0)
+        NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, 0)
     End Sub
 
     ''' <summary>
@@ -687,7 +687,7 @@ Module PlasticitySolver
                     stress(3) = stresses(3, ModelData.LocalElements(el).GlobalName, idx)
                     stress(4) = stresses(4, ModelData.LocalElements(el).GlobalName, idx)
                     ElementSolver.ComputeStressInvariants(stress, meanStress, deviatoricStress, lodeAngle)
-                    ElementSolver.RotatePrincipalStress(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
+                    ElementSolver.ComputeYieldFunction(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
 
                     ' Tested on the stored stress before the increment. A point already yielding
                     ' has its strain increment mapped through the softened matrix.
@@ -715,7 +715,7 @@ Module PlasticitySolver
                     ' The elastic matrix is restored before the return loop, which projects with
                     ' elastic stiffness.
                     FiniteElementMath.FillSolidElasticityMatrix(elasticity, SolverState.Matrix(1, ModelData.Elements(ModelData.LocalElements(el).GlobalName).MaterialType), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(el).GlobalName).MaterialType))
-                    ElementSolver.RotatePrincipalStress(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
+                    ElementSolver.ComputeYieldFunction(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
 
                     If yieldValue >= 0 Then
                         lambdaStep = 0
@@ -738,7 +738,7 @@ Module PlasticitySolver
                             stress(3) = stress(3) - dVector(3) * lambdaStep
                             stress(4) = stress(4) - dVector(4) * lambdaStep
                             ElementSolver.ComputeStressInvariants(stress, meanStress, deviatoricStress, lodeAngle)
-                            ElementSolver.RotatePrincipalStress(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
+                            ElementSolver.ComputeYieldFunction(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
                         Loop Until yieldValue < SolverState.Displacement Or returnIterations > SolverState.Width
 
                         ' The tangent matrix is formed at the returned stress and is the one

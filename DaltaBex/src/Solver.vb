@@ -588,7 +588,7 @@ Public Class Solver
                 If ConfigState.Bank = 2 Then
                     ElementSolver.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
                 ElseIf ConfigState.Bank = 1 Then
-                    PlasticAnalysis.AnalysisState(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
+                    PlasticAnalysis.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
                 End If
             Case 3
                 If ConfigState.Bank = 2 Then
@@ -605,7 +605,7 @@ Public Class Solver
                 If ConfigState.Bank = 2 Then
                     ElementSolver.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
                 ElseIf ConfigState.Bank = 1 Then
-                    PlasticAnalysis.AnalysisState(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
+                    PlasticAnalysis.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
                 End If
             Case 7
                 PlasticAnalysis.BuildPlasticOutput()

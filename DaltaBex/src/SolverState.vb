@@ -228,7 +228,7 @@ Friend Module SolverState
         stageStress = New Double(4, Size, gaussPoints) {}
         stageStrain = New Double(4, Size, gaussPoints) {}
         gaussValues = New Double(Size, gaussPoints) {}
-        FiniteElementMath.AssembleElementMatrices(stageStress, stageStrain, gaussPoints, Size)
+        FiniteElementMath.InitializeStresses(stageStress, stageStrain, gaussPoints, Size)
         For i = 1 To Size
             For j = 1 To gaussPoints
                 gaussValues(i, j) = 0
@@ -312,7 +312,7 @@ Friend Module SolverState
             ' found.
             ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(LayerCount) {}
 
-            SystemAssembler.AnalysisState(stage, activeNodes, activeElements)
+            SystemAssembler.NumberStageNodes(stage, activeNodes, activeElements)
             nodeMap = New Integer(activeNodes) {}
             dofMap = New Integer(activeNodes) {}
             dofCount = 2 * activeNodes
@@ -388,8 +388,8 @@ Friend Module SolverState
             End Select
 
             ' After the solve, loadVector is what stress recovery and the result updates read.
-            StressRecovery.BitUtility(Rank, loadVector, nodeMap, dofMap, activeElements, elementDofs, stageStress, stageStrain, stage, gaussValues)
-            ElementMatrixAssembler2.AnalysisSettings(Rank, Size, stage, 0)
+            StressRecovery.RecoverStresses(Rank, loadVector, nodeMap, dofMap, activeElements, elementDofs, stageStress, stageStrain, stage, gaussValues)
+            NodalAverages.AverageNodalForces(Rank, Size, stage, 0)
 
             ' With IsLocked, the first stage adds no displacements, and later stages accumulate as
             ' usual.

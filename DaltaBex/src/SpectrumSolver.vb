@@ -94,7 +94,7 @@ Friend Module SpectrumSolver
             ' NodeNumbers is rebuilt for each stage before AnalysisState returns the active node
             ' and element counts.
             ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
-            SystemAssembler.AnalysisState(stage, nodeCount, elementCount)
+            SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
 
             dofX = New Integer(nodeCount) {}
             dofY = New Integer(nodeCount) {}

@@ -10,7 +10,7 @@ Module Startup
         Call ModelData.ResetData()
         Call SolverState.ResetState()
         Call ConfigState.ResetDefaults()
-        Call StressRecovery.ElementSettings()
+        Call StressRecovery.ResetExtremes()
         Call SpectrumDefaults.InitializeDefaults()
 
     End Sub

@@ -1,7 +1,7 @@
 Module StressRecovery
     Private extremeValue1, extremeValue2, extremeValue3, extremeValue4, extremeValue5, extremeValue6 As Double
 
-    Sub ElementSettings()
+    Sub ResetExtremes()
         extremeValue1 = 0
         extremeValue2 = 0
         extremeValue3 = 0
@@ -16,7 +16,7 @@ Module StressRecovery
     ''' and, except in Mode 1, one element-centre row into ResultGrid2 (stress) and ResultGrid8
     ''' (strain). Calling it twice for the same stage adds that stage's increment twice.
     ''' </summary>
-    Sub BitUtility(ByRef analysisType As Short, ByRef displacements() As Double, ByRef codes() As Integer, ByRef indices() As Integer, ByRef elementCount As Integer, ByRef dofMap(,) As Integer, ByRef stresses(,,) As Double, ByRef strains(,,) As Double, ByRef stage As Integer, ByRef results(,) As Double)
+    Sub RecoverStresses(ByRef analysisType As Short, ByRef displacements() As Double, ByRef codes() As Integer, ByRef indices() As Integer, ByRef elementCount As Integer, ByRef dofMap(,) As Integer, ByRef stresses(,,) As Double, ByRef strains(,,) As Double, ByRef stage As Integer, ByRef results(,) As Double)
         Dim radius As Double
         Dim columnOffset As Short
         Dim stressAtPoints(,), strainAtPoints(,) As Double
@@ -78,7 +78,7 @@ Module StressRecovery
         globalDerivs = New Double(2, nodeCount) {}
         strainMatrix = New Double(stressCount, dofCount) {}
         DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar1MaxChanged(elementCount)
-        ' These extremes are cleared at the start of every call, the same way ElementSettings
+        ' These extremes are cleared at the start of every call, the same way ResetExtremes
         ' clears them.
         extremeValue1 = 0
         extremeValue2 = 0

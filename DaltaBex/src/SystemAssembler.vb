@@ -12,7 +12,7 @@ Friend Module SystemAssembler
     ''' <param name="stage">Analysis stage</param>
     ''' <param name="localNodeCount">Number of local nodes</param>
     ''' <param name="localElementCount">Number of local elements</param>
-    Public Sub AnalysisState(ByRef stage As Integer, ByRef localNodeCount As Integer, ByRef localElementCount As Integer)
+    Public Sub NumberStageNodes(ByRef stage As Integer, ByRef localNodeCount As Integer, ByRef localElementCount As Integer)
 
         Dim elementCount As Short
         Dim nodeCoords(,) As Double

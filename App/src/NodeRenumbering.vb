@@ -3,14 +3,14 @@
 ''' neighbours of node i are adj(adjRow(i)) to adj(adjRow(i + 1) - 1). Arrays are 1-based, slot 0
 ''' unused.
 ''' </summary>
-Module TriangleOps
+Module NodeRenumbering
 
     ''' <summary>
     ''' Reverse Cuthill-McKee: perm(new) = old. Each connected component is numbered in turn from a
     ''' pseudo-peripheral root, breadth first with the unnumbered neighbours of each node taken by
     ''' increasing degree, and the component's numbering is then reversed.
     ''' </summary>
-    Public Sub e(ByRef n As Integer, ByRef adjNum As Integer, ByRef adjRow() As Integer, ByRef adj() As Integer, ByRef perm() As Integer)
+    Public Sub ReverseCuthillMcKee(ByRef n As Integer, ByRef adjNum As Integer, ByRef adjRow() As Integer, ByRef adj() As Integer, ByRef perm() As Integer)
         Dim i, j, k, m, node, nb, root, start, count, first, last, lastLevel, depth, bestDepth, stamp, numbered, componentStart, tmp As Integer
         ' mask 1 marks a node not yet numbered; seen holds the stamp of the last search that reached it.
         Dim mask(n) As Integer
@@ -110,7 +110,7 @@ Module TriangleOps
     ''' <summary>
     ''' The inverse permutation: inv(perm(i)) = i, so inv(old) = new.
     ''' </summary>
-    Public Sub j(ByRef n As Integer, ByRef perm() As Integer, ByRef inv() As Integer)
+    Public Sub InvertPermutation(ByRef n As Integer, ByRef perm() As Integer, ByRef inv() As Integer)
         Dim i As Integer
         For i = 1 To n
             inv(perm(i)) = i
@@ -121,13 +121,13 @@ Module TriangleOps
     ''' The half band width after renumbering: the largest difference between the new numbers of two
     ''' neighbouring nodes.
     ''' </summary>
-    Public Function k(ByRef n As Integer, ByRef adjNum As Integer, ByRef adjRow() As Integer, ByRef adj() As Integer, ByRef perm() As Integer, ByRef inv() As Integer) As Integer
+    Public Function HalfBandwidth(ByRef n As Integer, ByRef adjNum As Integer, ByRef adjRow() As Integer, ByRef adj() As Integer, ByRef perm() As Integer, ByRef inv() As Integer) As Integer
         Dim i, m, node As Integer
-        k = 0
+        HalfBandwidth = 0
         For i = 1 To n
             node = perm(i)
             For m = adjRow(node) To adjRow(node + 1) - 1
-                If Math.Abs(i - inv(adj(m))) > k Then k = Math.Abs(i - inv(adj(m)))
+                If Math.Abs(i - inv(adj(m))) > HalfBandwidth Then HalfBandwidth = Math.Abs(i - inv(adj(m)))
             Next
         Next
     End Function
@@ -135,7 +135,7 @@ Module TriangleOps
     ''' <summary>
     ''' Puts the coordinate columns a(1..2, 1..n) in the new order: new column i = old column perm(i).
     ''' </summary>
-    Public Sub l(ByRef n As Integer, ByRef a(,) As Double, ByRef perm() As Integer)
+    Public Sub PermuteCoordinates(ByRef n As Integer, ByRef a(,) As Double, ByRef perm() As Integer)
         Dim i As Integer
         Dim old(,) As Double = CType(a.Clone(), Double(,))
         For i = 1 To n
@@ -148,7 +148,7 @@ Module TriangleOps
     ''' Sorts rows 1..m of a (columns 1..n) in ascending lexicographic order (heap sort), so that rows
     ''' with the same leading columns end up next to each other.
     ''' </summary>
-    Public Sub Sort2i(ByRef m As Integer, ByRef n As Integer, ByRef a(,) As Integer)
+    Public Sub SortRows(ByRef m As Integer, ByRef n As Integer, ByRef a(,) As Integer)
         Dim col, top, last, parent, child, cmp As Integer
         Dim row(n) As Integer
         top = m \ 2 + 1

@@ -3,13 +3,13 @@
 ''' ResultGrid9 (FY). The second Sub extrapolates Gauss-point values from ResultGrid2 and
 ''' ResultGrid8 to the nodes.
 ''' </summary>
-Module ElementMatrixAssembler2
+Module NodalAverages
 
     '********************************************************************************
     '* SUBROUTINE FORZE NODALI MEDIE
     '*
     '********************************************************************************
-    Public Sub AnalysisSettings(ByRef Tipo As Short, ByRef Numero_Elementi As Integer, ByRef Tipo_Elemento As Short, Optional ByRef Fase As Short = 0)
+    Public Sub AverageNodalForces(ByRef Tipo As Short, ByRef Numero_Elementi As Integer, ByRef Tipo_Elemento As Short, Optional ByRef Fase As Short = 0)
         'DIMENSIONE ARRAY FORZE nodo (dipende dalla dimensione dell'elemento)
         Dim IncrementoRowColonnaF As Short 'Intero
         Dim DimP As Short 'Intero dimensione vettore spostamento nodale
@@ -389,7 +389,7 @@ Module ElementMatrixAssembler2
             Case 1
                 DimP = 7
                 ' Input blocks keep all DimP columns, so the stride is one more than the output
-                ' stride in AnalysisSettings. Example: Tipo 3 with Tipo_Elemento 2 gives offset 8
+                ' stride in AverageNodalForces. Example: Tipo 3 with Tipo_Elemento 2 gives offset 8
                 ' and reads columns 9 to 16, skipping 15.
                 IncrementoRowColonnaF = 7 * Tipo_Elemento - 7
             Case 2

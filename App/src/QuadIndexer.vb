@@ -3,9 +3,9 @@
 ''' diagonals (1-3, 2-4) are node pairs of every element; a side (1-2, 2-3, 3-4, 4-1) is added only
 ''' by the element that owns it: no neighbour across it (negative entry) or the lower number.
 ''' </summary>
-Module Kernel3
+Module QuadIndexer
 
-    Public Sub a(ByRef nv As Integer, ByRef nt As Integer, ByRef ibenb As Integer(,), ByRef ibvbet As Integer(,), ByRef ibbe As Integer, ByRef ibfn As Integer())
+    Public Sub CountNeighbors(ByRef nv As Integer, ByRef nt As Integer, ByRef ibenb As Integer(,), ByRef ibvbet As Integer(,), ByRef ibbe As Integer, ByRef ibfn As Integer())
         Dim i1, i2, i3, i4, ien, ir, it As Integer
         Dim idx = New Integer(nv) {}
 
@@ -20,7 +20,7 @@ Module Kernel3
             i3 = ibenb(3, it)
             i4 = ibenb(4, it)
 
-            ' The same pairs, in the same order, as the writes in b.
+            ' The same pairs, in the same order, as the writes in FillNeighbors.
             ibfn(i1) = ibfn(i1) + 1
             ibfn(i3) = ibfn(i3) + 1
             ibfn(i2) = ibfn(i2) + 1
@@ -62,7 +62,7 @@ Module Kernel3
         ibbe = ibfn(nv + 1) - 1
     End Sub
 
-    Public Sub b(ByRef nv As Integer, ByRef nt As Integer, ByRef ibenb As Integer(,), ByRef ibvbet As Integer(,), ByRef ibbe As Integer, ByRef ibfn As Integer(), ByRef ibadj As Integer())
+    Public Sub FillNeighbors(ByRef nv As Integer, ByRef nt As Integer, ByRef ibenb As Integer(,), ByRef ibvbet As Integer(,), ByRef ibbe As Integer, ByRef ibfn As Integer(), ByRef ibadj As Integer())
         Dim i1, i2, i3, i4, ien, ir, it As Integer
         ' ipos holds the next free slot of each node's row.
         Dim ipos = New Integer(nv) {}
