@@ -1,5 +1,3 @@
-Imports FortranTriangulation
-
 Friend Module TriangulationDriver
 
     Private meshNodeCount As Int32

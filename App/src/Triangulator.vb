@@ -708,7 +708,7 @@ Partial Friend Class Triangulator
         Dim work() As Integer
         Dim firstPass As Boolean
         Dim seedValue As Integer
-        Dim nextNode As Integer
+        Dim startColumn As Integer
         Dim current As Integer
         Dim following As Integer
         Dim pattern(2) As Integer
@@ -722,12 +722,13 @@ Partial Friend Class Triangulator
         Next
 
         For node = 1 To nodeCount
-            nextNode = node + 1
+            startColumn = node + 1
 
             If node = nodeCount Then
-                ' Open chains stop before the last node, so no closing pair is processed.
+                ' Open chains stop before the last node. MatchPattern searches down from startColumn,
+                ' so the last node of a closed chain starts at its own column.
                 If Not isClosed Then Exit Sub
-                nextNode = nodeCount
+                startColumn = nodeCount
                 firstPass = False
             End If
             following = node
@@ -737,7 +738,7 @@ Partial Friend Class Triangulator
             Do
                 current = following
                 following = links(current + linkOffset - 1)
-                MatchPattern(current, nextNode, firstPass, neighbors, seedValue, work, pattern)
+                MatchPattern(current, startColumn, firstPass, neighbors, seedValue, work, pattern)
                 If ErrorCode <> 0 Then Exit Sub
                 RebuildAdjacency(work, pattern, node, following, triangleCount, nodes, elements, neighbors, links, linkOffset)
             Loop While following > 0

@@ -268,9 +268,9 @@ Partial Friend Module ElementShapeFunctions
                     endForces(elementIndex, dofIndex) = endForces(elementIndex, dofIndex) + elementForces(dofIndex, 1)
                 Next
                 ModelData.ResultGrid5(elementIndex + 1, 0) = elementIndex
-                ' First-node components are written with reversed sign and second-node components
-                ' as they are. For a purely axial load, where the end forces are opposite, both
-                ' axial columns show the same value.
+                ' Axial force and moment change sign at the first node and shear at the second,
+                ' the usual sign convention of internal forces (dM/dx = V). For a purely axial
+                ' load, where the end forces are opposite, both axial columns show the same value.
                 ModelData.ResultGrid5(elementIndex + 1, 1 + 6 * stage - 6) = -endForces(elementIndex, 1)
                 ModelData.ResultGrid5(elementIndex + 1, 2 + 6 * stage - 6) = endForces(elementIndex, 2)
                 ModelData.ResultGrid5(elementIndex + 1, 3 + 6 * stage - 6) = -endForces(elementIndex, 3)

@@ -27,7 +27,7 @@ Partial Friend Module PlasticAnalysis
         Dim nodeCount As Integer, elementCount As Integer, equationCount As Integer
         Dim i As Integer, j As Integer, elem As Integer
         Dim stage As Short, increment As Short, incrementCount As Short, iteration As Short, converged As Short
-        Dim gaussPoints As Short, elementDofs As Short, extraDofs As Short, localNode As Short, boltCount As Short
+        Dim gaussPoints As Short, elementDofs As Short, extraDofs As Short, localNode As Short
         Dim stopped As Boolean
 
         ' Mode fixes the integration points and equations per element, as in RunSolverIterations.
