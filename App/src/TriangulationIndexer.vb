@@ -141,7 +141,7 @@ Module TriangulationIndexer
         ' Rows and columns are used from 1. Row 3*(t-1)+k holds side k of triangle t; for example,
         ' triangle 2, side 3 is row 6. The columns hold the lower vertex, higher vertex, side
         ' number and triangle.
-        iwork = New Integer(CInt(3.0 * nt), 4) {}
+        iwork = New Integer(3 * nt, 4) {}
 
         For itc = 1 To nt
             iv1 = ibenb(1, itc)

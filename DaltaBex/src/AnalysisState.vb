@@ -1897,7 +1897,7 @@ Module AnalysisState
                         xi = 1 / 3
                         eta = 1 / 3
                         For idx = 1 To 4
-                            ModelData.ResultGrid2((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, components + idx + offset) = xi * principal(idx, 1) + eta * principal(idx, 2) + (1 - xi - eta) * principal(idx, 3)
+                            ModelData.ResultGrid2((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, components + idx + offset) = xi * principal(idx, 1) + eta * principal(idx, 2) + (1 - xi - eta) * principal(idx, 3)
                         Next
                     Case 3
                         xi = 0
@@ -1907,7 +1907,7 @@ Module AnalysisState
                         n3 = 0.25 * (1 + xi) * (1 + eta)
                         n4 = 0.25 * (1 - xi) * (1 + eta)
                         For idx = 1 To 4
-                            ModelData.ResultGrid2((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
+                            ModelData.ResultGrid2((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
                         Next
                     Case 4
                         xi = 0
@@ -1917,7 +1917,7 @@ Module AnalysisState
                         n3 = 0.25 * (1 + xi) * (1 + eta)
                         n4 = 0.25 * (1 - xi) * (1 + eta)
                         For idx = 1 To 4
-                            ModelData.ResultGrid2((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
+                            ModelData.ResultGrid2((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
                         Next
                     Case 1
                 End Select
@@ -1951,7 +1951,7 @@ Module AnalysisState
                         xi = 1 / 3
                         eta = 1 / 3
                         For idx = 1 To 4
-                            ModelData.ResultGrid8((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, components + idx + offset) = xi * principal(idx, 1) + eta * principal(idx, 2) + (1 - xi - eta) * principal(idx, 3)
+                            ModelData.ResultGrid8((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, components + idx + offset) = xi * principal(idx, 1) + eta * principal(idx, 2) + (1 - xi - eta) * principal(idx, 3)
                         Next
                     Case 3
                         xi = 0
@@ -1961,7 +1961,7 @@ Module AnalysisState
                         n3 = 0.25 * (1 + xi) * (1 + eta)
                         n4 = 0.25 * (1 - xi) * (1 + eta)
                         For idx = 1 To 4
-                            ModelData.ResultGrid8((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
+                            ModelData.ResultGrid8((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
                         Next
                     Case 4
                         xi = 0
@@ -1971,7 +1971,7 @@ Module AnalysisState
                         n3 = 0.25 * (1 + xi) * (1 + eta)
                         n4 = 0.25 * (1 - xi) * (1 + eta)
                         For idx = 1 To 4
-                            ModelData.ResultGrid8((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
+                            ModelData.ResultGrid8((ModelData.LocalElements(elem).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, components + idx + offset) = n1 * principal(idx, 1) + n2 * principal(idx, 2) + n3 * principal(idx, 3) + n4 * principal(idx, 4)
                         Next
                 End Select
 
@@ -2274,31 +2274,31 @@ Module AnalysisState
             Case 1
                 elementDofs = 6
                 gaussCount = 1
-                ModelData.ResultGrid2 = New Object(SolverState.Size + 2 - 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(3.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(SolverState.Size + 2 - 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(3.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(SolverState.Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(3 * SolverState.Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(SolverState.Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(3 * SolverState.Size + 1, ModelData.Counter4) {}
             Case 2
                 elementDofs = 12
                 gaussCount = 3
-                ModelData.ResultGrid2 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(6.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(6.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(4 * SolverState.Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(6 * SolverState.Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(4 * SolverState.Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(6 * SolverState.Size + 1, ModelData.Counter4) {}
             Case 3
                 elementDofs = 8
                 gaussCount = 4
-                ModelData.ResultGrid2 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(4.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(4 * SolverState.Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(4 * SolverState.Size + 1, ModelData.Counter4) {}
             Case 4
                 elementDofs = 16
                 gaussCount = 4
-                ModelData.ResultGrid2 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(8.0 * SolverState.Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(CInt(5.0 * SolverState.Size + 2 - 1), ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(8.0 * SolverState.Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(8 * SolverState.Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(8 * SolverState.Size + 1, ModelData.Counter4) {}
         End Select
 
         steering = New Integer(SolverState.Size, elementDofs) {}

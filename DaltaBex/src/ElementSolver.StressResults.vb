@@ -190,7 +190,7 @@ Partial Module ElementSolver
 					eta = 1 / 3
 					i = 1
 					Do While i <= 4
-						ModelData.ResultGrid2((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount + 1 - 1, t + i + s) = xi * ta(i, 1) + eta * ta(i, 2) + (1 - xi - eta) * ta(i, 3)
+						ModelData.ResultGrid2((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount, t + i + s) = xi * ta(i, 1) + eta * ta(i, 2) + (1 - xi - eta) * ta(i, 3)
 						i = i + 1
 					Loop 
 				Case 3
@@ -202,7 +202,7 @@ Partial Module ElementSolver
 					n4 = (1 / 4) * (1 - xi) * (1 + eta)
 					i = 1
 					Do While i <= 4
-						ModelData.ResultGrid2((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount + 1 - 1, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
+						ModelData.ResultGrid2((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
 						i = i + 1
 					Loop 
 				Case 4
@@ -214,7 +214,7 @@ Partial Module ElementSolver
 					n4 = (1 / 4) * (1 - xi) * (1 + eta)
 					i = 1
 					Do While i <= 4
-						ModelData.ResultGrid2((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount + 1 - 1, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
+						ModelData.ResultGrid2((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
 						i = i + 1
 					Loop 
 				Case 1
@@ -257,7 +257,7 @@ Partial Module ElementSolver
 					eta = 1 / 3
 					i = 1
 					Do While i <= 4
-						ModelData.ResultGrid8((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount + 1 - 1, t + i + s) = xi * ta(i, 1) + eta * ta(i, 2) + (1 - xi - eta) * ta(i, 3)
+						ModelData.ResultGrid8((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount, t + i + s) = xi * ta(i, 1) + eta * ta(i, 2) + (1 - xi - eta) * ta(i, 3)
 						i = i + 1
 					Loop 
 				Case 3
@@ -269,7 +269,7 @@ Partial Module ElementSolver
 					n4 = (1 / 4) * (1 - xi) * (1 + eta)
 					i = 1
 					Do While i <= 4
-						ModelData.ResultGrid8((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount + 1 - 1, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
+						ModelData.ResultGrid8((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
 						i = i + 1
 					Loop 
 				Case 4
@@ -281,7 +281,7 @@ Partial Module ElementSolver
 					n4 = (1 / 4) * (1 - xi) * (1 + eta)
 					i = 1
 					Do While i <= 4
-						ModelData.ResultGrid8((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount + 1 - 1, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
+						ModelData.ResultGrid8((ModelData.LocalElements(x).GlobalName - 1) * (nodeCount + 1) + 2 + nodeCount, t + i + s) = n1 * ta(i, 1) + n2 * ta(i, 2) + n3 * ta(i, 3) + n4 * ta(i, 4)
 						i = i + 1
 					Loop 
 				Case 1

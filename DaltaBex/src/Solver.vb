@@ -250,15 +250,15 @@ Public Class Solver
         ModelData.ResultGrid1 = New Object(17, 14) {}
 
         ModelData.MatrixB = New Double(SolverState.LayerCount + 1, ModelData.Counter5) {}
-        ' The "+ 2 - 1" bound gives rows 0 to UBound + 1. For UBound 10 that is 12 rows, and with
+        ' The "+ 1" bound gives rows 0 to UBound + 1. For UBound 10 that is 12 rows, and with
         ' UBound 3 stages the columns run 0 to 12.
-        ModelData.ResultGrid13 = New Object(UBound(G_Geosynthetics) + 2 - 1, 4 * UBound(G_StageConstruction) + 1 - 1) {}
-        ModelData.ResultGrid6 = New Object(UBound(G_Geosynthetics) + 2 - 1, 2 * UBound(G_StageConstruction) + 1 - 1) {}
-        ModelData.ResultGrid14 = New Object(UBound(G_BoltElements) + 2 - 1, 4 * UBound(G_StageConstruction) + 1 - 1) {}
-        ModelData.ResultGrid7 = New Object(UBound(G_BoltElements) + 2 - 1, 2 * UBound(G_StageConstruction) + 1 - 1) {}
-        ModelData.ResultGrid10 = New Object(SolverState.LayerCount + 10 - 1, 7 * UBound(G_StageConstruction) + 1 - 1) {}
-        ModelData.ResultGrid11 = New Object(UBound(G_LinerElements) + 2 - 1, 6 * UBound(G_StageConstruction) + 1 - 1) {}
-        ModelData.ResultGrid5 = New Object(UBound(G_LinerElements) + 2 - 1, 6 * UBound(G_StageConstruction) + 1 - 1) {}
+        ModelData.ResultGrid13 = New Object(UBound(G_Geosynthetics) + 1, 4 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid6 = New Object(UBound(G_Geosynthetics) + 1, 2 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid14 = New Object(UBound(G_BoltElements) + 1, 4 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid7 = New Object(UBound(G_BoltElements) + 1, 2 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid10 = New Object(SolverState.LayerCount + 9, 7 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid11 = New Object(UBound(G_LinerElements) + 1, 6 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid5 = New Object(UBound(G_LinerElements) + 1, 6 * UBound(G_StageConstruction)) {}
         ' With UBound(G_StageConstruction) = 0 the second bound is -1, which gives a zero-length
         ' dimension rather than an error.
         ModelData.ResultGrid18 = New Object(1, 4 * UBound(G_StageConstruction) - 1) {}
@@ -271,31 +271,31 @@ Public Class Solver
         'INIZIALIZZO STRUTTURE monitoraggio
         Select Case ElementType
             Case 1
-                ModelData.ResultGrid2 = New Object(SolverState.Size + 2 - 1, ColStresses) {}
-                ModelData.ResultGrid8 = New Object(SolverState.Size + 2 - 1, ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(SolverState.Size + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(SolverState.Size + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(CInt(3.0 * SolverState.Size + 2.0 - 1.0), ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(CInt(3.0 * SolverState.Size + 2.0 - 1.0), ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(3 * SolverState.Size + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(3 * SolverState.Size + 1, ColGaussStressesWater) {}
 
             Case 2
-                ModelData.ResultGrid2 = New Object(CInt(4.0 * SolverState.Size + 2.0 - 1.0), ColStresses) {}
-                ModelData.ResultGrid8 = New Object(CInt(4.0 * SolverState.Size + 2.0 - 1.0), ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(4 * SolverState.Size + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(4 * SolverState.Size + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(CInt(6.0 * SolverState.Size + 2.0 - 1.0), ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(CInt(6.0 * SolverState.Size + 2.0 - 1.0), ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(6 * SolverState.Size + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(6 * SolverState.Size + 1, ColGaussStressesWater) {}
 
             Case 3 ' Quadrangolare axisimmetrico
-                ModelData.ResultGrid2 = New Object(CInt(5.0 * SolverState.Size + 2.0 - 1.0), ColStresses) {}
-                ModelData.ResultGrid8 = New Object(CInt(5.0 * SolverState.Size + 2.0 - 1.0), ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(CInt(4.0 * SolverState.Size + 2.0 - 1.0), ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(CInt(4.0 * SolverState.Size + 2.0 - 1.0), ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(4 * SolverState.Size + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(4 * SolverState.Size + 1, ColGaussStressesWater) {}
             Case 4
-                ModelData.ResultGrid2 = New Object(CInt(5.0 * SolverState.Size + 2.0 - 1.0), ColStresses) {}
-                ModelData.ResultGrid8 = New Object(CInt(5.0 * SolverState.Size + 2.0 - 1.0), ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(CInt(8.0 * SolverState.Size + 2.0 - 1.0), ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(CInt(8.0 * SolverState.Size + 2.0 - 1.0), ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(8 * SolverState.Size + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(8 * SolverState.Size + 1, ColGaussStressesWater) {}
             ' Type 0 gets a two-row placeholder so the grids are never Nothing when the analysis
             ' writes into them.
             Case 0
@@ -411,41 +411,41 @@ Public Class Solver
         ' Enum values without a Case run no analysis, but the empty-grid cleanup below still runs.
         Select Case TipoAnalisiCorrente
             Case Solver.TipiAnalisi.LinearAnalysis
-                SolverState.Head = CShort(1)
+                SolverState.Head = 1
                 Call Esegui()
             Case Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity
-                SolverState.Head = CShort(2)
+                SolverState.Head = 2
                 Call Esegui()
             Case Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability
-                SolverState.Head = CShort(3)
+                SolverState.Head = 3
                 Call Esegui()
             Case Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction
-                SolverState.Head = CShort(6)
+                SolverState.Head = 6
                 Call Esegui()
             Case Solver.TipiAnalisi.ModalAnalysis
-                SolverState.Head = CShort(7)
+                SolverState.Head = 7
                 ' The modal path skips Esegui, so the yield flags and ResultGrid1 counts are not
                 ' written for it.
                 Call SpectrumSolver.RunAnalysis(ConfigState.Banner, ConfigState.Moment, ConfigState.Sample)
             Case Solver.TipiAnalisi.SeismicAnalysis_VariableDamping
-                SolverState.Head = CShort(8)
+                SolverState.Head = 8
                 Call AnalysisState.SubSeismicAnalysis_VarDamping(ConfigState.Banner)
             Case Solver.TipiAnalisi.SeismicAnalysis_ConstantDamping
-                SolverState.Head = CShort(9)
+                SolverState.Head = 9
                 Call AnalysisState.SubSeismicAnalysis_ConstantDamping(ConfigState.Banner)
             Case Solver.TipiAnalisi.DynamicAnalysis
-                SolverState.Head = CShort(10)
+                SolverState.Head = 10
                 Call AnalysisState.SubSeismicAnalysis_VarDamping(ConfigState.Banner)
             ' Head 7 here reaches BuildPlasticOutput through Esegui. The ModalAnalysis case uses
             ' the same 7 but never calls Esegui.
             Case Solver.TipiAnalisi.SteadyStateAnalysisFull
-                SolverState.Head = CShort(7)
+                SolverState.Head = 7
                 Call Esegui()
             Case Solver.TipiAnalisi.SteadyStateAnalysisPartial
-                SolverState.Head = CShort(4)
+                SolverState.Head = 4
                 Call Esegui()
             Case Solver.TipiAnalisi.SteadyStateAnalisys_OnlyGWT
-                SolverState.Head = CShort(0)
+                SolverState.Head = 0
                 Call Esegui()
         End Select
         'Elimino gli oggetti

@@ -197,30 +197,30 @@ Friend Module SolverState
             Case 1
                 elementDofs = New Integer(Size, 6) {}
                 gaussPoints = 1
-                ModelData.ResultGrid2 = New Object(Size + 2 - 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(3.0 * Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(Size + 2 - 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(3.0 * Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(3 * Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(3 * Size + 1, ModelData.Counter4) {}
             Case 2
                 elementDofs = New Integer(Size, 12) {}
                 gaussPoints = 3
-                ModelData.ResultGrid2 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(6.0 * Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(6.0 * Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(4 * Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(6 * Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(4 * Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(6 * Size + 1, ModelData.Counter4) {}
             Case 3
                 elementDofs = New Integer(Size, 8) {}
                 gaussPoints = 4
-                ModelData.ResultGrid2 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(4.0 * Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(4 * Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(4 * Size + 1, ModelData.Counter4) {}
             Case 4
                 elementDofs = New Integer(Size, 16) {}
-                ModelData.ResultGrid2 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(CInt(8.0 * Size + 2 - 1), ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(CInt(5.0 * Size + 2 - 1), ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(CInt(8.0 * Size + 2 - 1), ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * Size + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(8 * Size + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * Size + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(8 * Size + 1, ModelData.Counter4) {}
                 gaussPoints = 4
         End Select
 
@@ -303,8 +303,8 @@ Friend Module SolverState
                     Next
                 Next
 
-                ModelData.ResultGrid12 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
-                ModelData.ResultGrid4 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 2 - 1, 6 * UBound(ModelData.Stages, 1) + 1 - 1) {}
+                ModelData.ResultGrid12 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1)) {}
+                ModelData.ResultGrid4 = New Object(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1)) {}
             End If
 
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))

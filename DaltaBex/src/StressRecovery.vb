@@ -319,7 +319,7 @@ Module StressRecovery
                     xi = 1.0R / 3
                     eta = 1.0R / 3
                     For k = 1 To 4
-                        ModelData.ResultGrid2((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, stressCount + k + columnOffset) = xi * principal(k, 1) + eta * principal(k, 2) + (1 - xi - eta) * principal(k, 3)
+                        ModelData.ResultGrid2((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, stressCount + k + columnOffset) = xi * principal(k, 1) + eta * principal(k, 2) + (1 - xi - eta) * principal(k, 3)
                     Next k
                 Case 3
                     xi = 0
@@ -329,7 +329,7 @@ Module StressRecovery
                     n3 = 0.25 * (1 + xi) * (1 + eta)
                     n4 = 0.25 * (1 - xi) * (1 + eta)
                     For k = 1 To 4
-                        ModelData.ResultGrid2((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
+                        ModelData.ResultGrid2((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
                     Next k
                 Case 4
                     xi = 0
@@ -339,7 +339,7 @@ Module StressRecovery
                     n3 = 0.25 * (1 + xi) * (1 + eta)
                     n4 = 0.25 * (1 - xi) * (1 + eta)
                     For k = 1 To 4
-                        ModelData.ResultGrid2((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
+                        ModelData.ResultGrid2((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
                     Next k
                 Case 1
             End Select
@@ -370,7 +370,7 @@ Module StressRecovery
                     xi = 1.0R / 3
                     eta = 1.0R / 3
                     For k = 1 To 4
-                        ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, stressCount + k + columnOffset) = xi * principal(k, 1) + eta * principal(k, 2) + (1 - xi - eta) * principal(k, 3)
+                        ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, stressCount + k + columnOffset) = xi * principal(k, 1) + eta * principal(k, 2) + (1 - xi - eta) * principal(k, 3)
                     Next k
                 Case 3
                     xi = 0
@@ -380,7 +380,7 @@ Module StressRecovery
                     n3 = 0.25 * (1 + xi) * (1 + eta)
                     n4 = 0.25 * (1 - xi) * (1 + eta)
                     For k = 1 To 4
-                        ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
+                        ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
                     Next k
                 Case 4
                     xi = 0
@@ -390,7 +390,7 @@ Module StressRecovery
                     n3 = 0.25 * (1 + xi) * (1 + eta)
                     n4 = 0.25 * (1 - xi) * (1 + eta)
                     For k = 1 To 4
-                        ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount + 1 - 1, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
+                        ModelData.ResultGrid8((ModelData.LocalElements(elementIndex).GlobalName - 1) * (pointCount + 1) + 2 + pointCount, stressCount + k + columnOffset) = n1 * principal(k, 1) + n2 * principal(k, 2) + n3 * principal(k, 3) + n4 * principal(k, 4)
                     Next k
                 Case 1
             End Select
