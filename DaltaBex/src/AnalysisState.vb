@@ -562,7 +562,7 @@ Module AnalysisState
                 coords(idx, 2) = ModelData.Nodes(ModelData.Elements(ModelData.LocalElements(elem).GlobalName).Nodes(idx)).YCoordinate
             Next
 
-            FiniteElementMath.BuildElementMatrices(SolverState.Mode, gaussCount, ModelData.LocalElements(elem).GlobalName, SolverState.Rank, coords, youngModuli(elem), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), stiffnessMatrix)
+            FiniteElementMath.BuildElementMatrices(SolverState.Mode, gaussCount, ModelData.LocalElements(elem).GlobalName, SolverState.Stare, coords, youngModuli(elem), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), stiffnessMatrix)
             ' The stage matrix from AssembleElements is added into the element stiffness before
             ' assembly, so it enters the global matrix with the soil stiffness.
             ElementShapeFunctions.AssembleElements(ModelData.LocalElements(elem).GlobalName, stageMatrix, stage)
@@ -794,7 +794,7 @@ Module AnalysisState
 
             ' Stiffness uses this element's current Young's modulus, with Poisson ratio and
             ' thickness from material entries 2 and 3.
-            ComputeLayerResponse(SolverState.Mode, gaussCount, ModelData.LocalElements(elem).GlobalName, SolverState.Rank, coords, youngModuli(elem), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), elementStiffness)
+            ComputeLayerResponse(SolverState.Mode, gaussCount, ModelData.LocalElements(elem).GlobalName, SolverState.Stare, coords, youngModuli(elem), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType), elementStiffness)
             ' Density is material entry 4 divided by 10. The same scaling appears in RunAnalysis
             ' and in the absorbing boundaries, and must stay consistent across them.
             ComputeElementMatrix(SolverState.Mode, gaussCount, elem, coords, SolverState.Matrix(4, ModelData.Elements(ModelData.LocalElements(elem).GlobalName).MaterialType) / 10, elementMass, massType)
@@ -808,15 +808,15 @@ Module AnalysisState
             Else
                 ' Single-frequency form: alpha = zeta * w and beta = zeta / w. For example zeta =
                 ' 0.05 and w = 10 give 0.5 and 0.005.
-                If SolverState.Title = ResourceStrings.GetString(18871) Then
+                If SolverState.DampingMethod = ResourceStrings.GetString(18871) Then
                     alphaR = dampingRatios(elem) * frequency
                     betaR = dampingRatios(elem) / frequency
                 End If
-                ' Two-frequency form, with the second frequency equal to SolverState.Tension times
+                ' Two-frequency form, with the second frequency equal to SolverState.nDamping times
                 ' the first. Example: zeta = 0.05, w1 = 10 and Tension = 3 give w2 = 30. Then
                 ' alpha = 2 * 0.05 * 10 * 30 / 40 = 0.75 and beta = 0.1 / 40 = 0.0025.
-                If SolverState.Title = ResourceStrings.GetString(18856) Then
-                    secondFrequency = SolverState.Tension * frequency
+                If SolverState.DampingMethod = ResourceStrings.GetString(18856) Then
+                    secondFrequency = SolverState.nDamping * frequency
                     alphaR = 2 * dampingRatios(elem) * frequency * secondFrequency / (frequency + secondFrequency)
                     betaR = 2 * dampingRatios(elem) * 1 / (frequency + secondFrequency)
                 End If
@@ -977,9 +977,9 @@ Module AnalysisState
                     FiniteElementMath.TransposeMatrix(bMatrix, globalDerivatives, nodeCount)
                     radiusFactor = 1
                 Case 3
-                    ' When SolverState.Head is 1, AccumulateWeightedDot builds B and also sets
+                    ' When SolverState.AnalysisCode is 1, AccumulateWeightedDot builds B and also sets
                     ' radiusFactor. Every other path fixes radiusFactor at 1.
-                    If SolverState.Head = 1 Then
+                    If SolverState.AnalysisCode = 1 Then
                         FiniteElementMath.AccumulateWeightedDot(bMatrix, globalDerivatives, shape, coords, radiusFactor, nodeCount)
                     Else
                         FiniteElementMath.TransposeMatrix(bMatrix, globalDerivatives, nodeCount)
@@ -1187,9 +1187,9 @@ Module AnalysisState
             End If
         Next
 
-        ' With Anchor 2, the base acceleration is added to the x equation of each
+        ' With SeismicInput 2, the base acceleration is added to the x equation of each
         ' prescribed-acceleration node.
-        If SolverState.Anchor = 2 Then
+        If SolverState.SeismicInput = 2 Then
             For item = 1 To UBound(ModelData.PrescribedAccelerations, 1)
                 nodeName = ModelData.PrescribedAccelerations(item).Name
                 accelerations(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = accelerations(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + acceleration
@@ -1260,13 +1260,13 @@ Module AnalysisState
                         Case ResourceStrings.GetString(18754)
 
                             ' This case replaces density and both speeds with the values of
-                            ' material SolverState.Pivot, and swaps the roles: shear goes to x and
+                            ' material SolverState.MaterialBedRock, and swaps the roles: shear goes to x and
                             ' normal to y. Because the values are overwritten, a later entry for
                             ' the same node in the other direction uses these material values
                             ' instead of the average.
-                            density = ModelData.Materials(SolverState.Pivot).Density
-                            shearTerm = ModelData.Materials(SolverState.Pivot).ShearVelocity
-                            normalTerm = ModelData.Materials(SolverState.Pivot).CompressionVelocity
+                            density = ModelData.Materials(SolverState.MaterialBedRock).Density
+                            shearTerm = ModelData.Materials(SolverState.MaterialBedRock).ShearVelocity
+                            normalTerm = ModelData.Materials(SolverState.MaterialBedRock).CompressionVelocity
 
                             If ModelData.AbsorbentBoundaries(other).XValue = ResourceStrings.GetString(18765) And ModelData.AbsorbentBoundaries(other).YValue = ResourceStrings.GetString(18802) Then
                                 dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) = dashpots(equationMap(xDof(ModelData.NodeNumbers(nodeName).LocalName))) + density * shearTerm * ModelData.AbsorbentBoundaries(other).TributaryLength
@@ -1336,15 +1336,15 @@ Module AnalysisState
                     nodeName = ModelData.PrescribedAccelerations(boundary).Name
                     layerValues = SoilLayers(layer)
 
-                    If SolverState.Anchor = 2 Then
+                    If SolverState.SeismicInput = 2 Then
 
-                        ' With Anchor 2 the force is assigned, not added, as minus scale times the
+                        ' With SeismicInput 2 the force is assigned, not added, as minus scale times the
                         ' current acceleration sample.
                         forces(equationMap(ModelData.NodeNumbers(nodeName).LocalName)) = scale * -layerValues(stepIndex)
 
-                    ElseIf SolverState.Anchor = 1 Then
+                    ElseIf SolverState.SeismicInput = 1 Then
 
-                        ' With Anchor 1 the acceleration record is integrated by the trapezoid
+                        ' With SeismicInput 1 the acceleration record is integrated by the trapezoid
                         ' rule up to this step. Samples 0, 1, 2 with stepSize 0.01 give 0.005 +
                         ' 0.015 = 0.02.
                         forces(equationMap(ModelData.NodeNumbers(nodeName).LocalName)) = 0
@@ -1470,9 +1470,9 @@ Module AnalysisState
         End If
 
         If ModelData.MatrixList.Count < resultIndex Then
-            ' When SortedIndices is empty (upper bound 0), every node is stored in order.
+            ' When MonitorisedNodes is empty (upper bound 0), every node is stored in order.
             ' Otherwise only the listed nodes are stored, in that list's order.
-            rows = If(UBound(SolverState.SortedIndices, 1) = 0, nodeCount + 10, UBound(SolverState.SortedIndices, 1) + 10)
+            rows = If(UBound(SolverState.MonitorisedNodes, 1) = 0, nodeCount + 10, UBound(SolverState.MonitorisedNodes, 1) + 10)
             ' The adjustments by 10, 9 and 8 size the grid with upper bounds (node rows + 2) by (6
             ' * ElementStages - 6). With ElementStages(resultIndex) = 10, columns 1 to 54 hold
             ' steps 1 to 9.
@@ -1501,10 +1501,10 @@ Module AnalysisState
         ModelData.MatrixList(resultIndex - 1)(1, 6 + column) = time
 
         ' Node values are interleaved: entry 2n-1 is x and 2n is y for node n.
-        lastNode = If(UBound(SolverState.SortedIndices, 1) = 0, nodeCount, UBound(SolverState.SortedIndices, 1))
+        lastNode = If(UBound(SolverState.MonitorisedNodes, 1) = 0, nodeCount, UBound(SolverState.MonitorisedNodes, 1))
 
         For idx = 1 To lastNode
-            nodeIndex = If(UBound(SolverState.SortedIndices, 1) = 0, idx, SolverState.SortedIndices(idx))
+            nodeIndex = If(UBound(SolverState.MonitorisedNodes, 1) = 0, idx, SolverState.MonitorisedNodes(idx))
             ModelData.MatrixList(resultIndex - 1)(idx + 2, 0) = nodeIndex
             ModelData.MatrixList(resultIndex - 1)(idx + 2, 1 + column) = displacements(2 * nodeIndex - 1)
             ModelData.MatrixList(resultIndex - 1)(idx + 2, 2 + column) = displacements(2 * nodeIndex)
@@ -2188,7 +2188,7 @@ Module AnalysisState
 
         ' The standard form needs the lumped mass, whatever mass type the time integration uses.
         RunAnalysis(gaussCount, elementCount, equationCount, stiffness, mass, lumpedMass, heights, steering, xDof, yDof, stage, 2, bandwidth, youngModuli)
-        FemKernels.ApplyNodalLoads(SolverState.Step, stiffness, xDof, yDof)
+        FemKernels.ApplyNodalLoads(SolverState.SpringCount, stiffness, xDof, yDof)
 
         For row = 1 To equationCount
             scale(row) = 1 / Sqrt(lumpedMass(row))
@@ -2204,7 +2204,7 @@ Module AnalysisState
         bandPlusOne = bandwidth + 1
         LinearAlgebraKernels.BandReduce(stiffness, lumpedMass, offDiagonal, equationCount, bandPlusOne)
         status = 1
-        LinearAlgebraKernels.TridiagonalEigenvalues(lumpedMass, offDiagonal, ConfigState.Moment, status, equationCount, ConfigState.Seed)
+        LinearAlgebraKernels.TridiagonalEigenvalues(lumpedMass, offDiagonal, ConfigState.ETOL, status, equationCount, ConfigState.MAX_ITER)
 
         ' The eigenvalues come back in ascending order, so the first is the square of the lowest
         ' circular frequency.
@@ -2215,7 +2215,7 @@ Module AnalysisState
 
 
     ''' <summary>
-    ''' Seismic (Head 8) and dynamic (Head 10) time history with equivalent-linear iterations:
+    ''' Seismic (AnalysisCode 8) and dynamic (AnalysisCode 10) time history with equivalent-linear iterations:
     ''' each record is run again with the shear moduli and damping ratios that its strains give,
     ''' until they settle or MAXITERATIONS_ELA runs are done.
     ''' </summary>
@@ -2225,7 +2225,7 @@ Module AnalysisState
 
 
     ''' <summary>
-    ''' Seismic time history (Head 9) with the materials' own Rayleigh damping (Prop rows 9 and
+    ''' Seismic time history (AnalysisCode 9) with the materials' own Rayleigh damping (Prop rows 9 and
     ''' 10): one run per record.
     ''' </summary>
     Public Sub SubSeismicAnalysis_ConstantDamping(ByRef massType As Short)
@@ -2257,8 +2257,8 @@ Module AnalysisState
         Dim frequency, stepSize, thetaStep, time, norm, thetaAcceleration, newAcceleration As Double
         Dim a0, a1, a2, a3, a4, a5 As Double
         Dim finished, converged As Boolean
-        Dim beta As Double = SolverState.Density
-        Dim gamma As Double = SolverState.Viscosity
+        Dim beta As Double = SolverState.Beta_W
+        Dim gamma As Double = SolverState.Gamma_W
         Dim theta As Double = Tolerance
         Dim material As Short
 
@@ -2266,7 +2266,7 @@ Module AnalysisState
         ' them for the static drivers.
         ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
         ModelData.ResultGrid1(2, 1) = SolverState.Size
-        ModelData.ResultGrid1(3, 1) = SolverState.Count
+        ModelData.ResultGrid1(3, 1) = SolverState.LSB
 
         ' The stress grids take one block per stage and earthquake (Counter1 to Counter4 as
         ' Solver.New sets them for these analyses), with the row layout of RunSolver.
@@ -2322,7 +2322,7 @@ Module AnalysisState
         ' derives them from the damping ratios and the first frequency (DampingMethod).
         dampingSource = If(variableDamping, CShort(2), CShort(1))
         ' Variable damping runs each record up to MAXITERATIONS_ELA times, constant damping once.
-        Dim maxIterations As Integer = If(variableDamping, CInt(SolverState.Priority), 1)
+        Dim maxIterations As Integer = If(variableDamping, CInt(SolverState.MAXITERATIONS_ELA), 1)
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
             ElementShapeFunctions.BuildSegments()
@@ -2333,7 +2333,7 @@ Module AnalysisState
         DaltaBex.Solver.RslEventManager.RaiseProStageMinChanged(1)
         DaltaBex.Solver.RslEventManager.RaiseProStageMaxChanged(UBound(ModelData.Stages, 1))
         DaltaBex.Solver.RslEventManager.RaiseProEarthquakeMinChanged(1)
-        DaltaBex.Solver.RslEventManager.RaiseProEarthquakeMaxChanged(SolverState.Radius)
+        DaltaBex.Solver.RslEventManager.RaiseProEarthquakeMaxChanged(SolverState.EarthquakeCount)
         DaltaBex.Solver.RslEventManager.RaiseProIterationMinChanged(1)
         DaltaBex.Solver.RslEventManager.RaiseProIterationMaxChanged(maxIterations)
 
@@ -2348,7 +2348,7 @@ Module AnalysisState
             xDof = New Integer(nodeCount) {}
             yDof = New Integer(nodeCount) {}
             equationCount = 2 * nodeCount
-            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, xDof, yDof, stage)
+            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.FixedNodeCount, xDof, yDof, stage)
             SystemAssembler.NumberDegreesOfFreedom(nodeCount, equationCount, xDof, yDof)
             SolverState.Total = equationCount
             SystemAssembler.BuildElementDofArrays(SolverState.Total, xDof, yDof)
@@ -2381,7 +2381,7 @@ Module AnalysisState
             work = New Double(equationCount) {}
             product = New Double(equationCount) {}
 
-            For earthquake = 1 To SolverState.Radius
+            For earthquake = 1 To SolverState.EarthquakeCount
 
                 DaltaBex.Solver.RslEventManager.RaiseProEarthquakeValChanged(earthquake)
                 DaltaBex.Solver.RslEventManager.RaiseLblEarthquakeValueTextChanged(CStr(earthquake))
@@ -2407,7 +2407,7 @@ Module AnalysisState
 
                     ' The first frequency is found once per record, or at every iteration when
                     ' UpdateFrequency asks for it.
-                    If variableDamping And (iteration = 1 Or SolverState.IsVisible) Then
+                    If variableDamping And (iteration = 1 Or SolverState.UpdateFrequency) Then
                         ComputeFrequency(gaussCount, elementCount, equationCount, steering, xDof, yDof, stage, youngModuli, frequency)
                     End If
 
@@ -2418,8 +2418,8 @@ Module AnalysisState
                         dampingMatrix(idx) = dampingMatrix(idx) + Damping * mass(idx) + TimeStep * stiffness(idx)
                     Next
 
-                    AccumulateNodalLoads(SolverState.Step, columnHeights, stiffness, mass, dampingMatrix, xDof, yDof, stage, SolverState.Momentum)
-                    ApplySupportPenalty(SolverState.Level, columnHeights, stiffness, xDof, yDof, stage)
+                    AccumulateNodalLoads(SolverState.SpringCount, columnHeights, stiffness, mass, dampingMatrix, xDof, yDof, stage, SolverState.PenaltyMass)
+                    ApplySupportPenalty(SolverState.PrescribedCount, columnHeights, stiffness, xDof, yDof, stage)
 
                     ' Newmark constants over the step theta * DTIM; the effective stiffness is
                     ' factored once per run.
@@ -2464,7 +2464,7 @@ Module AnalysisState
                             forces(idx) = 0
                         Next
                         If Not finished Then
-                            AccumulateSoilForces(stage, xDof, yDof, forces, stepIndex, SolverState.Momentum, earthquake, stepSize, SolverState.Pivot, finished, time)
+                            AccumulateSoilForces(stage, xDof, yDof, forces, stepIndex, SolverState.PenaltyMass, earthquake, stepSize, SolverState.MaterialBedRock, finished, time)
                             AccumulateDistributedLoads(UBound(ModelData.ExtraLoads, 1), xDof, yDof, forces, stage, stepIndex, finished, time, earthquake)
                         End If
 
@@ -2495,7 +2495,7 @@ Module AnalysisState
                             previousForces(idx) = forces(idx)
                         Next
 
-                        UpdateStrainHistory(stageOffset, SolverState.Rank, increment, xDof, yDof, elementCount, steering, strains, stresses, stage, maxShearStrain, maxShearStress, stepIndex = lastStep)
+                        UpdateStrainHistory(stageOffset, SolverState.Stare, increment, xDof, yDof, elementCount, steering, strains, stresses, stage, maxShearStrain, maxShearStress, stepIndex = lastStep)
                         CollectNodeDisplacements(nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, displacements, velocities, accelerations, SolverState.LayerCount, xDof, yDof, stage)
                         RecordStageResults(SolverState.LayerCount, xDof, yDof, nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, time, stepIndex, stage, earthquake)
 
@@ -2506,8 +2506,8 @@ Module AnalysisState
                     ' Equivalent-linear update from the largest shear strains of this run, scaled
                     ' by ReducingFactor_ELA, and the absolute test of the modulus changes against
                     ' TOLERANCE_ELA.
-                    InterpolateStressStrain(elementCount, maxShearStrain, SolverState.Velocity, shearModuli, dampingRatios, youngModuli, changes)
-                    converged = CheckConvergence(changes, shearModuli, SolverState.Pressure, norm)
+                    InterpolateStressStrain(elementCount, maxShearStrain, SolverState.ReducingFactor_ELA, shearModuli, dampingRatios, youngModuli, changes)
+                    converged = CheckConvergence(changes, shearModuli, SolverState.TOLERANCE_ELA, norm)
                     DaltaBex.Solver.RslEventManager.RaiseLblErrorValueTextChanged(CStr(norm))
                     If converged Then Exit For
 
@@ -2517,7 +2517,7 @@ Module AnalysisState
                 FiniteElementMath.ZeroVector(nodeValues, 2 * SolverState.LayerCount)
                 AddNodalDisplacements(nodeValues, displacements, SolverState.LayerCount, xDof, yDof)
                 ElementSolver.BuildConnectivityTable(SolverState.LayerCount, xDof, yDof, nodeValues, earthquake)
-                NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, If(variableDamping, earthquake, 0))
+                NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, If(variableDamping, earthquake, 0))
 
             Next
 

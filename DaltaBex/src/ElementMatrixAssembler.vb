@@ -6,7 +6,7 @@ Friend Module ElementMatrixAssembler
     ''' FiniteElementMath.BuildElementMatrices. kx and ky are the permeabilities of the hydraulic
     ''' material numbered like the element's MaterialType. An element flagged in
     ''' PlasticAnalysis.DryElements lies above the free surface, and its permeabilities are divided
-    ''' by Penalty_Seepage (SolverState.Ratio). iopt is 1, the conductivity matrix, at every call.
+    ''' by Penalty_Seepage (SolverState.Penalty_Seepage). iopt is 1, the conductivity matrix, at every call.
     ''' </summary>
     Public Sub AssembleElement(ByRef elementType As Short, ByRef nGauss As Short, ByRef element As Integer, ByRef coords(,) As Double, ByRef ke(,) As Double, ByRef iopt As Short)
         Dim detJ, factor, kx, ky As Double
@@ -36,8 +36,8 @@ Friend Module ElementMatrixAssembler
         kx = ModelData.HydraulicMaterials(ModelData.Elements(element).MaterialType).Permeability_X
         ky = ModelData.HydraulicMaterials(ModelData.Elements(element).MaterialType).Permeability_Y
         If PlasticAnalysis.DryElements IsNot Nothing AndAlso PlasticAnalysis.DryElements(element) Then
-            kx = kx / SolverState.Ratio
-            ky = ky / SolverState.Ratio
+            kx = kx / SolverState.Penalty_Seepage
+            ky = ky / SolverState.Penalty_Seepage
         End If
 
         gaussCoords = New Double(nGauss, 2) {}

@@ -119,9 +119,9 @@ Partial Module ElementSolver
             TanPhi = Math.Tan(SolverState.Matrix(7, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType) * PiValue / 180)
             TanPsi = Math.Tan(SolverState.Matrix(8, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType) * PiValue / 180)
 
-            ' Channel 1 or 3 divides tan of the friction angle by ReductionFactor. E.g. 30°: tan
+            ' PHI_C_REDUCTION 1 or 3 divides tan of the friction angle by ReductionFactor. E.g. 30°: tan
             ' 0.5774 / 1.5 = 0.3849, giving about 21.05°. ReductionFactor must be nonzero.
-            If ConfigState.Channel = 1 Or ConfigState.Channel = 3 Then
+            If ConfigState.PHI_C_REDUCTION = 1 Or ConfigState.PHI_C_REDUCTION = 3 Then
                 Phi = Math.Atan(TanPhi / ReductionFactor) * 180 / PiValue
                 Psi = Math.Atan(TanPsi / ReductionFactor) * 180 / PiValue
             Else
@@ -136,9 +136,9 @@ Partial Module ElementSolver
             ' (1e5*(0.4+0.25)) = 3.2e-5.
             PlasticScale = 4 * (1 + SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType)) * (1 - 2 * SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType)) / (SolverState.Matrix(1, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType) * (1 - 2 * SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType) + SinPhi ^ 2))
 
-            ' Channel 1 or 2 reduces cohesion, so Channel 1 reduces both strengths, 2 only
+            ' PHI_C_REDUCTION 1 or 2 reduces cohesion, so PHI_C_REDUCTION 1 reduces both strengths, 2 only
             ' cohesion and 3 only friction.
-            If ConfigState.Channel = 1 Or ConfigState.Channel = 2 Then
+            If ConfigState.PHI_C_REDUCTION = 1 Or ConfigState.PHI_C_REDUCTION = 2 Then
                 Cohesion = SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType) / ReductionFactor
             Else
                 Cohesion = SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType)

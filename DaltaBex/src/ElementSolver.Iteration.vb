@@ -3,8 +3,8 @@ Imports DaltaBex.Solver
 Partial Module ElementSolver
 
     ''' <summary>
-    ''' This runs staged load steps for the current ConfigState.Tier, recording one row per step in
-    ''' ResultGrid18. In bisection mode (IsDirty) it searches for the highest load that converges.
+    ''' This runs staged load steps for the current ConfigState.StageStart, recording one row per step in
+    ''' ResultGrid18. In bisection mode (AdjustLoadFactor) it searches for the highest load that converges.
     ''' </summary>
     Public Sub RunIteration(ByRef stepCount As Integer, ByRef tolerance As Double, ByRef maxIterations As Integer, ByRef initialFactor As Double)
         Dim segmentForces(,) As Double, segmentForcesTotal(,) As Double
@@ -120,7 +120,7 @@ Partial Module ElementSolver
 
         ModelData.ResultGrid4 = Nothing
         ModelData.ResultGrid12 = Nothing
-        stage = ConfigState.Tier
+        stage = ConfigState.StageStart
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
             ElementShapeFunctions.BuildSegments()
@@ -155,7 +155,7 @@ Partial Module ElementSolver
         ' From here dofCount counts the nodes of this stage, replacing the layer-based count used
         ' to size nodalTotals and nodalValues.
         dofCount = 2 * nodeCount
-        SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, dofIndexX, dofIndexY, stage)
+        SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.FixedNodeCount, dofIndexX, dofIndexY, stage)
         SystemAssembler.NumberDegreesOfFreedom(nodeCount, dofCount, dofIndexX, dofIndexY)
         SolverState.Total = dofCount
         SystemAssembler.BuildElementDofArrays(SolverState.Total, dofIndexX, dofIndexY)
@@ -195,20 +195,20 @@ Partial Module ElementSolver
         FiniteElementMath.ZeroVector(previousIncrement, dofCount)
         ReDim diagonalPointers(dofCount)
         ' Rank 3 is set before assembly and is passed again to AverageNodalForces at the end.
-        SolverState.Rank = 3
-        FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Rank, elementCount, dofCount, stiffness, diagonalPointers, loadVector, connectivity, dofIndexX, dofIndexY, SolverState.IsActive, stage, nodalState)
-        SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Rank, dofIndexX, dofIndexY, gaussStress, loadVector)
-        SystemAssembler.ApplyNodalLoads(SolverState.Phase, dofIndexX, dofIndexY, loadVector, stage)
-        ' Surface loads are added only for Revision 2 when this stage's seismic action matches.
-        If ConfigState.Revision = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(18438) Then
-            SystemAssembler.AssembleSurfaceLoads(ConfigState.Sample, stage, ConfigState.Batch, dofIndexX, dofIndexY, loadVector)
+        SolverState.Stare = 3
+        FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Stare, elementCount, dofCount, stiffness, diagonalPointers, loadVector, connectivity, dofIndexX, dofIndexY, SolverState.SteadyState, stage, nodalState)
+        SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Stare, dofIndexX, dofIndexY, gaussStress, loadVector)
+        SystemAssembler.ApplyNodalLoads(SolverState.LoadCount, dofIndexX, dofIndexY, loadVector, stage)
+        ' Surface loads are added only for SeismicForceEvaluation 2 when this stage's seismic action matches.
+        If ConfigState.SeismicForceEvaluation = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(18438) Then
+            SystemAssembler.AssembleSurfaceLoads(ConfigState.NMODES, stage, ConfigState.SeismicModalShape, dofIndexX, dofIndexY, loadVector)
         End If
-        SystemAssembler.AssembleEdgeLoads(SolverState.Slot, dofIndexX, dofIndexY, loadVector, stage)
-        FemKernels.AccumulateStageLoads(SolverState.[Step], diagonalPointers, stiffness, dofIndexX, dofIndexY, stage)
+        SystemAssembler.AssembleEdgeLoads(SolverState.DistributedLoadCount, dofIndexX, dofIndexY, loadVector, stage)
+        FemKernels.AccumulateStageLoads(SolverState.SpringCount, diagonalPointers, stiffness, dofIndexX, dofIndexY, stage)
         ' Support penalties change the stiffness and the load before factoring, and only when
         ' Level is nonzero.
-        If SolverState.Level <> 0 Then
-            FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, dofIndexX, dofIndexY, loadVector, stage)
+        If SolverState.PrescribedCount <> 0 Then
+            FemKernels.ApplySupportPenalties(SolverState.PrescribedCount, diagonalPointers, stiffness, dofIndexX, dofIndexY, loadVector, stage)
         End If
         ' The stiffness is factored once here. All steps and iterations reuse it through
         ' CholeskySolve, so nonlinearity enters only through residual and loadVector.
@@ -217,8 +217,8 @@ Partial Module ElementSolver
 
         ' With Error 10 the factor grows by 0.1 per step. An Error of 0 gives Infinity, because
         ' this is Double division.
-        loadIncrement = 1.0 / SolverState.[Error]
-        If Not SolverState.IsDirty Then
+        loadIncrement = 1.0 / SolverState.LoadIncrement
+        If Not SolverState.AdjustLoadFactor Then
             loadFactors(0) = initialFactor
         Else
             loadFactors(0) = SolverState.Height * 10.0
@@ -227,7 +227,7 @@ Partial Module ElementSolver
         ' The starting bracket is (-loadStep, 0] with loadCurrent 0. The first step therefore
         ' counts as a full step and jumps to loadStep. With Height 0.01 this gives loadStep 0.1
         ' and a first factor of 0.1.
-        If SolverState.IsDirty Then
+        If SolverState.AdjustLoadFactor Then
             loadStep = 10.0 * SolverState.Height
             loadLower = -loadStep
             loadUpper = 0.0
@@ -241,7 +241,7 @@ Partial Module ElementSolver
         ' maxIterations. For example, with loadStep 0.1: 0.1 and 0.2 converge, 0.3 fails, then
         ' 0.25 is tried. If 0.25 fails the next is 0.225, and if it converges the next is 0.275.
         For stepIndex = 1 To stepCount
-            If SolverState.IsDirty Then
+            If SolverState.AdjustLoadFactor Then
                 If SolverState.Height > 0.999 Then
                     If stepIndex > 1 Then
                         loadFactors(stepIndex) = loadFactors(stepIndex - 1) + loadIncrement
@@ -341,12 +341,12 @@ Partial Module ElementSolver
                 ModelData.ResultGrid18(stepIndex, 3) = ResourceStrings.GetString(18943)
                 ' Without bisection the first step that reaches maxIterations ends the run. Its
                 ' row is still written.
-                If Not SolverState.IsDirty Then Exit For
+                If Not SolverState.AdjustLoadFactor Then Exit For
             End If
             ' While moving forward the bracket is loadStep wide, which is 10 times Height, so only
             ' halving can end the run. For example, 0.1 halves to 0.05, 0.025, 0.0125 and 0.00625,
             ' and the run stops once the width is below a Height of 0.01.
-            If SolverState.IsDirty AndAlso loadUpper - loadLower < SolverState.Height Then Exit For
+            If SolverState.AdjustLoadFactor AndAlso loadUpper - loadLower < SolverState.Height Then Exit For
         Next stepIndex
 
         ' Post-processing uses the final displacementIncrement. nodalTotals must be accumulated
@@ -360,7 +360,7 @@ Partial Module ElementSolver
         ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalTotals, stage, linerStrain, linerStress, displacementIncrement, linerForces)
         ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalTotals, stage, displacementIncrement, geoForces)
         WriteElementResults(SolverState.Mode, elementCount, gaussPoints, gaussStress, gaussStrain, stage)
-        NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, 0)
+        NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, 0)
         gaussStress = Nothing
     End Sub
 

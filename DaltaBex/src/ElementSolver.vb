@@ -231,7 +231,7 @@ Partial Module ElementSolver
             ReDim DofY(nNodes)
             ReDim Sti(4, IHR2, nElems)
             lZE = 2 * nNodes
-            SystemAssembler.ApplyFixedConstraints(nNodes, SolverState.Stride, DofX, DofY, iStage)
+            SystemAssembler.ApplyFixedConstraints(nNodes, SolverState.FixedNodeCount, DofX, DofY, iStage)
             SystemAssembler.NumberDegreesOfFreedom(nNodes, lZE, DofX, DofY)
             SolverState.Total = lZE
             SystemAssembler.BuildElementDofArrays(SolverState.Total, DofX, DofY)
@@ -264,7 +264,7 @@ Partial Module ElementSolver
             ReDim PrevDisp(lZE)
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2MaxChanged(ic)
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2MinChanged(0)
-            If SolverState.Level <> 0 Then
+            If SolverState.PrescribedCount <> 0 Then
                 ReDim PrescDisp(lZE)
                 FiniteElementMath.ZeroVector(PrescDisp, lZE)
             Else
@@ -273,30 +273,30 @@ Partial Module ElementSolver
             FiniteElementMath.ZeroVector(LoadVec, lZE)
             FiniteElementMath.ZeroVector(PrevDisp, lZE)
             ReDim IA(lZE)
-            SolverState.Rank = 3
-            FemKernels.BuildGlobalSystem(IHR2, SolverState.Rank, nElems, lZE, StiffA, IA, LoadVec, liclm, DofX, DofY, SolverState.IsActive, iStage, Printf)
-            SystemAssembler.CollectExcavationLoads(iStage, IHR2, SolverState.Rank, DofX, DofY, Stif, LoadVec)
+            SolverState.Stare = 3
+            FemKernels.BuildGlobalSystem(IHR2, SolverState.Stare, nElems, lZE, StiffA, IA, LoadVec, liclm, DofX, DofY, SolverState.SteadyState, iStage, Printf)
+            SystemAssembler.CollectExcavationLoads(iStage, IHR2, SolverState.Stare, DofX, DofY, Stif, LoadVec)
             ' LoadVec0 keeps the assembled stage load. Each iteration scales it by TimeStep, while
             ' LoadVec is reused for the carried correction and is cleared at every increment.
             FiniteElementMath.CopyVectorRange(LoadVec, LoadVec0, lZE)
-            FemKernels.AccumulateStageLoads(SolverState.Step, IA, StiffA, DofX, DofY, iStage)
-            If SolverState.Level <> 0 Then
-                FemKernels.ApplySupportPenalties(SolverState.Level, IA, StiffA, DofX, DofY, PrescDisp, iStage)
+            FemKernels.AccumulateStageLoads(SolverState.SpringCount, IA, StiffA, DofX, DofY, iStage)
+            If SolverState.PrescribedCount <> 0 Then
+                FemKernels.ApplySupportPenalties(SolverState.PrescribedCount, IA, StiffA, DofX, DofY, PrescDisp, iStage)
             End If
             ' The stiffness is factored once per stage and every iteration reuses the factor, so
             ' anything that changes StiffA must run before this call.
             LinearAlgebraKernels.CholeskyFactor(StiffA, IA, lZE)
             PPj_New = 0
-            If SolverState.Head = 6 Then
-                mp = CShort(SolverState.Error)
+            If SolverState.AnalysisCode = 6 Then
+                mp = CShort(SolverState.LoadIncrement)
             End If
-            ' Stages before Tier get Error increments, the Tier stage gets liIstaz increments, and
-            ' later stages get none, so their increment loop is skipped. If Head is neither 2 nor
+            ' Stages before StageStart get LoadIncrement increments, the StageStart stage gets liIstaz increments, and
+            ' later stages get none, so their increment loop is skipped. If AnalysisCode is neither 2 nor
             ' 6, mp keeps the value from the previous stage.
-            If SolverState.Head = 2 Then
-                If iStage < ConfigState.Tier Then mp = CShort(SolverState.Error)
-                If iStage = ConfigState.Tier Then mp = CShort(liIstaz)
-                If iStage > ConfigState.Tier Then mp = 0
+            If SolverState.AnalysisCode = 2 Then
+                If iStage < ConfigState.StageStart Then mp = CShort(SolverState.LoadIncrement)
+                If iStage = ConfigState.StageStart Then mp = CShort(liIstaz)
+                If iStage > ConfigState.StageStart Then mp = 0
             End If
             For ijh = 1 To mp
                 If ijh = 1 Then
@@ -307,7 +307,7 @@ Partial Module ElementSolver
                     End If
                 End If
                 If ijh >= 1 Then
-                    If SolverState.IsDirty Then
+                    If SolverState.AdjustLoadFactor Then
                         EPSILON = 0.5
                         If ijh > 1 Then
                             ' From the second increment on, the step is scaled by the square root
@@ -316,12 +316,12 @@ Partial Module ElementSolver
                             ' the step halves. Nothing here caps PPj_New at 1.
                             TimeStep = (SolverState.Code / OnH_n) ^ EPSILON * TimeStep
                         Else
-                            TimeStep = 1 / SolverState.Error
+                            TimeStep = 1 / SolverState.LoadIncrement
                         End If
                     Else
                         ' Fixed steps: with Error = 10 each increment adds 0.1, so PPj_New reaches
                         ' 1 after 10 increments.
-                        TimeStep = 1 / SolverState.Error
+                        TimeStep = 1 / SolverState.LoadIncrement
                     End If
                     PPj_New = PPj_New + TimeStep
                     DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar2ValChanged(ijh)
@@ -337,11 +337,11 @@ Partial Module ElementSolver
                     DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel2TextChanged(ResourceStrings.GetString(19793) & CStr(OnH_n) & ResourceStrings.GetString(19780) & CStr(Math.Round(ErrNorm, 7)))
                     FiniteElementMath.ZeroVector(PPj, lZE)
                     ScaleVectorElements(PPj, LoadVec0, lZE, TimeStep)
-                    AccumulateNodalLoads(SolverState.Phase, SolverState.Level, DofX, DofY, PPj, PrescDisp, TimeStep, iStage)
-                    If ConfigState.Revision = 2 And ModelData.SeismicStages(iStage).Action = ResourceStrings.GetString(19835) Then
-                        AccumulateElementForces(ConfigState.Sample, iStage, ConfigState.Batch, DofX, DofY, PPj, TimeStep)
+                    AccumulateNodalLoads(SolverState.LoadCount, SolverState.PrescribedCount, DofX, DofY, PPj, PrescDisp, TimeStep, iStage)
+                    If ConfigState.SeismicForceEvaluation = 2 And ModelData.SeismicStages(iStage).Action = ResourceStrings.GetString(19835) Then
+                        AccumulateElementForces(ConfigState.NMODES, iStage, ConfigState.SeismicModalShape, DofX, DofY, PPj, TimeStep)
                     End If
-                    AssembleTriangleLoads(SolverState.Slot, DofX, DofY, PPj, iStage, TimeStep)
+                    AssembleTriangleLoads(SolverState.DistributedLoadCount, DofX, DofY, PPj, iStage, TimeStep)
                     FiniteElementMath.AddVectorsChecked(PPj, LoadVec, PPj, lZE)
                     ' The solve overwrites PPj in place, so after this line PPj holds the solution
                     ' vector, not the load.
@@ -363,12 +363,12 @@ Partial Module ElementSolver
                     ComputeElementForces(iStage, PPj, nElems, liclm, Stif, Stiodf, OnK, OnH_n, ic, LoadVec, Sti, Printf, SegRes, BoltRes, GeoRes)
                     ' Exit For leaves the increment loop, not just this iteration, so stage 1 then
                     ' records no displacements and no ResultGrid18 rows.
-                    If SolverState.Tail = 2 And iStage = 1 Then Exit For
+                    If SolverState.GeoStaticStress = 2 And iStage = 1 Then Exit For
                 Loop Until OnK = 1 Or OnH_n = ic
                 AccumulateNodalResults(TotalDispl, PPj, SolverState.LayerCount, DofX, DofY, iStage, LinerSew, LinerSim)
                 ' While stage 1 runs, the totals are cleared after every increment, so later
                 ' stages accumulate from zero.
-                If SolverState.IsLocked And iStage = 1 Then
+                If SolverState.ResetDisplacementsToZero And iStage = 1 Then
                     FiniteElementMath.ZeroVector(TotalDispl, 2 * SolverState.LayerCount)
                 End If
                 FindMaxAbs(TotalDispl, 2 * SolverState.LayerCount, maxDelta)
@@ -404,7 +404,7 @@ Partial Module ElementSolver
             ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements), TotalDispl, iStage, LinerSew, LinerSim, PPj, LinerForces)
             ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements), TotalDispl, iStage, PPj, GeoLoad)
             WriteElementResults(SolverState.Mode, nElems, IHR2, Stif, Stiodf, iStage)
-            NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, iStage, 0)
+            NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, iStage, 0)
             If Not cvergi Then Exit For
         Next iStage
         ' The large per-stage arrays are released once every stage has run or the analysis has

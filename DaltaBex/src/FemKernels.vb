@@ -457,10 +457,10 @@ Module FemKernels
             ' computed above would land in another column.
             Call MatrixBuilder(Stiff, SM, MA, MaxA, NDeg, Mel)
 
-            ' Gravity is skipped for stage 1 when SolverState.Tail is 2. Otherwise it is added
+            ' Gravity is skipped for stage 1 when SolverState.GeoStaticStress is 2. Otherwise it is added
             ' only for elements whose region entry for this stage equals resource string 20184
             ' after UCase, and only when IFLAG is False.
-            If Not (SolverState.Tail = 2 And IL = 1) Then
+            If Not (SolverState.GeoStaticStress = 2 And IL = 1) Then
                 If UCase(ModelData.GravitationalLoads(IL).Region(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).RegionType)) = ResourceStrings.GetString(20184) And Not IFLAG Then
                     Call FiniteElementMath.AddBodyForceContributions(NDOF, Fe, SVel, IL)
                     For I = 1 To NDeg
@@ -474,23 +474,23 @@ Module FemKernels
                 End If
             End If
 
-            If SolverState.HasData Then
-                Select Case ConfigState.Bank
+            If SolverState.PorePressureEffect Then
+                Select Case ConfigState.WaterStrategy
                     Case 1
-                        If ConfigState.Lane = 2 Then
+                        If ConfigState.WaterInfluence = 2 Then
                             For I = 1 To NNodes
                                 ' Nodal values for the stage are read with the row set to node
-                                ' number plus one. Lane 2 reads column 4 * IL - 1 of ResultGrid10,
-                                ' so IL = 3 reads column 11. Lane 1 reads column IL of
+                                ' number plus one. WaterInfluence 2 reads column 4 * IL - 1 of ResultGrid10,
+                                ' so IL = 3 reads column 11. WaterInfluence 1 reads column IL of
                                 ' ResultGrid16.
                                 Temp(I) = NumericConverter.ToDoubleValue(ModelData.ResultGrid10(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I) + 1, 4 * IL - 1))
                             Next I
-                        ElseIf ConfigState.Lane = 1 Then
+                        ElseIf ConfigState.WaterInfluence = 1 Then
                             For I = 1 To NNodes
                                 Temp(I) = NumericConverter.ToDoubleValue(ModelData.ResultGrid16(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I) + 1, IL))
                             Next I
                         End If
-                        ' Bank 1 turns the nodal values into an element vector and subtracts it
+                        ' WaterStrategy 1 turns the nodal values into an element vector and subtracts it
                         ' from Fa, scaled by Matrix(3) of the material.
                         Call FiniteElementMath.AssembleGlobalSystem(NDOF, Fe, Temp, SVel)
                         For I = 1 To NDeg
@@ -500,17 +500,17 @@ Module FemKernels
                             End If
                         Next I
                     Case 2
-                        If ConfigState.Lane = 2 Then
+                        If ConfigState.WaterInfluence = 2 Then
                             For I = 1 To NNodes
                                 Temp(I) = NumericConverter.ToDoubleValue(ModelData.ResultGrid10(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I) + 1, 4 * IL - 1))
                             Next I
-                        ElseIf ConfigState.Lane = 1 Then
+                        ElseIf ConfigState.WaterInfluence = 1 Then
                             For I = 1 To NNodes
                                 Temp(I) = NumericConverter.ToDoubleValue(ModelData.ResultGrid16(ModelData.Elements(ModelData.LocalElements(Mel).GlobalName).Nodes(I) + 1, IL))
                             Next I
                         End If
-                        ' Bank 2 accumulates into FLoad instead of Fa, so FLoad must be passed
-                        ' whenever ConfigState.Bank is 2.
+                        ' WaterStrategy 2 accumulates into FLoad instead of Fa, so FLoad must be passed
+                        ' whenever ConfigState.WaterStrategy is 2.
                         Call FiniteElementMath.AccumulateElementLoad(NDOF, Temp, FLoad, ModelData.LocalElements(Mel).GlobalName)
                 End Select
             End If

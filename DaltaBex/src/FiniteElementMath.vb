@@ -10,8 +10,8 @@ Option Explicit On
 Module FiniteElementMath
 
     ''' <summary>
-    ''' Clears stress and strain for each element and Gauss point according to Head and Tail. With
-    ''' Tail = 2 it also sets geostatic stress in elements whose region in stage ConfigState.Tier
+    ''' Clears stress and strain for each element and Gauss point according to AnalysisCode and GeoStaticStress. With
+    ''' GeoStaticStress = 2 it also sets geostatic stress in elements whose region in stage ConfigState.StageStart
     ''' matches. Components are 1 = xx, 2 = yy, 3 = xy, 4 = out-of-plane.
     ''' </summary>
     Public Sub InitializeStresses(ByRef stress(,,) As Double, ByRef strain(,,) As Double, ByRef nGauss As Integer, ByRef nElements As Integer)
@@ -34,7 +34,7 @@ Module FiniteElementMath
 
         For ie = 1 To nElements
             For igp = 1 To nGauss
-                If SolverState.Head = 3 Or SolverState.Head = 2 Or (SolverState.Head = 1 And SolverState.Tail = 1) Then
+                If SolverState.AnalysisCode = 3 Or SolverState.AnalysisCode = 2 Or (SolverState.AnalysisCode = 1 And SolverState.GeoStaticStress = 1) Then
                     stress(1, ie, igp) = 0.0#
                     stress(2, ie, igp) = 0.0#
                     stress(3, ie, igp) = 0.0#
@@ -44,8 +44,8 @@ Module FiniteElementMath
                     strain(3, ie, igp) = 0.0#
                     strain(4, ie, igp) = 0.0#
                 End If
-                ' Head = 6, and Head = 1 with Tail = 2, are cleared only by this block.
-                If SolverState.Tail = 2 And (SolverState.Head = 3 Or SolverState.Head = 2 Or SolverState.Head = 1 Or SolverState.Head = 6) Then
+                ' AnalysisCode = 6, and AnalysisCode = 1 with GeoStaticStress = 2, are cleared only by this block.
+                If SolverState.GeoStaticStress = 2 And (SolverState.AnalysisCode = 3 Or SolverState.AnalysisCode = 2 Or SolverState.AnalysisCode = 1 Or SolverState.AnalysisCode = 6) Then
                     stress(1, ie, igp) = 0.0#
                     stress(2, ie, igp) = 0.0#
                     stress(3, ie, igp) = 0.0#
@@ -55,7 +55,7 @@ Module FiniteElementMath
                     strain(3, ie, igp) = 0.0#
                     strain(4, ie, igp) = 0.0#
                     ' Elements in other regions keep the zeros just written.
-                    If ModelData.Stages(ConfigState.Tier).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(19628) Then
+                    If ModelData.Stages(ConfigState.StageStart).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(19628) Then
                         nDim = 2
                         Select Case SolverState.Mode
                             Case 1
@@ -371,9 +371,9 @@ Module FiniteElementMath
                     TransposeMatrix(bMatrix, dShapeGlobal, nNodes)
                     radius = 1.0#
                 Case 3
-                    ' With Head = 1, row 4 gets N/r and the integrand gets the Gauss-point radius.
+                    ' With AnalysisCode = 1, row 4 gets N/r and the integrand gets the Gauss-point radius.
                     ' Otherwise row 4 stays zero and radius is 1.
-                    If SolverState.Head = 1 Then
+                    If SolverState.AnalysisCode = 1 Then
                         AccumulateWeightedDot(bMatrix, dShapeGlobal, shape, coords, radius, nNodes)
                     Else
                         TransposeMatrix(bMatrix, dShapeGlobal, nNodes)
@@ -654,7 +654,7 @@ Module FiniteElementMath
                 ' Even dof 2i is the y dof of node i, and CInt(idof / 2) is exact: idof = 6 gives
                 ' node 3.
                 If ModelData.SeismicStages(stageIndex).Action = ResourceStrings.GetString(19741) Then
-                    forces(idof) = forces(idof) + shape(CInt(idof / 2)) * factor * (1 - ConfigState.Tolerance)
+                    forces(idof) = forces(idof) + shape(CInt(idof / 2)) * factor * (1 - ConfigState.PseudoVerticalAccelerationFactor)
                 Else
                     forces(idof) = forces(idof) + shape(CInt(idof / 2)) * factor
                 End If
@@ -665,7 +665,7 @@ Module FiniteElementMath
                     ' Odd dof 2i − 1 is the x dof of node i: idof = 5 gives 2.5 + 0.5 = 3, exact,
                     ' so CShort does not round.
                     nodeIndex = CShort(idof / 2 + 0.5)
-                    forces(idof) = forces(idof) + shape(nodeIndex) * factor * -ConfigState.Gravity
+                    forces(idof) = forces(idof) + shape(nodeIndex) * factor * -ConfigState.PseudoHorizontalAccelerationFactor
                 Next
             End If
         Next
@@ -946,7 +946,7 @@ Module FiniteElementMath
         For istage = 1 To UBound(ModelData.Stages, 1)
             For ie = 1 To nElements
                 For igp = 1 To nGauss
-                    If SolverState.Head = 3 Or SolverState.Head = 2 Or (SolverState.Head = 1 And SolverState.Tail = 1) Then
+                    If SolverState.AnalysisCode = 3 Or SolverState.AnalysisCode = 2 Or (SolverState.AnalysisCode = 1 And SolverState.GeoStaticStress = 1) Then
                         stress(1, ie, igp, istage) = 0.0#
                         stress(2, ie, igp, istage) = 0.0#
                         stress(3, ie, igp, istage) = 0.0#
@@ -956,7 +956,7 @@ Module FiniteElementMath
                         strain(3, ie, igp, istage) = 0.0#
                         strain(4, ie, igp, istage) = 0.0#
                     End If
-                    If SolverState.Tail = 2 And (SolverState.Head = 3 Or SolverState.Head = 2 Or SolverState.Head = 1 Or SolverState.Head = 6) Then
+                    If SolverState.GeoStaticStress = 2 And (SolverState.AnalysisCode = 3 Or SolverState.AnalysisCode = 2 Or SolverState.AnalysisCode = 1 Or SolverState.AnalysisCode = 6) Then
                         stress(1, ie, igp, istage) = 0.0#
                         stress(2, ie, igp, istage) = 0.0#
                         stress(3, ie, igp, istage) = 0.0#
@@ -965,7 +965,7 @@ Module FiniteElementMath
                         strain(2, ie, igp, istage) = 0.0#
                         strain(3, ie, igp, istage) = 0.0#
                         strain(4, ie, igp, istage) = 0.0#
-                        If ModelData.Stages(ConfigState.Tier).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(20214) Then
+                        If ModelData.Stages(ConfigState.StageStart).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(20214) Then
                             nDim = 2
                             Select Case SolverState.Mode
                                 Case 1

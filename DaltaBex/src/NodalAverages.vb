@@ -33,10 +33,10 @@ Module NodalAverages
                 IncrementoRowColonnaF = 6 * Tipo_Elemento - 6
             Case 2
                 DimP = 7
-                ' With Head 8 or 10 the block also shifts by Fase. Example: Tipo_Elemento 2 gives
+                ' With AnalysisCode 8 or 10 the block also shifts by Fase. Example: Tipo_Elemento 2 gives
                 ' offset 0 with Fase 0 and 6 with Fase 1. ComputeShapeFunctions applies the same
                 ' shift with stride 7.
-                If SolverState.Head = 8 Or SolverState.Head = 10 Then
+                If SolverState.AnalysisCode = 8 Or SolverState.AnalysisCode = 10 Then
                     IncrementoRowColonnaF = 6 * (Tipo_Elemento + Fase - 1) - 6
                 Else
                     IncrementoRowColonnaF = 6 * Tipo_Elemento - 6
@@ -77,9 +77,9 @@ Module NodalAverages
         Dim FFX(,,) As Double 'ARRAY FORZA (N° nodo, N° forza, N° materiale)
         Dim FFY(,,) As Double
 
-        ' Window 2 allocates the thermal accumulators and Window 1 the mechanical ones. Any other
+        ' AverageInterfaces 2 allocates the thermal accumulators and AverageInterfaces 1 the mechanical ones. Any other
         ' value averages nothing and writes only the node labels.
-        If ConfigState.Window = 2 Then
+        If ConfigState.AverageInterfaces = 2 Then
             ReDim FXZT(SolverState.LayerCount, UBound(ModelData.Materials))
             ReDim FFX(SolverState.LayerCount, DimP, UBound(ModelData.Materials)), FFY(SolverState.LayerCount, DimP, UBound(ModelData.Materials))
 
@@ -102,7 +102,7 @@ Module NodalAverages
         Dim FFX2 As Double(,)
         Dim FFY2 As Double(,)
 
-        If ConfigState.Window = 1 Then
+        If ConfigState.AverageInterfaces = 1 Then
             ReDim FXZ(SolverState.LayerCount)
             ReDim FFX2(SolverState.LayerCount, DimP), FFY2(SolverState.LayerCount, DimP)
 
@@ -192,7 +192,7 @@ Module NodalAverages
                 ComputeShapeFunctions(Tipo, Numero_Elementi, Ie, FX, FY, Tipo_Elemento, Fase)
 
                 'PER MONO O BIFASE riempio array forze nodo'
-                If ConfigState.Window = 1 Then 'per Meccanico'
+                If ConfigState.AverageInterfaces = 1 Then 'per Meccanico'
                     For I1 = 1 To DimP1 'I1= N° nodo
 
                         N1 = ModelData.Elements(Ie).Nodes(I1)
@@ -217,7 +217,7 @@ Module NodalAverages
                 End If
 
                 'PER TERMICO riempio array forze nodo x materiale
-                If ConfigState.Window = 2 Then 'PER TERMICO riempio array forze nodo x materiale'
+                If ConfigState.AverageInterfaces = 2 Then 'PER TERMICO riempio array forze nodo x materiale'
                     For I1 = 1 To DimP1 'I1= N° nodo
 
                         N1 = ModelData.Elements(Ie).Nodes(I1)
@@ -254,7 +254,7 @@ Module NodalAverages
         '************************
         'DIVIDERE OGNI VALORE del ARRAY X CONTATORE x PER TERMICO
         '************************
-        If ConfigState.Window = 2 Then 'PER TERMICO '' DIVIDERE OGNI VALORE del ARRAY X CONTATORE
+        If ConfigState.AverageInterfaces = 2 Then 'PER TERMICO '' DIVIDERE OGNI VALORE del ARRAY X CONTATORE
             For N1 = 1 To SolverState.LayerCount 'N°nodo
 
                 For L1 = 1 To UBound(ModelData.Materials) 'N ° materiale
@@ -280,7 +280,7 @@ Module NodalAverages
         '**************************************
         'DIVIDERE OGNI VALORE del ARRAY X CONTATORE x PER MECCANICO
         '************************
-        If ConfigState.Window = 1 Then 'PER MECCANICO' ''DIVIDERE OGNI VALORE del ARRAY X CONTATORE
+        If ConfigState.AverageInterfaces = 1 Then 'PER MECCANICO' ''DIVIDERE OGNI VALORE del ARRAY X CONTATORE
             For N1 = 1 To SolverState.LayerCount 'N°nodo
 
                 For J1 = 1 To DimP 'delta deformazione
@@ -299,7 +299,7 @@ Module NodalAverages
         '***   SALVARE FORZE POSTPROCESSOR***
         '********************************
         'SALVA VALORI FORZE X TERMICO----------------'
-        If ConfigState.Window = 2 Then 'PER TERMICO' 'SALVA VALORI FORZE'
+        If ConfigState.AverageInterfaces = 2 Then 'PER TERMICO' 'SALVA VALORI FORZE'
             K1 = 1
             For Ie = 1 To SolverState.Size
                 If ModelData.Stages(Tipo_Elemento).Region(ModelData.Elements(Ie).RegionType) = "Inside" Then
@@ -330,7 +330,7 @@ Module NodalAverages
         End If
 
         'SALVA VALORI FORZE X MECCANICO----------------'
-        If ConfigState.Window = 1 Then 'PER MECCANICO' 'SALVA VALORI FORZE'
+        If ConfigState.AverageInterfaces = 1 Then 'PER MECCANICO' 'SALVA VALORI FORZE'
             K1 = 1
             For Ie = 1 To SolverState.Size
                 If ModelData.Stages(Tipo_Elemento).Region(ModelData.Elements(Ie).RegionType) = "Inside" Then
@@ -394,7 +394,7 @@ Module NodalAverages
                 IncrementoRowColonnaF = 7 * Tipo_Elemento - 7
             Case 2
                 DimP = 7
-                If SolverState.Head = 8 Or SolverState.Head = 10 Then
+                If SolverState.AnalysisCode = 8 Or SolverState.AnalysisCode = 10 Then
                     IncrementoRowColonnaF = 7 * (Tipo_Elemento + Fase - 1) - 7
                 Else
                     IncrementoRowColonnaF = 7 * Tipo_Elemento - 7

@@ -6,7 +6,7 @@ Partial Friend Module PlasticAnalysis
     Public DryElements() As Boolean
 
     ''' <summary>
-    ''' SteadyStateAnalisys_OnlyGWT (Head 0): no flow solve. In each stage the water table is the
+    ''' SteadyStateAnalisys_OnlyGWT (AnalysisCode 0): no flow solve. In each stage the water table is the
     ''' polyline through the GWT points active in that stage, in array order, held level beyond its
     ''' ends. Every node takes the line's level above it as head, so the pressure is hydrostatic
     ''' below the line and zero above it. Without an active point the stage has no water.
@@ -57,7 +57,7 @@ Partial Friend Module PlasticAnalysis
     End Sub
 
     ''' <summary>
-    ''' SteadyStateAnalysisPartial (Head 4): the steady-state seepage of every stage, heads and
+    ''' SteadyStateAnalysisPartial (AnalysisCode 4): the steady-state seepage of every stage, heads and
     ''' pore pressures into ResultGrid10 and ResultGrid16. Pressures above the free surface stay
     ''' negative.
     ''' </summary>
@@ -66,15 +66,15 @@ Partial Friend Module PlasticAnalysis
     End Sub
 
     ''' <summary>
-    ''' SteadyStateAnalysisFull (Head 7): the seepage with its free surface, then the linear solver
+    ''' SteadyStateAnalysisFull (AnalysisCode 7): the seepage with its free surface, then the linear solver
     ''' over the same stages with these pore pressures in its loads, for the effective stresses.
     ''' PorePressureEffect must be off when the run starts, since the one-unknown assembly has no
     ''' room for pore-pressure loads; it is switched on here after the seepage.
     ''' </summary>
     Public Sub BuildPlasticOutput()
         Call SolveSeepage(True)
-        SolverState.HasData = True
-        SolverState.RunSolver(SolverState.Cursor)
+        SolverState.PorePressureEffect = True
+        SolverState.RunSolver(SolverState.SolutionType)
     End Sub
 
     ''' <summary>
@@ -82,10 +82,10 @@ Partial Friend Module PlasticAnalysis
     ''' SystemAssembler, one equation per active node; the skyline conductivity matrix comes from
     ''' BuildGlobalSystem with IFLAG True, fixed potentials enter by the penalty method and sinks
     ''' into the right-hand side, and the Cholesky routines give the nodal heads. With freeSurface
-    ''' the solve is repeated up to noIteration_FreeSurface (SolverState.Cycle) times: elements whose
+    ''' the solve is repeated up to noIteration_FreeSurface (SolverState.noIteration_FreeSurface) times: elements whose
     ''' mean pressure head is negative lie above the free surface and get their permeabilities
     ''' divided by Penalty_Seepage in the next solve, until that set no longer changes. With
-    ''' freeSurface and Air_Type (SolverState.Shift) 0 the air above the free surface is at
+    ''' freeSurface and Air_Type (SolverState.Air_Type) 0 the air above the free surface is at
     ''' atmospheric pressure, so pore pressures there are zero.
     ''' </summary>
     Private Sub SolveSeepage(ByRef freeSurface As Boolean)
@@ -118,7 +118,7 @@ Partial Friend Module PlasticAnalysis
         elementEquations = New Integer(SolverState.Size, nodesPerElement) {}
         DryElements = New Boolean(SolverState.Size) {}
         iterations = 1
-        If freeSurface Then iterations = SolverState.Cycle
+        If freeSurface Then iterations = SolverState.noIteration_FreeSurface
 
         For stage = 1 To CShort(UBound(ModelData.Stages, 1))
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))
@@ -141,7 +141,7 @@ Partial Friend Module PlasticAnalysis
             For iteration = 1 To iterations
                 flow = New Double(activeNodes) {}
                 diagonals = New Integer(activeNodes) {}
-                FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Rank, activeElements, activeNodes, conductivity, diagonals, flow, elementEquations, equations, equations, True, stage)
+                FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Stare, activeElements, activeNodes, conductivity, diagonals, flow, elementEquations, equations, equations, True, stage)
                 FemKernels.AccumulateNodeValues(UBound(ModelData.FixedPotentials, 1), diagonals, conductivity, equations, flow, stage)
                 SystemAssembler.AddPrescribedValues(UBound(ModelData.SinkLoads, 1), equations, flow, stage)
                 LinearAlgebraKernels.CholeskyFactor(conductivity, diagonals, activeNodes)
@@ -167,7 +167,7 @@ Partial Friend Module PlasticAnalysis
                 If Not changed Then Exit For
             Next iteration
 
-            Call StorePorePressures(head, stage, freeSurface And SolverState.Shift = 0)
+            Call StorePorePressures(head, stage, freeSurface And SolverState.Air_Type = 0)
         Next stage
         DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged("")
     End Sub
@@ -177,7 +177,7 @@ Partial Friend Module PlasticAnalysis
     ''' takes the head in column 4 * stage - 3, the pressure head in 4 * stage - 2 and the pore
     ''' pressure in 4 * stage - 1; ResultGrid16 takes the pore pressure in column stage. These are
     ''' the cells FemKernels.BuildGlobalSystem reads for WaterInfluence 2 and 1. The pore pressure
-    ''' is the pressure head times UnitWeightPoreWater (SolverState.Depth); with
+    ''' is the pressure head times UnitWeightPoreWater (SolverState.UnitWeightPoreWater); with
     ''' zeroAboveSurface a negative one is set to zero.
     ''' </summary>
     Private Sub StorePorePressures(ByRef head() As Double, ByRef stage As Short, ByRef zeroAboveSurface As Boolean)
@@ -185,7 +185,7 @@ Partial Friend Module PlasticAnalysis
         Dim pressureHead, pressure As Double
         For node = 1 To SolverState.LayerCount
             pressureHead = head(node) - ModelData.Nodes(node).YCoordinate
-            pressure = pressureHead * SolverState.Depth
+            pressure = pressureHead * SolverState.UnitWeightPoreWater
             If zeroAboveSurface And pressure < 0 Then pressure = 0
             ModelData.ResultGrid10(node + 1, 4 * stage - 3) = head(node)
             ModelData.ResultGrid10(node + 1, 4 * stage - 2) = pressureHead

@@ -5,7 +5,7 @@ Partial Friend Module PlasticAnalysis
 
     ''' <summary>
     ''' WaterStrategy 1 counterpart of ElementSolver.RunAnalysis: every stage is run in load
-    ''' increments (Head 6: Error increments per stage; Head 2: Error before the Tier stage,
+    ''' increments (AnalysisCode 6: LoadIncrement increments per stage; AnalysisCode 2: LoadIncrement before the StageStart stage,
     ''' stepCount at it, none after), each iterated to equilibrium on PlasticitySolver's stress
     ''' routines. tolerance is the residual relative to the load applied so far and maxIterations
     ''' caps the iterations per increment; an increment that reaches it ends the run.
@@ -86,7 +86,7 @@ Partial Friend Module PlasticAnalysis
             ReDim ConfigState.Codes(nodeCount)
             ReDim ConfigState.Sequence(nodeCount)
             equationCount = 2 * nodeCount
-            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, ConfigState.Codes, ConfigState.Sequence, stage)
+            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.FixedNodeCount, ConfigState.Codes, ConfigState.Sequence, stage)
             SystemAssembler.NumberDegreesOfFreedom(nodeCount, equationCount, ConfigState.Codes, ConfigState.Sequence)
             SolverState.Total = equationCount
             SystemAssembler.BuildElementDofArrays(SolverState.Total, ConfigState.Codes, ConfigState.Sequence)
@@ -119,44 +119,44 @@ Partial Friend Module PlasticAnalysis
 
             Solver.FrmAnalysisEventManager.RaiseProgressBar2MaxChanged(maxIterations)
             Solver.FrmAnalysisEventManager.RaiseProgressBar2MinChanged(0)
-            If SolverState.Level <> 0 Then
+            If SolverState.PrescribedCount <> 0 Then
                 ReDim prescribedValues(equationCount)
             End If
 
             ReDim diagonalPointers(equationCount)
-            SolverState.Rank = 3
-            FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Rank, elementCount, equationCount, stiffness, diagonalPointers, residual, steering, ConfigState.Codes, ConfigState.Sequence, SolverState.IsActive, stage, strainState)
-            SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Rank, ConfigState.Codes, ConfigState.Sequence, stresses, residual)
+            SolverState.Stare = 3
+            FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Stare, elementCount, equationCount, stiffness, diagonalPointers, residual, steering, ConfigState.Codes, ConfigState.Sequence, SolverState.SteadyState, stage, strainState)
+            SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Stare, ConfigState.Codes, ConfigState.Sequence, stresses, residual)
             FiniteElementMath.CopyVectorRange(residual, baseLoads, equationCount)
 
             ' The internal forces of the stresses the stage starts from: residuals then measure
-            ' only what this stage adds. scratch takes the stiffness a Gate 1 pass assembles.
+            ' only what this stage adds. scratch takes the stiffness a UpdateStiffness 1 pass assembles.
             ReDim scratch(UBound(stiffness, 1))
             PlasticitySolver.ComputeElementStresses(stage, scratch, diagonalPointers, displacements, elementCount, steering, stresses, converged, iteration, maxIterations, startForces, strengthFactor, strainState, segmentForces, boltForces, geoForces)
 
-            FemKernels.AccumulateStageLoads(SolverState.Step, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
-            If SolverState.Level <> 0 Then
-                FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
+            FemKernels.AccumulateStageLoads(SolverState.SpringCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
+            If SolverState.PrescribedCount <> 0 Then
+                FemKernels.ApplySupportPenalties(SolverState.PrescribedCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
             End If
             LinearAlgebraKernels.CholeskyFactor(stiffness, diagonalPointers, equationCount)
 
             ' Increments per stage and their size follow RunAnalysis.
-            If SolverState.Head = 6 Then incrementCount = CShort(SolverState.Error)
-            If SolverState.Head = 2 Then
-                If stage < ConfigState.Tier Then incrementCount = CShort(SolverState.Error)
-                If stage = ConfigState.Tier Then incrementCount = stepCount
-                If stage > ConfigState.Tier Then incrementCount = 0
+            If SolverState.AnalysisCode = 6 Then incrementCount = CShort(SolverState.LoadIncrement)
+            If SolverState.AnalysisCode = 2 Then
+                If stage < ConfigState.StageStart Then incrementCount = CShort(SolverState.LoadIncrement)
+                If stage = ConfigState.StageStart Then incrementCount = stepCount
+                If stage > ConfigState.StageStart Then incrementCount = 0
             End If
-            ' With geostatic stresses (Tail 2) stage 1 only sets them up, as in RunAnalysis.
-            If SolverState.Tail = 2 And stage = 1 Then incrementCount = 0
+            ' With geostatic stresses (GeoStaticStress 2) stage 1 only sets them up, as in RunAnalysis.
+            If SolverState.GeoStaticStress = 2 And stage = 1 Then incrementCount = 0
             Solver.FrmAnalysisEventManager.RaiseProgressBar3MaxChanged(incrementCount)
             loadFactor = 0
 
             For increment = 1 To incrementCount
-                If SolverState.IsDirty And increment > 1 Then
+                If SolverState.AdjustLoadFactor And increment > 1 Then
                     loadStep = Math.Sqrt(SolverState.Code / iteration) * loadStep
                 Else
-                    loadStep = 1 / SolverState.Error
+                    loadStep = 1 / SolverState.LoadIncrement
                 End If
                 loadFactor = loadFactor + loadStep
                 Solver.FrmAnalysisEventManager.RaiseProgressBar3ValChanged(increment)
@@ -167,14 +167,14 @@ Partial Friend Module PlasticAnalysis
                 FiniteElementMath.ZeroVector(residual, equationCount)
                 ElementSolver.ScaleVectorElements(appliedLoads, baseLoads, equationCount, loadFactor)
                 ElementSolver.ScaleVectorElements(displacements, baseLoads, equationCount, loadStep)
-                ElementSolver.AccumulateNodalLoads(SolverState.Phase, SolverState.Level, ConfigState.Codes, ConfigState.Sequence, appliedLoads, prescribedValues, loadFactor, stage)
-                ElementSolver.AccumulateNodalLoads(SolverState.Phase, SolverState.Level, ConfigState.Codes, ConfigState.Sequence, displacements, prescribedValues, loadStep, stage)
-                If ConfigState.Revision = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(20210) Then
-                    ElementSolver.AccumulateElementForces(ConfigState.Sample, stage, ConfigState.Batch, ConfigState.Codes, ConfigState.Sequence, appliedLoads, loadFactor)
-                    ElementSolver.AccumulateElementForces(ConfigState.Sample, stage, ConfigState.Batch, ConfigState.Codes, ConfigState.Sequence, displacements, loadStep)
+                ElementSolver.AccumulateNodalLoads(SolverState.LoadCount, SolverState.PrescribedCount, ConfigState.Codes, ConfigState.Sequence, appliedLoads, prescribedValues, loadFactor, stage)
+                ElementSolver.AccumulateNodalLoads(SolverState.LoadCount, SolverState.PrescribedCount, ConfigState.Codes, ConfigState.Sequence, displacements, prescribedValues, loadStep, stage)
+                If ConfigState.SeismicForceEvaluation = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(20210) Then
+                    ElementSolver.AccumulateElementForces(ConfigState.NMODES, stage, ConfigState.SeismicModalShape, ConfigState.Codes, ConfigState.Sequence, appliedLoads, loadFactor)
+                    ElementSolver.AccumulateElementForces(ConfigState.NMODES, stage, ConfigState.SeismicModalShape, ConfigState.Codes, ConfigState.Sequence, displacements, loadStep)
                 End If
-                ElementSolver.AssembleTriangleLoads(SolverState.Slot, ConfigState.Codes, ConfigState.Sequence, appliedLoads, stage, loadFactor)
-                ElementSolver.AssembleTriangleLoads(SolverState.Slot, ConfigState.Codes, ConfigState.Sequence, displacements, stage, loadStep)
+                ElementSolver.AssembleTriangleLoads(SolverState.DistributedLoadCount, ConfigState.Codes, ConfigState.Sequence, appliedLoads, stage, loadFactor)
+                ElementSolver.AssembleTriangleLoads(SolverState.DistributedLoadCount, ConfigState.Codes, ConfigState.Sequence, displacements, stage, loadStep)
                 FiniteElementMath.ZeroVector(accumulatedDisplacements, equationCount)
 
                 iteration = 0
@@ -189,7 +189,7 @@ Partial Friend Module PlasticAnalysis
                     LinearAlgebraKernels.CholeskySolve(stiffness, displacements, diagonalPointers, equationCount)
                     FiniteElementMath.ZeroVector(residual, equationCount)
                     FiniteElementMath.ZeroVector(internalForces, equationCount)
-                    If ConfigState.Gate = 1 Then
+                    If ConfigState.UpdateStiffness = 1 Then
                         FiniteElementMath.ZeroVector(stiffness, UBound(stiffness, 1))
                     End If
 
@@ -202,12 +202,12 @@ Partial Friend Module PlasticAnalysis
                     ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements, 1), stage, accumulatedDisplacements, geoLoads, geoForces)
                     PlasticitySolver.ComputeElementStresses(stage, stiffness, diagonalPointers, displacements, elementCount, steering, stresses, converged, iteration, maxIterations, internalForces, strengthFactor, strainState, segmentForces, boltForces, geoForces)
 
-                    ' With Gate = 1 the tangent just assembled gets the springs and supports and is
+                    ' With UpdateStiffness = 1 the tangent just assembled gets the springs and supports and is
                     ' factored; otherwise the stage's factor is reused.
-                    If ConfigState.Gate = 1 Then
-                        FemKernels.AccumulateStageLoads(SolverState.Step, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
-                        If SolverState.Level <> 0 Then
-                            FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
+                    If ConfigState.UpdateStiffness = 1 Then
+                        FemKernels.AccumulateStageLoads(SolverState.SpringCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
+                        If SolverState.PrescribedCount <> 0 Then
+                            FemKernels.ApplySupportPenalties(SolverState.PrescribedCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
                         End If
                         LinearAlgebraKernels.CholeskyFactor(stiffness, diagonalPointers, equationCount)
                     End If
@@ -228,7 +228,7 @@ Partial Friend Module PlasticAnalysis
                 Loop While converged = 0 And iteration <> maxIterations
 
                 ' ResetDisplacementsToZero: stage 1 leaves no displacements behind.
-                If SolverState.IsLocked And stage = 1 Then
+                If SolverState.ResetDisplacementsToZero And stage = 1 Then
                     FiniteElementMath.ZeroVector(nodalDisplacements, 2 * SolverState.LayerCount)
                 End If
                 ElementSolver.FindMaxAbs(nodalDisplacements, 2 * SolverState.LayerCount, maxDisplacement)
@@ -258,7 +258,7 @@ Partial Friend Module PlasticAnalysis
             ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalDisplacements, stage, linerEndForces, linerMoments, accumulatedDisplacements, linerResults)
             ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalDisplacements, stage, accumulatedDisplacements, geoLoads)
             ElementSolver.WriteElementResults(SolverState.Mode, elementCount, gaussPoints, stresses, initialStresses, stage)
-            NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, 0)
+            NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, 0)
             If stopped Then Exit For
         Next stage
     End Sub

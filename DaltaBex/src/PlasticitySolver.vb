@@ -9,7 +9,7 @@ Module PlasticitySolver
     ''' Runs one stage's nonlinear analysis as a series of steps, each with its own strength
     ''' reduction factor. stepCount caps the steps, tolerance is the relative residual that counts
     ''' as converged, and maxIterations caps the equilibrium iterations per step. When
-    ''' SolverState.IsDirty is set, the factor is searched by bisection. Otherwise it rises by a
+    ''' SolverState.AdjustLoadFactor is set, the factor is searched by bisection. Otherwise it rises by a
     ''' fixed increment until a step fails.
     ''' </summary>
     Public Sub RunSolverIterations(ByRef stepCount As Short, ByRef tolerance As Single, ByRef maxIterations As Short)
@@ -138,7 +138,7 @@ Module PlasticitySolver
         ' Index 0 holds the seed factor. Step 1 repeats it, and linear stepping adds
         ' factorIncrement from step 2 onward.
         ReDim factors(stepCount + 1)
-        stage = ConfigState.Tier
+        stage = ConfigState.StageStart
 
         If SolverState.Mode = 1 Or SolverState.Mode = 2 Then
             ElementShapeFunctions.BuildSegments()
@@ -172,7 +172,7 @@ Module PlasticitySolver
         ReDim ConfigState.Sequence(nodeCount)
         ' equationCount switches from the layer-based size used above to 2 per node of this stage.
         equationCount = 2 * nodeCount
-        SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, ConfigState.Codes, ConfigState.Sequence, stage)
+        SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.FixedNodeCount, ConfigState.Codes, ConfigState.Sequence, stage)
         SystemAssembler.NumberDegreesOfFreedom(nodeCount, equationCount, ConfigState.Codes, ConfigState.Sequence)
         SolverState.Total = equationCount
         SystemAssembler.BuildElementDofArrays(SolverState.Total, ConfigState.Codes, ConfigState.Sequence)
@@ -211,52 +211,52 @@ Module PlasticitySolver
 
         ' prescribedValues exists only when Level is nonzero. Otherwise Nothing is passed on to
         ' AccumulateNodalLoads.
-        If SolverState.Level <> 0 Then
+        If SolverState.PrescribedCount <> 0 Then
             ReDim prescribedValues(equationCount)
             FiniteElementMath.ZeroVector(prescribedValues, equationCount)
         End If
 
         ReDim diagonalPointers(equationCount)
-        SolverState.Rank = 3
-        FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Rank, elementCount, equationCount, stiffness, diagonalPointers, residual, steering, ConfigState.Codes, ConfigState.Sequence, SolverState.IsActive, stage, strainState)
-        SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Rank, ConfigState.Codes, ConfigState.Sequence, stresses, residual)
+        SolverState.Stare = 3
+        FemKernels.BuildGlobalSystem(gaussPoints, SolverState.Stare, elementCount, equationCount, stiffness, diagonalPointers, residual, steering, ConfigState.Codes, ConfigState.Sequence, SolverState.SteadyState, stage, strainState)
+        SystemAssembler.CollectExcavationLoads(stage, gaussPoints, SolverState.Stare, ConfigState.Codes, ConfigState.Sequence, stresses, residual)
         ' baseLoads keeps the excavation loads so that every step can restart from them after
         ' residual is cleared.
         FiniteElementMath.CopyVectorRange(residual, baseLoads, equationCount)
         ' Stage loads and support penalties go into the matrix before it is factored, because
         ' later solves use only the factored matrix.
-        FemKernels.AccumulateStageLoads(SolverState.Step, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
+        FemKernels.AccumulateStageLoads(SolverState.SpringCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
 
-        If SolverState.Level <> 0 Then
-            FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
+        If SolverState.PrescribedCount <> 0 Then
+            FemKernels.ApplySupportPenalties(SolverState.PrescribedCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
         End If
 
         LinearAlgebraKernels.CholeskyFactor(stiffness, diagonalPointers, equationCount)
         ' Fixed factor increment for linear stepping. Error 20 gives 0.05, so Gain 1 produces
         ' factors 1, 1, 1.05, 1.10 and so on. A zero Error gives an infinite Double, not an
         ' exception.
-        factorIncrement = 1 / SolverState.Error
+        factorIncrement = 1 / SolverState.LoadIncrement
 
-        If Not SolverState.IsDirty Then
-            factors(0) = SolverState.Gain
+        If Not SolverState.AdjustLoadFactor Then
+            factors(0) = SolverState.InitFos
         Else
             factors(0) = SolverState.Height * 10
         End If
 
         Solver.FrmAnalysisEventManager.RaiseProgressBar3MaxChanged(stepCount)
 
-        If SolverState.IsDirty Then
+        If SolverState.AdjustLoadFactor Then
             factorStep = 10 * SolverState.Height
             lowerFactor = -factorStep
             upperFactor = 0
             trialFactor = 0
         End If
 
-        ' IsDirty with Height at most 0.999 runs the bisection. Height 0.01 gives factorStep 0.1
+        ' AdjustLoadFactor with Height at most 0.999 runs the bisection. Height 0.01 gives factorStep 0.1
         ' and trials of 0.1, then 0.2. If 0.2 fails, the next trial is 0.15. If 0.15 converges,
         ' the next is 0.175. This goes on until the bracket is narrower than 0.01.
         For stepIndex = 1 To stepCount
-            If SolverState.IsDirty Then
+            If SolverState.AdjustLoadFactor Then
                 ' With Height above 0.999 the factor is stepped linearly even in search mode. The
                 ' bracket stays at (-10*Height, 0), so the width test at the end of the step never
                 ' stops the run and every one of stepCount steps is taken.
@@ -322,16 +322,16 @@ Module PlasticitySolver
             ' is then overwritten by the solve.
             ElementSolver.ScaleVectorElements(appliedLoads, baseLoads, equationCount, 1)
             ElementSolver.ScaleVectorElements(displacements, baseLoads, equationCount, 1)
-            ElementSolver.AccumulateNodalLoads(SolverState.Phase, SolverState.Level, ConfigState.Codes, ConfigState.Sequence, appliedLoads, prescribedValues, 1, stage)
-            ElementSolver.AccumulateNodalLoads(SolverState.Phase, SolverState.Level, ConfigState.Codes, ConfigState.Sequence, displacements, prescribedValues, 1, stage)
+            ElementSolver.AccumulateNodalLoads(SolverState.LoadCount, SolverState.PrescribedCount, ConfigState.Codes, ConfigState.Sequence, appliedLoads, prescribedValues, 1, stage)
+            ElementSolver.AccumulateNodalLoads(SolverState.LoadCount, SolverState.PrescribedCount, ConfigState.Codes, ConfigState.Sequence, displacements, prescribedValues, 1, stage)
 
-            If ConfigState.Revision = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(20210) Then
-                ElementSolver.AccumulateElementForces(ConfigState.Sample, stage, ConfigState.Batch, ConfigState.Codes, ConfigState.Sequence, displacements, 1)
-                ElementSolver.AccumulateElementForces(ConfigState.Sample, stage, ConfigState.Batch, ConfigState.Codes, ConfigState.Sequence, appliedLoads, 1)
+            If ConfigState.SeismicForceEvaluation = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(20210) Then
+                ElementSolver.AccumulateElementForces(ConfigState.NMODES, stage, ConfigState.SeismicModalShape, ConfigState.Codes, ConfigState.Sequence, displacements, 1)
+                ElementSolver.AccumulateElementForces(ConfigState.NMODES, stage, ConfigState.SeismicModalShape, ConfigState.Codes, ConfigState.Sequence, appliedLoads, 1)
             End If
 
-            ElementSolver.AssembleTriangleLoads(SolverState.Slot, ConfigState.Codes, ConfigState.Sequence, appliedLoads, stage, 1)
-            ElementSolver.AssembleTriangleLoads(SolverState.Slot, ConfigState.Codes, ConfigState.Sequence, displacements, stage, 1)
+            ElementSolver.AssembleTriangleLoads(SolverState.DistributedLoadCount, ConfigState.Codes, ConfigState.Sequence, appliedLoads, stage, 1)
+            ElementSolver.AssembleTriangleLoads(SolverState.DistributedLoadCount, ConfigState.Codes, ConfigState.Sequence, displacements, stage, 1)
 
             iteration = 0
             ' Repeated at the start of every step, before any stress update, so each step works
@@ -356,10 +356,10 @@ Module PlasticitySolver
                 FiniteElementMath.ZeroVector(residual, equationCount)
                 FiniteElementMath.ZeroVector(internalForces, equationCount)
 
-                ' With Gate = 1 the matrix is rebuilt during the stress pass below and then
+                ' With UpdateStiffness = 1 the matrix is rebuilt during the stress pass below and then
                 ' refactored. With any other value, the factor computed before the step loop is
                 ' reused for every iteration.
-                If ConfigState.Gate = 1 Then
+                If ConfigState.UpdateStiffness = 1 Then
                     FiniteElementMath.ZeroVector(stiffness, UBound(stiffness, 1))
                 End If
 
@@ -387,15 +387,15 @@ Module PlasticitySolver
 
                 ComputeElementStresses(stage, stiffness, diagonalPointers, displacements, elementCount, steering, stresses, converged, iteration, maxIterations, internalForces, factors(stepIndex), strainState, segmentForces, boltForces, geoForces)
 
-                ' Springs and supports go only into a rebuilt matrix (Gate = 1); otherwise stiffness
+                ' Springs and supports go only into a rebuilt matrix (UpdateStiffness = 1); otherwise stiffness
                 ' already holds the factor.
-                If ConfigState.Gate = 1 Then FemKernels.AccumulateStageLoads(SolverState.Step, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
+                If ConfigState.UpdateStiffness = 1 Then FemKernels.AccumulateStageLoads(SolverState.SpringCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, stage)
 
-                If SolverState.Level <> 0 And ConfigState.Gate = 1 Then
-                    FemKernels.ApplySupportPenalties(SolverState.Level, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
+                If SolverState.PrescribedCount <> 0 And ConfigState.UpdateStiffness = 1 Then
+                    FemKernels.ApplySupportPenalties(SolverState.PrescribedCount, diagonalPointers, stiffness, ConfigState.Codes, ConfigState.Sequence, prescribedValues, stage)
                 End If
 
-                If ConfigState.Gate = 1 Then
+                If ConfigState.UpdateStiffness = 1 Then
                     LinearAlgebraKernels.CholeskyFactor(stiffness, diagonalPointers, equationCount)
                 End If
 
@@ -446,14 +446,14 @@ Module PlasticitySolver
                 ModelData.ResultGrid18(stepIndex, 3) = ResourceStrings.GetString(20146)
                 ' Without the search, the first step that reaches maxIterations ends the run, and
                 ' later factors are never tried.
-                If Not SolverState.IsDirty Then
+                If Not SolverState.AdjustLoadFactor Then
                     Exit For
                 End If
             End If
 
             ' Ends the search once the bracket is narrower than Height. Failed steps do not end
             ' it, because the bracket only narrows.
-            If SolverState.IsDirty AndAlso upperFactor - lowerFactor < SolverState.Height Then
+            If SolverState.AdjustLoadFactor AndAlso upperFactor - lowerFactor < SolverState.Height Then
                 Exit For
             End If
         Next stepIndex
@@ -468,12 +468,12 @@ Module PlasticitySolver
         ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalDisplacements, stage, linerEndForces, linerMoments, accumulatedDisplacements, linerResults)
         ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalDisplacements, stage, accumulatedDisplacements, geoLoads)
         ElementSolver.WriteElementResults(SolverState.Mode, elementCount, gaussPoints, stresses, initialStresses, stage)
-        NodalAverages.AverageNodalForces(SolverState.Rank, SolverState.Size, stage, 0)
+        NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, 0)
     End Sub
 
     ''' <summary>
     ''' Updates stresses at every integration point from the latest displacement increment and
-    ''' accumulates internal forces. It removes the forces of members that yield and, with Gate = 1,
+    ''' accumulates internal forces. It removes the forces of members that yield and, with UpdateStiffness = 1,
     ''' reassembles the tangent stiffness including unyielded bolts, geosynthetics and active
     ''' liners.
     ''' </summary>
@@ -600,16 +600,16 @@ Module PlasticitySolver
             piValue = 3.1415926
             tanFriction = Math.Tan(SolverState.Matrix(7, ModelData.Elements(ModelData.LocalElements(el).GlobalName).MaterialType) * piValue / 180)
 
-            ' Channel 1 reduces both strengths, 2 only cohesion, 3 only friction, and any other
+            ' PHI_C_REDUCTION 1 reduces both strengths, 2 only cohesion, 3 only friction, and any other
             ' value neither. With 30 degrees and a factor of 1.5, tan 30 = 0.577 becomes 0.385,
             ' which gives about 21.05 degrees. A cohesion of 15 becomes 10.
-            If ConfigState.Channel = 1 Or ConfigState.Channel = 3 Then
+            If ConfigState.PHI_C_REDUCTION = 1 Or ConfigState.PHI_C_REDUCTION = 3 Then
                 frictionAngle = Math.Atan(tanFriction / reductionFactor) * 180 / piValue
             Else
                 frictionAngle = Math.Atan(tanFriction) * 180 / piValue
             End If
 
-            If ConfigState.Channel = 1 Or ConfigState.Channel = 2 Then
+            If ConfigState.PHI_C_REDUCTION = 1 Or ConfigState.PHI_C_REDUCTION = 2 Then
                 cohesion = SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(el).GlobalName).MaterialType) / reductionFactor
             Else
                 cohesion = SolverState.Matrix(6, ModelData.Elements(ModelData.LocalElements(el).GlobalName).MaterialType)
@@ -739,10 +739,10 @@ Module PlasticitySolver
                             stress(4) = stress(4) - dVector(4) * lambdaStep
                             ElementSolver.ComputeStressInvariants(stress, meanStress, deviatoricStress, lodeAngle)
                             ElementSolver.ComputeYieldFunction(frictionAngle, cohesion, meanStress, deviatoricStress, lodeAngle, yieldValue)
-                        Loop Until yieldValue < SolverState.Displacement Or returnIterations > SolverState.Width
+                        Loop Until yieldValue < SolverState.YieldSurfaceReturnErrorTolerance Or returnIterations > SolverState.MaxPlasticIterations
 
                         ' The tangent matrix is formed at the returned stress and is the one
-                        ' assembled below when Gate = 1.
+                        ' assembled below when UpdateStiffness = 1.
                         ElementSolver.ComputeLodeDerivatives(frictionAngle, deviatoricStress, lodeAngle, c1, c2, c3)
                         ElementSolver.BuildInvariantMatrices(stress, firstDerivative, secondDerivative, thirdDerivative)
                         For row = 1 To components
@@ -770,7 +770,7 @@ Module PlasticitySolver
                 FiniteElementMath.CopyTransposedMatrix(bTransposed, bMatrix, components, dofCount)
                 FiniteElementMath.MultiplyMatrices(bTransposed, dbMatrix, elementMatrix, dofCount, components, dofCount)
 
-                If ConfigState.Gate = 1 Then
+                If ConfigState.UpdateStiffness = 1 Then
                     FiniteElementMath.ScaleMatrix(elementMatrix, volumeFactor, dofCount, dofCount)
                     FiniteElementMath.AddMatrices(elementStiffness, elementMatrix, dofCount, dofCount)
                 End If
@@ -796,7 +796,7 @@ Module PlasticitySolver
             Next idx
 
             ' The element's tangent is assembled once, when all its points are summed.
-            If ConfigState.Gate = 1 Then FemKernels.MatrixBuilder(stiffness, elementStiffness, steering, diagonalPointers, dofCount, el)
+            If ConfigState.UpdateStiffness = 1 Then FemKernels.MatrixBuilder(stiffness, elementStiffness, steering, diagonalPointers, dofCount, el)
 
             For idx = 1 To dofCount
                 If steering(el, idx) <> 0 Then
@@ -836,7 +836,7 @@ Module PlasticitySolver
                 End If
             Next idx
 
-            If ConfigState.Gate = 1 Then
+            If ConfigState.UpdateStiffness = 1 Then
                 ElementShapeFunctions.AssembleElements(ModelData.LocalElements(el).GlobalName, segmentStiffness, stage)
                 FemKernels.AddMatrixBlock(dofCount, elementStiffness, segmentStiffness)
                 FemKernels.MatrixBuilder(stiffness, segmentStiffness, steering, diagonalPointers, dofCount, el)
@@ -927,7 +927,7 @@ Module PlasticitySolver
 
         ' Yielded bolts and geosynthetics add no stiffness. Active liners always add theirs. Each
         ' counter packs rows of the map used for assembly.
-        If ConfigState.Gate = 1 Then
+        If ConfigState.UpdateStiffness = 1 Then
             boltCounter = 0
             For el = 1 To UBound(ModelData.BoltElements, 1)
                 If ModelData.BoltElements(el).ModelType = ResourceStrings.GetString(20381) And ModelData.BoltElements(el).Stage <= stage And Not ModelData.BoltElements(el).Yielded Then

@@ -169,30 +169,30 @@ Public Class Solver
         SolverState.Matrix = Prop
         SolverState.LayerCount = SolverState.LayerCount
         SolverState.Size = SolverState.Size
-        SolverState.Index = NoRegions
-        SolverState.Stride = SolverState.Stride
-        SolverState.Step = SolverState.Step
-        SolverState.Phase = SolverState.Phase
-        SolverState.Level = SolverState.Level
-        SolverState.Count = LSB
+        SolverState.NoRegions = NoRegions
+        SolverState.FixedNodeCount = SolverState.FixedNodeCount
+        SolverState.SpringCount = SolverState.SpringCount
+        SolverState.LoadCount = SolverState.LoadCount
+        SolverState.PrescribedCount = SolverState.PrescribedCount
+        SolverState.LSB = LSB
         SolverState.Mode = ElementType
-        SolverState.Tail = GeoStaticStress
-        SolverState.Cursor = SolutionType
-        SolverState.Rank = Stare
-        SolverState.IsReady = GravityLoads
-        SolverState.IsActive = SteadyState
-        SolverState.Ratio = Penalty_Seepage
-        SolverState.Shift = Air_Type
-        SolverState.HasData = PorePressureEffect
-        SolverState.IsLocked = ResetDisplacementsToZero
-        ConfigState.Gravity = PseudoHorizontalAccelerationFactor
-        ConfigState.Tolerance = PseudoVerticalAccelerationFactor
-        ConfigState.Revision = SeismicForceEvaluation
-        ConfigState.Sample = NMODES
-        ConfigState.Batch = SeismicModalShape
-        ConfigState.Window = AverageInterfaces
-        ConfigState.Bank = WaterStrategy
-        ConfigState.Lane = WaterInfluence
+        SolverState.GeoStaticStress = GeoStaticStress
+        SolverState.SolutionType = SolutionType
+        SolverState.Stare = Stare
+        SolverState.GravityLoads = GravityLoads
+        SolverState.SteadyState = SteadyState
+        SolverState.Penalty_Seepage = Penalty_Seepage
+        SolverState.Air_Type = Air_Type
+        SolverState.PorePressureEffect = PorePressureEffect
+        SolverState.ResetDisplacementsToZero = ResetDisplacementsToZero
+        ConfigState.PseudoHorizontalAccelerationFactor = PseudoHorizontalAccelerationFactor
+        ConfigState.PseudoVerticalAccelerationFactor = PseudoVerticalAccelerationFactor
+        ConfigState.SeismicForceEvaluation = SeismicForceEvaluation
+        ConfigState.NMODES = NMODES
+        ConfigState.SeismicModalShape = SeismicModalShape
+        ConfigState.AverageInterfaces = AverageInterfaces
+        ConfigState.WaterStrategy = WaterStrategy
+        ConfigState.WaterInfluence = WaterInfluence
         ' With Stare = 3 each stage takes 8 and 7 columns instead of 7 and 6. With
         ' UBound(G_StageConstruction) = 4, Counter1 is 32 rather than 28, and Counter5 is 8 either
         ' way.
@@ -208,35 +208,35 @@ Public Class Solver
             ModelData.Counter4 = 6 * UBound(G_StageConstruction)
         End If
         ModelData.Counter5 = 2 * UBound(G_StageConstruction)
-        SolverState.Index = NoRegions
-        ConfigState.Channel = PHI_C_REDUCTION
-        SolverState.Error = LoadIncrement
-        SolverState.Rounds = MaxIter
-        SolverState.Scale = Tol
-        SolverState.Mark = NoIncrements
-        SolverState.Gain = InitFos
-        SolverState.IsDirty = AdjustLoadFactor
+        SolverState.NoRegions = NoRegions
+        ConfigState.PHI_C_REDUCTION = PHI_C_REDUCTION
+        SolverState.LoadIncrement = LoadIncrement
+        SolverState.MaxIter = MaxIter
+        SolverState.Tol = Tol
+        SolverState.NoIncrements = NoIncrements
+        SolverState.InitFos = InitFos
+        SolverState.AdjustLoadFactor = AdjustLoadFactor
         SolverState.Code = ItersD
-        ConfigState.Gate = UpdateStiffness
-        ConfigState.Route = MohrCoulomb_ReturnAlgorithm
-        ConfigState.Lift = VonMisses_ReturnAlgorithm
-        SolverState.Displacement = YieldSurfaceReturnErrorTolerance
-        SolverState.Width = MaxPlasticIterations
+        ConfigState.UpdateStiffness = UpdateStiffness
+        ConfigState.MohrCoulomb_ReturnAlgorithm = MohrCoulomb_ReturnAlgorithm
+        ConfigState.VonMisses_ReturnAlgorithm = VonMisses_ReturnAlgorithm
+        SolverState.YieldSurfaceReturnErrorTolerance = YieldSurfaceReturnErrorTolerance
+        SolverState.MaxPlasticIterations = MaxPlasticIterations
         ' CShort throws OverflowException for values outside the Short range. The same applies at
         ' the other CShort conversions below.
-        ConfigState.Tier = CShort(StageStart)
-        ConfigState.IsConfigured = GWTAnalysis
-        SolverState.Depth = UnitWeightPoreWater
-        SolverState.Cycle = CShort(noIteration_FreeSurface)
+        ConfigState.StageStart = CShort(StageStart)
+        ConfigState.GWTAnalysis = GWTAnalysis
+        SolverState.UnitWeightPoreWater = UnitWeightPoreWater
+        SolverState.noIteration_FreeSurface = CShort(noIteration_FreeSurface)
         ' UBound is taken as the count, matching the loops from 1 in Esegui. CShort throws
         ' OverflowException past 32767.
         SolverState.LayerCount = UBound(G_Nodes)
         SolverState.Size = UBound(G_Elements)
-        SolverState.Stride = CShort(UBound(G_FixedNodes))
-        SolverState.Step = CShort(UBound(G_Springs))
-        SolverState.Phase = CShort(UBound(G_Loads))
-        SolverState.Level = CShort(UBound(G_PrescribedDisplacements))
-        SolverState.Slot = CShort(UBound(G_DistributedLoads))
+        SolverState.FixedNodeCount = CShort(UBound(G_FixedNodes))
+        SolverState.SpringCount = CShort(UBound(G_Springs))
+        SolverState.LoadCount = CShort(UBound(G_Loads))
+        SolverState.PrescribedCount = CShort(UBound(G_PrescribedDisplacements))
+        SolverState.DistributedLoadCount = CShort(UBound(G_DistributedLoads))
         SolverState.Height = ItersD
         ' A grid handed back from an earlier groundwater table is reused, so its contents survive
         ' into this run. Otherwise a fresh empty one is allocated.
@@ -305,31 +305,31 @@ Public Class Solver
                 ModelData.ResultGrid3 = New Object(1, ColGaussStresses) {}
                 ModelData.ResultGrid9 = New Object(1, ColGaussStressesWater) {}
         End Select
-        SolverState.IsPaused = InsertReactions
-        SolverState.Momentum = PenaltyMass
-        SolverState.Anchor = SeismicInput
-        SolverState.Pivot = MaterialBedRock
+        SolverState.InsertReactions = InsertReactions
+        SolverState.PenaltyMass = PenaltyMass
+        SolverState.SeismicInput = SeismicInput
+        SolverState.MaterialBedRock = MaterialBedRock
         ' CShort throws when there are more than 32767 earthquakes.
-        SolverState.Radius = CShort(Number_OF_EARTHQUAKES)
-        SolverState.IsEnabled = RigidBodyDisplacements
-        SolverState.IsFrozen = RelativeDisplacements
-        ConfigState.Banner = MODEL_MASS_TYPE
-        SolverState.IsVisible = UpdateFrequency
-        SolverState.Priority = CShort(MAXITERATIONS_ELA)
-        SolverState.Pressure = TOLERANCE_ELA
-        SolverState.Velocity = ReducingFactor_ELA
-        SolverState.Title = DampingMethod
-        SolverState.Tension = nDamping
-        ConfigState.Moment = ETOL
-        ConfigState.Seed = MAX_ITER
-        SolverState.Density = Beta_W
-        SolverState.Viscosity = Gamma_W
+        SolverState.EarthquakeCount = CShort(Number_OF_EARTHQUAKES)
+        SolverState.RigidBodyDisplacements = RigidBodyDisplacements
+        SolverState.RelativeDisplacements = RelativeDisplacements
+        ConfigState.MODEL_MASS_TYPE = MODEL_MASS_TYPE
+        SolverState.UpdateFrequency = UpdateFrequency
+        SolverState.MAXITERATIONS_ELA = CShort(MAXITERATIONS_ELA)
+        SolverState.TOLERANCE_ELA = TOLERANCE_ELA
+        SolverState.ReducingFactor_ELA = ReducingFactor_ELA
+        SolverState.DampingMethod = DampingMethod
+        SolverState.nDamping = nDamping
+        ConfigState.ETOL = ETOL
+        ConfigState.MAX_ITER = MAX_ITER
+        SolverState.Beta_W = Beta_W
+        SolverState.Gamma_W = Gamma_W
         AnalysisState.Tolerance = THETA
         AnalysisState.TimeStep = fk
         AnalysisState.Damping = fm
         AnalysisState.NodalForces = DTIM
         AnalysisState.ElementStages = nStep
-        SolverState.Weight = SeismicTypeAnalysis
+        SolverState.SeismicTypeAnalysis = SeismicTypeAnalysis
         AnalysisState.Thicknesses = PGATime
         AnalysisState.SoilLayers = GroundAccelerations
         AnalysisState.CurveStress = G_su_Gmax
@@ -338,7 +338,7 @@ Public Class Solver
         ModelData.PrescribedAccelerations = G_PrescribedAccelerations
         ModelData.AbsorbentBoundaries = G_AbsorbentBoundaries
         ModelData.ExtraLoads = G_DynamicLoads
-        SolverState.SortedIndices = MonitorisedNodes
+        SolverState.MonitorisedNodes = MonitorisedNodes
         ' DTIM is read from index 1, so Drift is set only when the array has at least two slots.
         ' Otherwise Drift keeps its earlier value.
         If UBound(DTIM) > 0 Then
@@ -401,7 +401,7 @@ Public Class Solver
     End Sub
     ''' <summary>
     ''' The lists are reset before dispatch so nothing from an earlier run reaches GeneraRisultati.
-    ''' The Head code set in each Case selects the branch that Esegui takes.
+    ''' The AnalysisCode set in each Case selects the branch that Esegui takes.
     ''' </summary>
     Public Sub Calcola(ByVal token As Threading.CancellationToken)
         CancelToken = token
@@ -411,41 +411,41 @@ Public Class Solver
         ' Enum values without a Case run no analysis, but the empty-grid cleanup below still runs.
         Select Case TipoAnalisiCorrente
             Case Solver.TipiAnalisi.LinearAnalysis
-                SolverState.Head = 1
+                SolverState.AnalysisCode = 1
                 Call Esegui()
             Case Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity
-                SolverState.Head = 2
+                SolverState.AnalysisCode = 2
                 Call Esegui()
             Case Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability
-                SolverState.Head = 3
+                SolverState.AnalysisCode = 3
                 Call Esegui()
             Case Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction
-                SolverState.Head = 6
+                SolverState.AnalysisCode = 6
                 Call Esegui()
             Case Solver.TipiAnalisi.ModalAnalysis
-                SolverState.Head = 7
+                SolverState.AnalysisCode = 7
                 ' The modal path skips Esegui, so the yield flags and ResultGrid1 counts are not
                 ' written for it.
-                Call SpectrumSolver.RunAnalysis(ConfigState.Banner, ConfigState.Moment, ConfigState.Sample)
+                Call SpectrumSolver.RunAnalysis(ConfigState.MODEL_MASS_TYPE, ConfigState.ETOL, ConfigState.NMODES)
             Case Solver.TipiAnalisi.SeismicAnalysis_VariableDamping
-                SolverState.Head = 8
-                Call AnalysisState.SubSeismicAnalysis_VarDamping(ConfigState.Banner)
+                SolverState.AnalysisCode = 8
+                Call AnalysisState.SubSeismicAnalysis_VarDamping(ConfigState.MODEL_MASS_TYPE)
             Case Solver.TipiAnalisi.SeismicAnalysis_ConstantDamping
-                SolverState.Head = 9
-                Call AnalysisState.SubSeismicAnalysis_ConstantDamping(ConfigState.Banner)
+                SolverState.AnalysisCode = 9
+                Call AnalysisState.SubSeismicAnalysis_ConstantDamping(ConfigState.MODEL_MASS_TYPE)
             Case Solver.TipiAnalisi.DynamicAnalysis
-                SolverState.Head = 10
-                Call AnalysisState.SubSeismicAnalysis_VarDamping(ConfigState.Banner)
-            ' Head 7 here reaches BuildPlasticOutput through Esegui. The ModalAnalysis case uses
+                SolverState.AnalysisCode = 10
+                Call AnalysisState.SubSeismicAnalysis_VarDamping(ConfigState.MODEL_MASS_TYPE)
+            ' AnalysisCode 7 here reaches BuildPlasticOutput through Esegui. The ModalAnalysis case uses
             ' the same 7 but never calls Esegui.
             Case Solver.TipiAnalisi.SteadyStateAnalysisFull
-                SolverState.Head = 7
+                SolverState.AnalysisCode = 7
                 Call Esegui()
             Case Solver.TipiAnalisi.SteadyStateAnalysisPartial
-                SolverState.Head = 4
+                SolverState.AnalysisCode = 4
                 Call Esegui()
             Case Solver.TipiAnalisi.SteadyStateAnalisys_OnlyGWT
-                SolverState.Head = 0
+                SolverState.AnalysisCode = 0
                 Call Esegui()
         End Select
         'Elimino gli oggetti
@@ -555,9 +555,9 @@ Public Class Solver
     Private Sub Esegui()
         Dim I As Short
 
-        ' Tail holds GeoStaticStress. Mode 2 needs the region heights found before any stress work
+        ' Mode 2 needs the region heights found before any stress work
         ' starts.
-        If SolverState.Tail = 2 Then FiniteElementMath.FindMaxRegionHeight(SolverState.Threshold, ConfigState.Tier)
+        If SolverState.GeoStaticStress = 2 Then FiniteElementMath.FindMaxRegionHeight(SolverState.Threshold, ConfigState.StageStart)
 
 
         ' Yield flags from an earlier run would otherwise carry over. Index 0 is skipped, as
@@ -575,37 +575,37 @@ Public Class Solver
         ' Solver with that grid still present.
         ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
         ModelData.ResultGrid1(2, 1) = SolverState.Size
-        ModelData.ResultGrid1(3, 1) = SolverState.Count
+        ModelData.ResultGrid1(3, 1) = SolverState.LSB
 
-        Select Case SolverState.Head
+        Select Case SolverState.AnalysisCode
             Case 0
                 PlasticAnalysis.FillResultTable()
             Case 1
-                SolverState.RunSolver(SolverState.Cursor)
+                SolverState.RunSolver(SolverState.SolutionType)
             Case 2
-                ' Bank holds WaterStrategy. Values other than 1 or 2 leave cases 2, 3 and 6
+                ' Values other than 1 or 2 leave cases 2, 3 and 6
                 ' without any analysis.
-                If ConfigState.Bank = 2 Then
-                    ElementSolver.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
-                ElseIf ConfigState.Bank = 1 Then
-                    PlasticAnalysis.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
+                If ConfigState.WaterStrategy = 2 Then
+                    ElementSolver.RunAnalysis(SolverState.NoIncrements, SolverState.Tol, SolverState.MaxIter)
+                ElseIf ConfigState.WaterStrategy = 1 Then
+                    PlasticAnalysis.RunAnalysis(SolverState.NoIncrements, SolverState.Tol, SolverState.MaxIter)
                 End If
             Case 3
-                If ConfigState.Bank = 2 Then
-                    ElementSolver.RunIteration(SolverState.Mark, SolverState.Scale, SolverState.Rounds, SolverState.Gain)
-                ElseIf ConfigState.Bank = 1 Then
-                    PlasticitySolver.RunSolverIterations(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
+                If ConfigState.WaterStrategy = 2 Then
+                    ElementSolver.RunIteration(SolverState.NoIncrements, SolverState.Tol, SolverState.MaxIter, SolverState.InitFos)
+                ElseIf ConfigState.WaterStrategy = 1 Then
+                    PlasticitySolver.RunSolverIterations(SolverState.NoIncrements, SolverState.Tol, SolverState.MaxIter)
                 End If
             Case 4
                 PlasticAnalysis.BuildNodalOutput()
             Case 5
                 PlasticAnalysis.BuildNodalOutput()
-                SolverState.RunSolver(SolverState.Cursor)
+                SolverState.RunSolver(SolverState.SolutionType)
             Case 6
-                If ConfigState.Bank = 2 Then
-                    ElementSolver.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
-                ElseIf ConfigState.Bank = 1 Then
-                    PlasticAnalysis.RunAnalysis(SolverState.Mark, SolverState.Scale, SolverState.Rounds)
+                If ConfigState.WaterStrategy = 2 Then
+                    ElementSolver.RunAnalysis(SolverState.NoIncrements, SolverState.Tol, SolverState.MaxIter)
+                ElseIf ConfigState.WaterStrategy = 1 Then
+                    PlasticAnalysis.RunAnalysis(SolverState.NoIncrements, SolverState.Tol, SolverState.MaxIter)
                 End If
             Case 7
                 PlasticAnalysis.BuildPlasticOutput()
@@ -628,7 +628,7 @@ Public Class Solver
     ''' same array objects as ModelData, not copies.
     ''' </summary>
     Public Function GeneraRisultati() As Solver.RisultatiAnalisi
-        Return New Solver.RisultatiAnalisi(TipoAnalisiCorrente, SolverState.LayerCount, SolverState.Index, SolverState.Size, SolverState.Mode, SolverState.Head, SolverState.Rank, ModelData.ResultGrid2, ModelData.ResultGrid3, ModelData.ResultGrid4, ModelData.ResultGrid5, ModelData.ResultGrid6, ModelData.ResultGrid7, ModelData.ResultGrid8, ModelData.ResultGrid9, ModelData.MatrixB, ModelData.ResultGrid10, ModelData.ResultGrid11, ModelData.ResultGrid12, ModelData.ResultGrid13, ModelData.ResultGrid14, ModelData.ResultGrid16, ConfigState.Sample, ModelData.ResultGrid18, ModelData.MatrixList, SolverState.Radius, ModelData.MatrixA, ModelData.ResultGrid17, ElementShapeFunctions.Segments, ModelData.VectorList)
+        Return New Solver.RisultatiAnalisi(TipoAnalisiCorrente, SolverState.LayerCount, SolverState.NoRegions, SolverState.Size, SolverState.Mode, SolverState.AnalysisCode, SolverState.Stare, ModelData.ResultGrid2, ModelData.ResultGrid3, ModelData.ResultGrid4, ModelData.ResultGrid5, ModelData.ResultGrid6, ModelData.ResultGrid7, ModelData.ResultGrid8, ModelData.ResultGrid9, ModelData.MatrixB, ModelData.ResultGrid10, ModelData.ResultGrid11, ModelData.ResultGrid12, ModelData.ResultGrid13, ModelData.ResultGrid14, ModelData.ResultGrid16, ConfigState.NMODES, ModelData.ResultGrid18, ModelData.MatrixList, SolverState.EarthquakeCount, ModelData.MatrixA, ModelData.ResultGrid17, ElementShapeFunctions.Segments, ModelData.VectorList)
     End Function
 
     Public Class RisultatiAnalisi
@@ -704,8 +704,8 @@ Public Class Solver
     End Class
 
     ''' <summary>
-    ''' Values 1 to 3 and 6 to 10 equal the Head code set in Calcola. Values 11, 12 and 13 map to
-    ''' Head 7, 4 and 0.
+    ''' Values 1 to 3 and 6 to 10 equal the AnalysisCode set in Calcola. Values 11, 12 and 13 map to
+    ''' AnalysisCode 7, 4 and 0.
     ''' </summary>
     Public Enum TipiAnalisi As Integer
         LinearAnalysis = 1

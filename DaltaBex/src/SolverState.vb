@@ -8,37 +8,37 @@ Friend Module SolverState
     Public Mode As Short
     Public LayerCount As Integer
     Public Size As Integer
-    Public Count As Integer
-    Public Index As Integer
-    Public Stride As Short
-    Public Head As Short
-    Public Tail As Short
-    Public Cursor As Short
+    Public LSB As Integer
+    Public NoRegions As Integer
+    Public FixedNodeCount As Short
+    Public AnalysisCode As Short
+    Public GeoStaticStress As Short
+    Public SolutionType As Short
     Public Threshold As Double
     Public Total As Integer
     Public Buffer As Integer()
     Public Weights As Integer()
     Public Offsets As Integer()
-    Public Rank As Short
-    Public IsReady As Boolean
+    Public Stare As Short
+    Public GravityLoads As Boolean
     Public Matrix As Single(,)
-    Public [Step] As Short
-    Public Phase As Short
-    Public Level As Short
-    Public IsActive As Boolean
-    Public Slot As Short
-    Public Ratio As Double
-    Public Shift As Short
-    Public HasData As Boolean
-    Public IsLocked As Boolean
+    Public SpringCount As Short
+    Public LoadCount As Short
+    Public PrescribedCount As Short
+    Public SteadyState As Boolean
+    Public DistributedLoadCount As Short
+    Public Penalty_Seepage As Double
+    Public Air_Type As Short
+    Public PorePressureEffect As Boolean
+    Public ResetDisplacementsToZero As Boolean
     Public Grid As Integer(,)
     Public Lookup As Integer(,)
     Public Table As Integer(,)
-    Public Mark As Short
-    Public Scale As Single
-    Public Rounds As Short
-    Public [Error] As Double
-    Public IsDirty As Boolean
+    Public NoIncrements As Short
+    Public Tol As Single
+    Public MaxIter As Short
+    Public LoadIncrement As Double
+    Public AdjustLoadFactor As Boolean
     Public Code As Short
     Public Label As String
     Public Alpha As Double
@@ -47,32 +47,32 @@ Friend Module SolverState
     Public Delta As Double
     Public Epsilon As Double
     Public Zeta As Double
-    Public Gain As Single
-    Public Displacement As Double
-    Public Width As Short
+    Public InitFos As Single
+    Public YieldSurfaceReturnErrorTolerance As Double
+    Public MaxPlasticIterations As Short
     Public Height As Double
-    Public Depth As Double
-    Public Cycle As Short
+    Public UnitWeightPoreWater As Double
+    Public noIteration_FreeSurface As Short
     Public Span As Short
     Public Drift As Double
-    Public IsPaused As Boolean
-    Public Momentum As Double
-    Public Anchor As Short
-    Public Pivot As Short
-    Public Radius As Short
-    Public IsEnabled As Boolean
-    Public IsFrozen As Boolean
-    Public IsVisible As Boolean
-    Public Priority As Short
-    Public Pressure As Double
-    Public Velocity As Double
-    Public Title As String
-    Public Tension As Double
-    Public Density As Double
-    Public Viscosity As Double
-    Public Weight As Short
+    Public InsertReactions As Boolean
+    Public PenaltyMass As Double
+    Public SeismicInput As Short
+    Public MaterialBedRock As Short
+    Public EarthquakeCount As Short
+    Public RigidBodyDisplacements As Boolean
+    Public RelativeDisplacements As Boolean
+    Public UpdateFrequency As Boolean
+    Public MAXITERATIONS_ELA As Short
+    Public TOLERANCE_ELA As Double
+    Public ReducingFactor_ELA As Double
+    Public DampingMethod As String
+    Public nDamping As Double
+    Public Beta_W As Double
+    Public Gamma_W As Double
+    Public SeismicTypeAnalysis As Short
     Public IsSealed As Boolean
-    Public SortedIndices As Short()
+    Public MonitorisedNodes As Short()
 
     ''' <summary>
     ''' Restores every field to its default. Arrays become Nothing and must be reallocated before
@@ -83,37 +83,37 @@ Friend Module SolverState
         Mode = 0
         LayerCount = 0
         Size = 0
-        Count = 0
-        Index = 0
-        Stride = 0
-        Head = 0
-        Tail = 0
-        Cursor = 0
+        LSB = 0
+        NoRegions = 0
+        FixedNodeCount = 0
+        AnalysisCode = 0
+        GeoStaticStress = 0
+        SolutionType = 0
         Threshold = 0
         Total = 0
         Buffer = Nothing
         Weights = Nothing
         Offsets = Nothing
-        Rank = 0
-        IsReady = False
+        Stare = 0
+        GravityLoads = False
         Matrix = Nothing
-        [Step] = 0
-        Phase = 0
-        Level = 0
-        IsActive = False
-        Slot = 0
-        Ratio = 0
-        Shift = 0
-        HasData = False
-        IsLocked = False
+        SpringCount = 0
+        LoadCount = 0
+        PrescribedCount = 0
+        SteadyState = False
+        DistributedLoadCount = 0
+        Penalty_Seepage = 0
+        Air_Type = 0
+        PorePressureEffect = False
+        ResetDisplacementsToZero = False
         Grid = Nothing
         Lookup = Nothing
         Table = Nothing
-        Mark = 0
-        Scale = 0
-        Rounds = 0
-        [Error] = 0
-        IsDirty = False
+        NoIncrements = 0
+        Tol = 0
+        MaxIter = 0
+        LoadIncrement = 0
+        AdjustLoadFactor = False
         Code = 0
         Label = Nothing
         Alpha = 0
@@ -122,32 +122,32 @@ Friend Module SolverState
         Delta = 0
         Epsilon = 0
         Zeta = 0
-        Gain = 0
-        Displacement = 0
-        Width = 0
+        InitFos = 0
+        YieldSurfaceReturnErrorTolerance = 0
+        MaxPlasticIterations = 0
         Height = 0
-        Depth = 0
-        Cycle = 0
+        UnitWeightPoreWater = 0
+        noIteration_FreeSurface = 0
         Span = 0
         Drift = 0
-        IsPaused = False
-        Momentum = 0
-        Anchor = 0
-        Pivot = 0
-        Radius = 0
-        IsEnabled = False
-        IsFrozen = False
-        IsVisible = False
-        Priority = 0
-        Pressure = 0
-        Velocity = 0
-        Title = Nothing
-        Tension = 0
-        Density = 0
-        Viscosity = 0
-        Weight = 0
+        InsertReactions = False
+        PenaltyMass = 0
+        SeismicInput = 0
+        MaterialBedRock = 0
+        EarthquakeCount = 0
+        RigidBodyDisplacements = False
+        RelativeDisplacements = False
+        UpdateFrequency = False
+        MAXITERATIONS_ELA = 0
+        TOLERANCE_ELA = 0
+        ReducingFactor_ELA = 0
+        DampingMethod = Nothing
+        nDamping = 0
+        Beta_W = 0
+        Gamma_W = 0
+        SeismicTypeAnalysis = 0
         IsSealed = False
-        SortedIndices = Nothing
+        MonitorisedNodes = Nothing
     End Sub
 
     ''' <summary>
@@ -188,7 +188,7 @@ Friend Module SolverState
 
         ' Set before any stage runs, and passed to the element routines inside the loop.
         Pass = 1
-        ConfigState.Tier = 1
+        ConfigState.StageStart = 1
 
         ' Only Modes 1 to 4 size elementDofs, gaussPoints and the result grids. Each grid has an
         ' upper bound of k * Size + 1. For example, Mode 2 with Size 10 gives 4 * 10 + 1 = 41,
@@ -318,7 +318,7 @@ Friend Module SolverState
             dofCount = 2 * activeNodes
             ' Fixed constraints must be applied before the degrees of freedom are numbered,
             ' because the numbering reads the maps these constraints fill.
-            SystemAssembler.ApplyFixedConstraints(activeNodes, Stride, nodeMap, dofMap, stage)
+            SystemAssembler.ApplyFixedConstraints(activeNodes, FixedNodeCount, nodeMap, dofMap, stage)
             SystemAssembler.NumberDegreesOfFreedom(activeNodes, dofCount, nodeMap, dofMap)
             ' Total keeps the count without the liner extras, while dofCount grows by extraDofs
             ' below.
@@ -357,28 +357,28 @@ Friend Module SolverState
             Select Case solverType
                 Case 1
                     ' Every stiffness, load and penalty contribution is applied before the solve.
-                    stiffness = New Double(dofCount, Count) {}
-                    FemKernels.AssembleStiffness(gaussPoints, Rank, Size, dofCount, Count, stiffness, loadVector, elementDofs, nodeMap, dofMap, IsReady, stageStress, stage)
-                    FemKernels.ApplyNodalLoads([Step], stiffness, nodeMap, dofMap)
-                    SystemAssembler.ApplyNodalLoads(Phase, nodeMap, dofMap, loadVector, stage)
-                    FemKernels.ApplyBoundaryPenalties(Level, stiffness, nodeMap, dofMap, loadVector)
-                    LinearAlgebraKernels.GaussSolve(Count, dofCount, stiffness, loadVector)
+                    stiffness = New Double(dofCount, LSB) {}
+                    FemKernels.AssembleStiffness(gaussPoints, Stare, Size, dofCount, LSB, stiffness, loadVector, elementDofs, nodeMap, dofMap, GravityLoads, stageStress, stage)
+                    FemKernels.ApplyNodalLoads(SpringCount, stiffness, nodeMap, dofMap)
+                    SystemAssembler.ApplyNodalLoads(LoadCount, nodeMap, dofMap, loadVector, stage)
+                    FemKernels.ApplyBoundaryPenalties(PrescribedCount, stiffness, nodeMap, dofMap, loadVector)
+                    LinearAlgebraKernels.GaussSolve(LSB, dofCount, stiffness, loadVector)
                     ' Integer.MaxValue marks the phase as finished in the progress log.
                     DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
                     DaltaBex.Solver.FrmAnalysisEventManager.RaiseProgressBar4ValChanged(Integer.MaxValue)
                 Case 2
                     columnPointers = New Integer(dofCount) {}
-                    FemKernels.BuildGlobalSystem(gaussPoints, Rank, activeElements, dofCount, skyline, columnPointers, loadVector, elementDofs, nodeMap, dofMap, IsActive, stage, gaussValues)
-                    FemKernels.AccumulateStageLoads([Step], columnPointers, skyline, nodeMap, dofMap, stage)
-                    SystemAssembler.ApplyNodalLoads(Phase, nodeMap, dofMap, loadVector, stage)
-                    ' Surface loads are added only when Revision is 2 and this stage's seismic
+                    FemKernels.BuildGlobalSystem(gaussPoints, Stare, activeElements, dofCount, skyline, columnPointers, loadVector, elementDofs, nodeMap, dofMap, SteadyState, stage, gaussValues)
+                    FemKernels.AccumulateStageLoads(SpringCount, columnPointers, skyline, nodeMap, dofMap, stage)
+                    SystemAssembler.ApplyNodalLoads(LoadCount, nodeMap, dofMap, loadVector, stage)
+                    ' Surface loads are added only when SeismicForceEvaluation is 2 and this stage's seismic
                     ' action matches.
-                    If ConfigState.Revision = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(19468) Then
-                        SystemAssembler.AssembleSurfaceLoads(ConfigState.Sample, stage, ConfigState.Batch, nodeMap, dofMap, loadVector)
+                    If ConfigState.SeismicForceEvaluation = 2 And ModelData.SeismicStages(stage).Action = ResourceStrings.GetString(19468) Then
+                        SystemAssembler.AssembleSurfaceLoads(ConfigState.NMODES, stage, ConfigState.SeismicModalShape, nodeMap, dofMap, loadVector)
                     End If
-                    SystemAssembler.AssembleEdgeLoads(Slot, nodeMap, dofMap, loadVector, stage)
-                    FemKernels.ApplySupportPenalties(Level, columnPointers, skyline, nodeMap, dofMap, loadVector, stage)
-                    SystemAssembler.CollectExcavationLoads(stage, gaussPoints, Rank, nodeMap, dofMap, stageStress, loadVector)
+                    SystemAssembler.AssembleEdgeLoads(DistributedLoadCount, nodeMap, dofMap, loadVector, stage)
+                    FemKernels.ApplySupportPenalties(PrescribedCount, columnPointers, skyline, nodeMap, dofMap, loadVector, stage)
+                    SystemAssembler.CollectExcavationLoads(stage, gaussPoints, Stare, nodeMap, dofMap, stageStress, loadVector)
                     ' Factorization comes after all skyline and load contributions, then the solve
                     ' follows. Anything added to skyline after this point would miss the factor.
                     LinearAlgebraKernels.CholeskyFactor(skyline, columnPointers, dofCount)
@@ -388,12 +388,12 @@ Friend Module SolverState
             End Select
 
             ' After the solve, loadVector is what stress recovery and the result updates read.
-            StressRecovery.RecoverStresses(Rank, loadVector, nodeMap, dofMap, activeElements, elementDofs, stageStress, stageStrain, stage, gaussValues)
-            NodalAverages.AverageNodalForces(Rank, Size, stage, 0)
+            StressRecovery.RecoverStresses(Stare, loadVector, nodeMap, dofMap, activeElements, elementDofs, stageStress, stageStrain, stage, gaussValues)
+            NodalAverages.AverageNodalForces(Stare, Size, stage, 0)
 
             ' With IsLocked, the first stage adds no displacements, and later stages accumulate as
             ' usual.
-            If IsLocked And stage = 1 Then
+            If ResetDisplacementsToZero And stage = 1 Then
                 FiniteElementMath.ZeroVector(stageDisplacements, 2 * LayerCount)
             Else
                 ElementSolver.AccumulateNodalResults(stageDisplacements, loadVector, LayerCount, nodeMap, dofMap, stage, linerAxial, linerEnds)
@@ -415,54 +415,54 @@ Friend Module SolverState
 End Module
 
 ''' <summary>
-''' Shared analysis settings. Revision, Sample and Batch decide whether and how surface loads are
+''' Shared analysis settings. SeismicForceEvaluation, Sample and Batch decide whether and how surface loads are
 ''' assembled.
 ''' </summary>
 Friend Module ConfigState
 
-    Public Gravity As Double
-    Public Tolerance As Double
-    Public Revision As Short
-    Public Sample As Short
-    Public Batch As Short
-    Public Window As Short
-    Public Bank As Short
-    Public Lane As Short
-    Public Channel As Short
-    Public Gate As Short
-    Public Lift As Short
-    Public Route As Short
-    Public Tier As Short
-    Public IsConfigured As Boolean
+    Public PseudoHorizontalAccelerationFactor As Double
+    Public PseudoVerticalAccelerationFactor As Double
+    Public SeismicForceEvaluation As Short
+    Public NMODES As Short
+    Public SeismicModalShape As Short
+    Public AverageInterfaces As Short
+    Public WaterStrategy As Short
+    Public WaterInfluence As Short
+    Public PHI_C_REDUCTION As Short
+    Public UpdateStiffness As Short
+    Public VonMisses_ReturnAlgorithm As Short
+    Public MohrCoulomb_ReturnAlgorithm As Short
+    Public StageStart As Short
+    Public GWTAnalysis As Boolean
     Public Codes As Integer()
     Public Sequence As Integer()
-    Public Banner As Short
-    Public Moment As Double
-    Public Seed As Integer
+    Public MODEL_MASS_TYPE As Short
+    Public ETOL As Double
+    Public MAX_ITER As Integer
 
     ''' <summary>
-    ''' Zeroes every setting. Revision 0 means surface loads are skipped until it is set again.
+    ''' Zeroes every setting. SeismicForceEvaluation 0 means surface loads are skipped until it is set again.
     ''' </summary>
     Public Sub ResetDefaults()
-        Gravity = 0
-        Tolerance = 0
-        Revision = 0
-        Sample = 0
-        Batch = 0
-        Window = 0
-        Bank = 0
-        Lane = 0
-        Channel = 0
-        Gate = 0
-        Lift = 0
-        Route = 0
-        Tier = 0
-        IsConfigured = False
+        PseudoHorizontalAccelerationFactor = 0
+        PseudoVerticalAccelerationFactor = 0
+        SeismicForceEvaluation = 0
+        NMODES = 0
+        SeismicModalShape = 0
+        AverageInterfaces = 0
+        WaterStrategy = 0
+        WaterInfluence = 0
+        PHI_C_REDUCTION = 0
+        UpdateStiffness = 0
+        VonMisses_ReturnAlgorithm = 0
+        MohrCoulomb_ReturnAlgorithm = 0
+        StageStart = 0
+        GWTAnalysis = False
         Codes = Nothing
         Sequence = Nothing
-        Banner = 0
-        Moment = 0
-        Seed = 0
+        MODEL_MASS_TYPE = 0
+        ETOL = 0
+        MAX_ITER = 0
     End Sub
 
 End Module

@@ -21,7 +21,7 @@ Friend Module SpectrumSolver
         Dim linerNode As Short
         Dim stage As Short
         Dim modalForces() As Double
-        Dim shift As Double = SolverState.Momentum
+        Dim shift As Double = SolverState.PenaltyMass
         Dim scale() As Double
         Dim eigenValues() As Double
         Dim massDiagonal() As Double
@@ -103,7 +103,7 @@ Friend Module SpectrumSolver
             ' Constraints are applied before numbering, and the count is stored in
             ' SolverState.Total before BuildElementDofArrays runs. The rest of this module treats
             ' equation number 0 as having no entry in the matrices.
-            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.Stride, dofX, dofY, stage)
+            SystemAssembler.ApplyFixedConstraints(nodeCount, SolverState.FixedNodeCount, dofX, dofY, stage)
             SystemAssembler.NumberDegreesOfFreedom(nodeCount, dofCount, dofX, dofY)
             SolverState.Total = dofCount
             SystemAssembler.BuildElementDofArrays(SolverState.Total, dofX, dofY)
@@ -143,7 +143,7 @@ Friend Module SpectrumSolver
             ' AssembleStiffness receives eigenValues as its lumped-mass argument. Until BandReduce
             ' runs, this array holds the lumped mass of each equation, not eigenvalues.
             AssembleStiffness(integrationPoints, elementCount, dofCount, stiffness, mass, eigenValues, profile, connectivity, dofX, dofY, stage, massType, bandwidth)
-            FemKernels.ApplyNodalLoads(SolverState.Step, stiffness, dofX, dofY)
+            FemKernels.ApplyNodalLoads(SolverState.SpringCount, stiffness, dofX, dofY)
 
             ' After AssembleStiffness, profile(dofCount) is the total number of stored skyline
             ' entries.
@@ -202,7 +202,7 @@ Friend Module SpectrumSolver
             LinearAlgebraKernels.BandReduce(stiffness, eigenValues, work, dofCount, bandPlusOne)
             status = 1
             DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseProgressBar1ValChanged(2)
-            LinearAlgebraKernels.TridiagonalEigenvalues(eigenValues, work, tolerance, status, dofCount, ConfigState.Seed)
+            LinearAlgebraKernels.TridiagonalEigenvalues(eigenValues, work, tolerance, status, dofCount, ConfigState.MAX_ITER)
             ' The eigenvalue routine is called with status = 1 and the value is checked
             ' afterwards. If it is still 1, this Exit For leaves the stage loop, so every
             ' remaining stage is skipped, not just the current one.
@@ -634,7 +634,7 @@ Friend Module SpectrumSolver
             ' Stiffness uses material rows 1 to 3, and the stage contribution from
             ' AssembleElements is added before assembly. BuildElementStiffness fills massMatrix
             ' from material row 4.
-            FiniteElementMath.BuildElementMatrices(SolverState.Mode, integrationPoints, ModelData.LocalElements(item).GlobalName, SolverState.Rank, coords, SolverState.Matrix(1, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), stiffnessMatrix)
+            FiniteElementMath.BuildElementMatrices(SolverState.Mode, integrationPoints, ModelData.LocalElements(item).GlobalName, SolverState.Stare, coords, SolverState.Matrix(1, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), SolverState.Matrix(2, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), SolverState.Matrix(3, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), stiffnessMatrix)
             ElementShapeFunctions.AssembleElements(ModelData.LocalElements(item).GlobalName, stageMatrix, stage)
             FemKernels.AddMatrixBlock(elementDof, stiffnessMatrix, stageMatrix)
             BuildElementStiffness(SolverState.Mode, integrationPoints, item, coords, SolverState.Matrix(4, ModelData.Elements(ModelData.LocalElements(item).GlobalName).MaterialType), massMatrix, massType)
@@ -1173,10 +1173,10 @@ Friend Module SpectrumSolver
         Dim activeIndex As Integer
         Dim item As Integer
         Dim lastItem As Integer
-        ' Each mode takes two columns and each stage takes 2 × ConfigState.Sample columns. Mode 2
+        ' Each mode takes two columns and each stage takes 2 × ConfigState.NMODES columns. Mode 2
         ' of stage 3 with Sample 5 writes columns 23 and 24. Stages stay apart only while
         ' modeCount ≤ Sample. Rows 0 to 2 are not written here.
-        Dim column As Short = CShort(2 * mode - 2 + 2 * ConfigState.Sample * (stage - 1))
+        Dim column As Short = CShort(2 * mode - 2 + 2 * ConfigState.NMODES * (stage - 1))
 
         For item = 1 To nodeCount
             ModelData.ResultGrid17(item + 2, 0) = item
@@ -1191,7 +1191,7 @@ Friend Module SpectrumSolver
         ModelData.ResultGrid17(nodeCount + 3, 2 + column) = eigenValues(mode)
 
         ' The liner grid uses six columns per mode and 6 × Sample columns per stage.
-        column = CShort(6 * mode - 6 + 6 * ConfigState.Sample * (stage - 1))
+        column = CShort(6 * mode - 6 + 6 * ConfigState.NMODES * (stage - 1))
 
         activeIndex = 0
         lastItem = UBound(ModelData.LinerElements)
@@ -1331,7 +1331,7 @@ Friend Module SpectrumSolver
         Dim node As Integer
         ' Same column layout as the node displacement grid: two columns per mode and 2 × Sample
         ' per stage.
-        Dim column As Short = CShort(2 * mode - 2 + 2 * ConfigState.Sample * (stage - 1))
+        Dim column As Short = CShort(2 * mode - 2 + 2 * ConfigState.NMODES * (stage - 1))
 
         For node = 1 To nodeCount
             ' Forces are stored as computed, without normalisation by the mode's largest

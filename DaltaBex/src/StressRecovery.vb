@@ -398,7 +398,7 @@ Module StressRecovery
         ' Solver counts are copied into fixed cells once, after all elements are done.
         ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
         ModelData.ResultGrid1(2, 1) = SolverState.Size
-        ModelData.ResultGrid1(3, 1) = SolverState.Count
+        ModelData.ResultGrid1(3, 1) = SolverState.LSB
     End Sub
 
 End Module

@@ -69,7 +69,7 @@ Friend Module SystemAssembler
         For i = 1 To CShort(UBound(ModelData.Stages, 1))
             If i = stage Then
                 regionCount = 0
-                For j = 1 To CShort(SolverState.Index)
+                For j = 1 To CShort(SolverState.NoRegions)
                     ' The regions of this stage marked with either resource string are collected,
                     ' and their elements are dropped from the stage.
                     If ModelData.Stages(i).Region(j) = ResourceStrings.GetString(19606) Or ModelData.Stages(i).Region(j) = ResourceStrings.GetString(19525) Then
@@ -741,9 +741,9 @@ Friend Module SystemAssembler
                     FiniteElementMath.TransposeMatrix(bMatrix, globalDerivs, nodeCount)
                     radiusFactor = 1
                 Case 3
-                    ' radiusFactor is 1 in every case except analysisType 3 with Head 1, where
+                    ' radiusFactor is 1 in every case except analysisType 3 with AnalysisCode 1, where
                     ' AccumulateWeightedDot sets it.
-                    If SolverState.Head = 1 Then
+                    If SolverState.AnalysisCode = 1 Then
                         FiniteElementMath.AccumulateWeightedDot(bMatrix, globalDerivs, shape, coords, radiusFactor, nodeCount)
                     Else
                         FiniteElementMath.TransposeMatrix(bMatrix, globalDerivs, nodeCount)

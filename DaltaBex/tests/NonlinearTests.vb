@@ -109,7 +109,7 @@ Public Class NonlinearTests
             .Name = 13 : .YCoordinate = 1000 : .StageStart = 1 : .StageEnd = 1
         End With
         Dim s As Solver = ExampleModel.CreateSolver(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability)
-        ConfigState.Gate = 0
+        ConfigState.UpdateStiffness = 0
         s.Calcola(CancellationToken.None)
         Assert.Equal("#20109", CStr(s.GeneraRisultati().Frm_NonlinearRepot_VSFlexGrid1(1, 3)))
     End Sub
