@@ -75,7 +75,7 @@ Module AnalysisState
                 elementLoads = New Double(16) {}
         End Select
 
-        For element = 1 To SolverState.Size
+        For element = 1 To SolverState.ElementCount
 
             For node = 1 To nodeCount
                 coords(node, 1) = ModelData.Nodes(ModelData.Elements(element).Nodes(node)).XCoordinate
@@ -2264,8 +2264,8 @@ Module AnalysisState
 
         ' ResultGrid1 carries the counts that SystemAssembler.NumberStageNodes reads, as Esegui sets
         ' them for the static drivers.
-        ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
-        ModelData.ResultGrid1(2, 1) = SolverState.Size
+        ModelData.ResultGrid1(1, 1) = SolverState.NodeCount
+        ModelData.ResultGrid1(2, 1) = SolverState.ElementCount
         ModelData.ResultGrid1(3, 1) = SolverState.LSB
 
         ' The stress grids take one block per stage and earthquake (Counter1 to Counter4 as
@@ -2274,42 +2274,42 @@ Module AnalysisState
             Case 1
                 elementDofs = 6
                 gaussCount = 1
-                ModelData.ResultGrid2 = New Object(SolverState.Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(3 * SolverState.Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(SolverState.Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(3 * SolverState.Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(SolverState.ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(3 * SolverState.ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(SolverState.ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(3 * SolverState.ElementCount + 1, ModelData.Counter4) {}
             Case 2
                 elementDofs = 12
                 gaussCount = 3
-                ModelData.ResultGrid2 = New Object(4 * SolverState.Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(6 * SolverState.Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(4 * SolverState.Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(6 * SolverState.Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(4 * SolverState.ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(6 * SolverState.ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(4 * SolverState.ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(6 * SolverState.ElementCount + 1, ModelData.Counter4) {}
             Case 3
                 elementDofs = 8
                 gaussCount = 4
-                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(4 * SolverState.Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(4 * SolverState.Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(4 * SolverState.ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(4 * SolverState.ElementCount + 1, ModelData.Counter4) {}
             Case 4
                 elementDofs = 16
                 gaussCount = 4
-                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(8 * SolverState.Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(8 * SolverState.Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(8 * SolverState.ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(8 * SolverState.ElementCount + 1, ModelData.Counter4) {}
         End Select
 
-        steering = New Integer(SolverState.Size, elementDofs) {}
-        youngModuli = New Double(SolverState.Size) {}
-        shearModuli = New Double(SolverState.Size) {}
-        dampingRatios = New Double(SolverState.Size) {}
-        changes = New Double(SolverState.Size) {}
-        nodeDisplacements = New Double(2 * SolverState.LayerCount) {}
-        nodeVelocities = New Double(2 * SolverState.LayerCount) {}
-        nodeAccelerations = New Double(2 * SolverState.LayerCount) {}
-        nodeValues = New Double(2 * SolverState.LayerCount) {}
+        steering = New Integer(SolverState.ElementCount, elementDofs) {}
+        youngModuli = New Double(SolverState.ElementCount) {}
+        shearModuli = New Double(SolverState.ElementCount) {}
+        dampingRatios = New Double(SolverState.ElementCount) {}
+        changes = New Double(SolverState.ElementCount) {}
+        nodeDisplacements = New Double(2 * SolverState.NodeCount) {}
+        nodeVelocities = New Double(2 * SolverState.NodeCount) {}
+        nodeAccelerations = New Double(2 * SolverState.NodeCount) {}
+        nodeValues = New Double(2 * SolverState.NodeCount) {}
         linerDisplacements = New Double(UBound(ModelData.LinerElements, 1), 4) {}
         linerVelocities = New Double(UBound(ModelData.LinerElements, 1), 4) {}
         linerAccelerations = New Double(UBound(ModelData.LinerElements, 1), 4) {}
@@ -2343,7 +2343,7 @@ Module AnalysisState
             DaltaBex.Solver.RslEventManager.RaiseLblStageNumberTextChanged(CStr(stage))
 
             ' Numbering of the stage, as the static drivers do it.
-            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
+            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.NodeCount) {}
             SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
             xDof = New Integer(nodeCount) {}
             yDof = New Integer(nodeCount) {}
@@ -2443,8 +2443,8 @@ Module AnalysisState
                         accelerations(idx) = 0
                         previousForces(idx) = 0
                     Next
-                    strains = New Double(4, SolverState.Size, gaussCount) {}
-                    stresses = New Double(4, SolverState.Size, gaussCount) {}
+                    strains = New Double(4, SolverState.ElementCount, gaussCount) {}
+                    stresses = New Double(4, SolverState.ElementCount, gaussCount) {}
                     maxShearStrain = New Double(elementCount) {}
                     maxShearStress = New Double(elementCount) {}
                     finished = False
@@ -2496,8 +2496,8 @@ Module AnalysisState
                         Next
 
                         UpdateStrainHistory(stageOffset, SolverState.Stare, increment, xDof, yDof, elementCount, steering, strains, stresses, stage, maxShearStrain, maxShearStress, stepIndex = lastStep)
-                        CollectNodeDisplacements(nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, displacements, velocities, accelerations, SolverState.LayerCount, xDof, yDof, stage)
-                        RecordStageResults(SolverState.LayerCount, xDof, yDof, nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, time, stepIndex, stage, earthquake)
+                        CollectNodeDisplacements(nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, displacements, velocities, accelerations, SolverState.NodeCount, xDof, yDof, stage)
+                        RecordStageResults(SolverState.NodeCount, xDof, yDof, nodeDisplacements, nodeVelocities, nodeAccelerations, linerDisplacements, linerVelocities, linerAccelerations, linerRotations, linerRotationVelocities, linerRotationAccelerations, time, stepIndex, stage, earthquake)
 
                     Next
 
@@ -2514,10 +2514,10 @@ Module AnalysisState
                 Next
 
                 ' Final displacements of the record, in centimetres, in its MatrixB column pair.
-                FiniteElementMath.ZeroVector(nodeValues, 2 * SolverState.LayerCount)
-                AddNodalDisplacements(nodeValues, displacements, SolverState.LayerCount, xDof, yDof)
-                ElementSolver.BuildConnectivityTable(SolverState.LayerCount, xDof, yDof, nodeValues, earthquake)
-                NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, If(variableDamping, earthquake, 0))
+                FiniteElementMath.ZeroVector(nodeValues, 2 * SolverState.NodeCount)
+                AddNodalDisplacements(nodeValues, displacements, SolverState.NodeCount, xDof, yDof)
+                ElementSolver.BuildConnectivityTable(SolverState.NodeCount, xDof, yDof, nodeValues, earthquake)
+                NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.ElementCount, stage, If(variableDamping, earthquake, 0))
 
             Next
 

@@ -39,36 +39,36 @@ Partial Module ElementSolver
         Select Case SolverState.Mode
             Case 1
                 gaussPoints = 1
-                ReDim connectivity(SolverState.Size, 6)
-                ReDim nodalState(SolverState.Size, gaussPoints)
-                ReDim gaussStress(4, SolverState.Size, gaussPoints)
-                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+                ReDim connectivity(SolverState.ElementCount, 6)
+                ReDim nodalState(SolverState.ElementCount, gaussPoints)
+                ReDim gaussStress(4, SolverState.ElementCount, gaussPoints)
+                ReDim gaussStrain(4, SolverState.ElementCount, gaussPoints)
             Case 2
                 gaussPoints = 3
-                ReDim connectivity(SolverState.Size, 12)
-                ReDim nodalState(SolverState.Size, gaussPoints)
-                ReDim gaussStress(4, SolverState.Size, gaussPoints)
-                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+                ReDim connectivity(SolverState.ElementCount, 12)
+                ReDim nodalState(SolverState.ElementCount, gaussPoints)
+                ReDim gaussStress(4, SolverState.ElementCount, gaussPoints)
+                ReDim gaussStrain(4, SolverState.ElementCount, gaussPoints)
             Case 3
                 gaussPoints = 4
-                ReDim connectivity(SolverState.Size, 8)
-                ReDim nodalState(SolverState.Size, gaussPoints)
-                ReDim gaussStress(4, SolverState.Size, gaussPoints)
-                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+                ReDim connectivity(SolverState.ElementCount, 8)
+                ReDim nodalState(SolverState.ElementCount, gaussPoints)
+                ReDim gaussStress(4, SolverState.ElementCount, gaussPoints)
+                ReDim gaussStrain(4, SolverState.ElementCount, gaussPoints)
             Case 4
                 gaussPoints = 4
-                ReDim connectivity(SolverState.Size, 16)
-                ReDim nodalState(SolverState.Size, gaussPoints)
-                ReDim gaussStress(4, SolverState.Size, gaussPoints)
-                ReDim gaussStrain(4, SolverState.Size, gaussPoints)
+                ReDim connectivity(SolverState.ElementCount, 16)
+                ReDim nodalState(SolverState.ElementCount, gaussPoints)
+                ReDim gaussStress(4, SolverState.ElementCount, gaussPoints)
+                ReDim gaussStrain(4, SolverState.ElementCount, gaussPoints)
         End Select
 
-        dofCount = 2 * SolverState.LayerCount
+        dofCount = 2 * SolverState.NodeCount
         ReDim nodalTotals(dofCount)
         FiniteElementMath.ZeroVector(nodalTotals, dofCount)
         ReDim nodalValues(dofCount)
         FiniteElementMath.ZeroVector(nodalValues, dofCount)
-        FiniteElementMath.InitializeStresses(gaussStress, gaussStrain, gaussPoints, SolverState.Size)
+        FiniteElementMath.InitializeStresses(gaussStress, gaussStrain, gaussPoints, SolverState.ElementCount)
 
         For i = 1 To UBound(nodalState, 1)
             For j = 1 To UBound(nodalState, 2)
@@ -146,7 +146,7 @@ Partial Module ElementSolver
 
         ReDim ModelData.ResultGrid12(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
         ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1) + 1)
-        ReDim ModelData.NodeNumbers(SolverState.LayerCount)
+        ReDim ModelData.NodeNumbers(SolverState.NodeCount)
 
         SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
         ReDim dofIndexX(nodeCount)
@@ -308,7 +308,7 @@ Partial Module ElementSolver
                 ' Pass 2 marks in-loop updates, and Pass 1 with Nothing totals marks the closing
                 ' post-processing.
                 SolverState.Pass = 2
-                ConvergenceControl(nodalValues, linerState, displacementIncrement, SolverState.LayerCount, dofIndexX, dofIndexY, stage)
+                ConvergenceControl(nodalValues, linerState, displacementIncrement, SolverState.NodeCount, dofIndexX, dofIndexY, stage)
                 ElementShapeFunctions.BuildElementMatrices(stage, nodalValues, segmentForces, SolverState.Pass, segmentForcesTotal)
                 ElementShapeFunctions.ComputeElementShapes(stage, nodalValues, boltForces, SolverState.Pass, boltForcesTotal)
                 ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements, 1), stage, displacementIncrement, geoForces, geoForcesTotal)
@@ -351,16 +351,16 @@ Partial Module ElementSolver
 
         ' Post-processing uses the final displacementIncrement. nodalTotals must be accumulated
         ' before the connectivity table and the liner and bar assemblies read it.
-        AccumulateNodalResults(nodalTotals, displacementIncrement, SolverState.LayerCount, dofIndexX, dofIndexY, stage, linerStrain, linerStress)
-        ConvergenceControl(nodalValues, linerState, displacementIncrement, SolverState.LayerCount, dofIndexX, dofIndexY, stage)
-        BuildConnectivityTable(SolverState.LayerCount, dofIndexX, dofIndexY, nodalTotals, stage)
+        AccumulateNodalResults(nodalTotals, displacementIncrement, SolverState.NodeCount, dofIndexX, dofIndexY, stage, linerStrain, linerStress)
+        ConvergenceControl(nodalValues, linerState, displacementIncrement, SolverState.NodeCount, dofIndexX, dofIndexY, stage)
+        BuildConnectivityTable(SolverState.NodeCount, dofIndexX, dofIndexY, nodalTotals, stage)
         SolverState.Pass = 1
         ElementShapeFunctions.BuildElementMatrices(stage, nodalValues, segmentForces, SolverState.Pass, Nothing)
         ElementShapeFunctions.ComputeElementShapes(stage, nodalValues, boltForces, SolverState.Pass, Nothing)
         ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalTotals, stage, linerStrain, linerStress, displacementIncrement, linerForces)
         ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalTotals, stage, displacementIncrement, geoForces)
         WriteElementResults(SolverState.Mode, elementCount, gaussPoints, gaussStress, gaussStrain, stage)
-        NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, 0)
+        NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.ElementCount, stage, 0)
         gaussStress = Nothing
     End Sub
 

@@ -80,7 +80,7 @@ Partial Module ElementSolver
         ' column 9 and y from column 10.
         Dim offset As Short = CShort(2 * column - 2 + 2 * columns * (row - 1))
 
-        layerCount = CShort(SolverState.LayerCount)
+        layerCount = CShort(SolverState.NodeCount)
         For layer = 1 To layerCount
             ' Layer l is read from MatrixA row l + 2, so the first two rows are not used here.
             forceX = NumericConverter.FromDouble(ModelData.MatrixA(layer + 2, 1 + offset))

@@ -126,31 +126,31 @@ Partial Module ElementSolver
         Select Case SolverState.Mode
             Case 1
                 IHR2 = 1
-                ReDim Stif(4, SolverState.Size, IHR2)
-                ReDim Stiodf(4, SolverState.Size, IHR2)
-                ReDim Printf(SolverState.Size, IHR2)
-                ReDim liclm(SolverState.Size, 6)
+                ReDim Stif(4, SolverState.ElementCount, IHR2)
+                ReDim Stiodf(4, SolverState.ElementCount, IHR2)
+                ReDim Printf(SolverState.ElementCount, IHR2)
+                ReDim liclm(SolverState.ElementCount, 6)
             Case 2
                 IHR2 = 3
-                ReDim Stif(4, SolverState.Size, IHR2)
-                ReDim Stiodf(4, SolverState.Size, IHR2)
-                ReDim Printf(SolverState.Size, IHR2)
-                ReDim liclm(SolverState.Size, 12)
+                ReDim Stif(4, SolverState.ElementCount, IHR2)
+                ReDim Stiodf(4, SolverState.ElementCount, IHR2)
+                ReDim Printf(SolverState.ElementCount, IHR2)
+                ReDim liclm(SolverState.ElementCount, 12)
             Case 3
                 IHR2 = 4
-                ReDim Stif(4, SolverState.Size, IHR2)
-                ReDim Stiodf(4, SolverState.Size, IHR2)
-                ReDim Printf(SolverState.Size, IHR2)
-                ReDim liclm(SolverState.Size, 8)
+                ReDim Stif(4, SolverState.ElementCount, IHR2)
+                ReDim Stiodf(4, SolverState.ElementCount, IHR2)
+                ReDim Printf(SolverState.ElementCount, IHR2)
+                ReDim liclm(SolverState.ElementCount, 8)
             Case 4
                 IHR2 = 4
-                ReDim Stif(4, SolverState.Size, IHR2)
-                ReDim Stiodf(4, SolverState.Size, IHR2)
-                ReDim Printf(SolverState.Size, IHR2)
-                ReDim liclm(SolverState.Size, 16)
+                ReDim Stif(4, SolverState.ElementCount, IHR2)
+                ReDim Stiodf(4, SolverState.ElementCount, IHR2)
+                ReDim Printf(SolverState.ElementCount, IHR2)
+                ReDim liclm(SolverState.ElementCount, 16)
         End Select
         ' Two entries per node. Within each stage lZE is later reset to the stage's unknown count.
-        lZE = 2 * SolverState.LayerCount
+        lZE = 2 * SolverState.NodeCount
         ReDim TotalDispl(lZE)
         FiniteElementMath.ZeroVector(TotalDispl, lZE)
         ReDim NodeDispl(lZE)
@@ -160,7 +160,7 @@ Partial Module ElementSolver
                 Printf(j, l) = 0
             Next l
         Next j
-        FiniteElementMath.InitializeStresses(Stif, Stiodf, IHR2, SolverState.Size)
+        FiniteElementMath.InitializeStresses(Stif, Stiodf, IHR2, SolverState.ElementCount)
         ReDim LinerForces(UBound(ModelData.LinerElements), 6)
         For j = 1 To UBound(ModelData.LinerElements)
             For l = 1 To 6
@@ -225,7 +225,7 @@ Partial Module ElementSolver
             ReDim ModelData.ResultGrid12(UBound(ElementShapeFunctions.Segments) + 1, 6 * UBound(ModelData.Stages))
             ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments) + 1, 6 * UBound(ModelData.Stages))
             ' NodeNumbers is rebuilt empty each stage, before AnalysisState runs.
-            ReDim ModelData.NodeNumbers(SolverState.LayerCount)
+            ReDim ModelData.NodeNumbers(SolverState.NodeCount)
             SystemAssembler.NumberStageNodes(iStage, nNodes, nElems)
             ReDim DofX(nNodes)
             ReDim DofY(nNodes)
@@ -356,7 +356,7 @@ Partial Module ElementSolver
                     SolverState.Pass = 2
                     ' When Level is 0, PrescDisp has a single element, so every nonzero index
                     ' fails the guard and the outputs keep their previous values.
-                    ConvergenceControl(NodeDispl, LinerResults, PrescDisp, SolverState.LayerCount, DofX, DofY, iStage)
+                    ConvergenceControl(NodeDispl, LinerResults, PrescDisp, SolverState.NodeCount, DofX, DofY, iStage)
                     ElementShapeFunctions.BuildElementMatrices(iStage, NodeDispl, SegLoad, SolverState.Pass, SegRes)
                     ElementShapeFunctions.ComputeElementShapes(iStage, NodeDispl, BoltLoad, SolverState.Pass, BoltRes)
                     ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements), iStage, PPj, GeoLoad, GeoRes)
@@ -365,13 +365,13 @@ Partial Module ElementSolver
                     ' records no displacements and no ResultGrid18 rows.
                     If SolverState.GeoStaticStress = 2 And iStage = 1 Then Exit For
                 Loop Until OnK = 1 Or OnH_n = ic
-                AccumulateNodalResults(TotalDispl, PPj, SolverState.LayerCount, DofX, DofY, iStage, LinerSew, LinerSim)
+                AccumulateNodalResults(TotalDispl, PPj, SolverState.NodeCount, DofX, DofY, iStage, LinerSew, LinerSim)
                 ' While stage 1 runs, the totals are cleared after every increment, so later
                 ' stages accumulate from zero.
                 If SolverState.ResetDisplacementsToZero And iStage = 1 Then
-                    FiniteElementMath.ZeroVector(TotalDispl, 2 * SolverState.LayerCount)
+                    FiniteElementMath.ZeroVector(TotalDispl, 2 * SolverState.NodeCount)
                 End If
-                FindMaxAbs(TotalDispl, 2 * SolverState.LayerCount, maxDelta)
+                FindMaxAbs(TotalDispl, 2 * SolverState.NodeCount, maxDelta)
                 ' The grid is resized to ijh rows: rows are stored one after another, so copying the
                 ' old cells in order keeps the rows both grids have.
                 Dim oldGrid(,) As Object = ModelData.ResultGrid18
@@ -396,15 +396,15 @@ Partial Module ElementSolver
             Next ijh
             ' NodeDispl and LinerResults receive the last solved vector of the stage, not the
             ' accumulated totals.
-            ConvergenceControl(NodeDispl, LinerResults, PPj, SolverState.LayerCount, DofX, DofY, iStage)
-            BuildConnectivityTable(SolverState.LayerCount, DofX, DofY, TotalDispl, iStage)
+            ConvergenceControl(NodeDispl, LinerResults, PPj, SolverState.NodeCount, DofX, DofY, iStage)
+            BuildConnectivityTable(SolverState.NodeCount, DofX, DofY, TotalDispl, iStage)
             SolverState.Pass = 1
             ElementShapeFunctions.BuildElementMatrices(iStage, NodeDispl, SegLoad, SolverState.Pass, Nothing)
             ElementShapeFunctions.ComputeElementShapes(iStage, NodeDispl, BoltLoad, SolverState.Pass, Nothing)
             ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements), TotalDispl, iStage, LinerSew, LinerSim, PPj, LinerForces)
             ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements), TotalDispl, iStage, PPj, GeoLoad)
             WriteElementResults(SolverState.Mode, nElems, IHR2, Stif, Stiodf, iStage)
-            NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, iStage, 0)
+            NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.ElementCount, iStage, 0)
             If Not cvergi Then Exit For
         Next iStage
         ' The large per-stage arrays are released once every stage has run or the analysis has

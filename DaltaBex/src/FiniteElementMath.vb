@@ -840,7 +840,7 @@ Module FiniteElementMath
     End Sub
 
     ''' <summary>
-    ''' Finds the highest node y over elements 1 to SolverState.Size whose region in the given stage
+    ''' Finds the highest node y over elements 1 to SolverState.ElementCount whose region in the given stage
     ''' matches. yMax starts at 0, so the result is 0 when no element matches or all y are negative.
     ''' The value passes through Single, so maxHeight has single precision.
     ''' </summary>
@@ -848,7 +848,7 @@ Module FiniteElementMath
         Dim ie As Integer
         Dim yMax As Single = 0
         Dim y7, y5, y3, y1, y2, y4, y6, y8 As Double
-        For ie = 1 To SolverState.Size
+        For ie = 1 To SolverState.ElementCount
             If ModelData.Stages(stage).Region(ModelData.Elements(ie).RegionType) = ResourceStrings.GetString(19765) Then
                 Select Case SolverState.Mode
                     Case 1

@@ -80,10 +80,10 @@ Module NodalAverages
         ' AverageInterfaces 2 allocates the thermal accumulators and AverageInterfaces 1 the mechanical ones. Any other
         ' value averages nothing and writes only the node labels.
         If ConfigState.AverageInterfaces = 2 Then
-            ReDim FXZT(SolverState.LayerCount, UBound(ModelData.Materials))
-            ReDim FFX(SolverState.LayerCount, DimP, UBound(ModelData.Materials)), FFY(SolverState.LayerCount, DimP, UBound(ModelData.Materials))
+            ReDim FXZT(SolverState.NodeCount, UBound(ModelData.Materials))
+            ReDim FFX(SolverState.NodeCount, DimP, UBound(ModelData.Materials)), FFY(SolverState.NodeCount, DimP, UBound(ModelData.Materials))
 
-            For N1 = 1 To SolverState.LayerCount 'N°nodo
+            For N1 = 1 To SolverState.NodeCount 'N°nodo
                 For L1 = 1 To UBound(ModelData.Materials) 'N ° materiale
                     For J1 = 1 To DimP 'delta deformazione
                         FFX(N1, J1, L1) = 0
@@ -103,10 +103,10 @@ Module NodalAverages
         Dim FFY2 As Double(,)
 
         If ConfigState.AverageInterfaces = 1 Then
-            ReDim FXZ(SolverState.LayerCount)
-            ReDim FFX2(SolverState.LayerCount, DimP), FFY2(SolverState.LayerCount, DimP)
+            ReDim FXZ(SolverState.NodeCount)
+            ReDim FFX2(SolverState.NodeCount, DimP), FFY2(SolverState.NodeCount, DimP)
 
-            For N1 = 1 To SolverState.LayerCount 'N°nodo
+            For N1 = 1 To SolverState.NodeCount 'N°nodo
                 For J1 = 1 To DimP 'delta deformazione
                     FFX2(N1, J1) = 0
                     FFY2(N1, J1) = 0
@@ -120,7 +120,7 @@ Module NodalAverages
         '******************
         '* FOR ELEMENTI
         '******************
-        For Ie = 1 To SolverState.Size
+        For Ie = 1 To SolverState.ElementCount
             ' Only elements whose region is "Inside" for this stage add to the averages or get
             ' values written, but the others still use up their row block.
             If ModelData.Stages(Tipo_Elemento).Region(ModelData.Elements(Ie).RegionType) = "Inside" Then
@@ -255,7 +255,7 @@ Module NodalAverages
         'DIVIDERE OGNI VALORE del ARRAY X CONTATORE x PER TERMICO
         '************************
         If ConfigState.AverageInterfaces = 2 Then 'PER TERMICO '' DIVIDERE OGNI VALORE del ARRAY X CONTATORE
-            For N1 = 1 To SolverState.LayerCount 'N°nodo
+            For N1 = 1 To SolverState.NodeCount 'N°nodo
 
                 For L1 = 1 To UBound(ModelData.Materials) 'N ° materiale
 
@@ -281,7 +281,7 @@ Module NodalAverages
         'DIVIDERE OGNI VALORE del ARRAY X CONTATORE x PER MECCANICO
         '************************
         If ConfigState.AverageInterfaces = 1 Then 'PER MECCANICO' ''DIVIDERE OGNI VALORE del ARRAY X CONTATORE
-            For N1 = 1 To SolverState.LayerCount 'N°nodo
+            For N1 = 1 To SolverState.NodeCount 'N°nodo
 
                 For J1 = 1 To DimP 'delta deformazione
 
@@ -301,7 +301,7 @@ Module NodalAverages
         'SALVA VALORI FORZE X TERMICO----------------'
         If ConfigState.AverageInterfaces = 2 Then 'PER TERMICO' 'SALVA VALORI FORZE'
             K1 = 1
-            For Ie = 1 To SolverState.Size
+            For Ie = 1 To SolverState.ElementCount
                 If ModelData.Stages(Tipo_Elemento).Region(ModelData.Elements(Ie).RegionType) = "Inside" Then
                     For J1 = 1 To DimP 'delta spostamento
 
@@ -332,7 +332,7 @@ Module NodalAverages
         'SALVA VALORI FORZE X MECCANICO----------------'
         If ConfigState.AverageInterfaces = 1 Then 'PER MECCANICO' 'SALVA VALORI FORZE'
             K1 = 1
-            For Ie = 1 To SolverState.Size
+            For Ie = 1 To SolverState.ElementCount
                 If ModelData.Stages(Tipo_Elemento).Region(ModelData.Elements(Ie).RegionType) = "Inside" Then
                     For J1 = 1 To DimP 'delta spostamento
 

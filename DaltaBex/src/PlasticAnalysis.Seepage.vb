@@ -19,8 +19,8 @@ Partial Friend Module PlasticAnalysis
         Dim head() As Double
 
         For stage = 1 To CShort(UBound(ModelData.Stages, 1))
-            head = New Double(SolverState.LayerCount) {}
-            For node = 1 To SolverState.LayerCount
+            head = New Double(SolverState.NodeCount) {}
+            For node = 1 To SolverState.NodeCount
                 x = ModelData.Nodes(node).XCoordinate
                 ' With no active point the head is the node's own height: pressure zero.
                 level = ModelData.Nodes(node).YCoordinate
@@ -115,26 +115,26 @@ Partial Friend Module PlasticAnalysis
                 gaussPoints = 4
                 nodesPerElement = 8
         End Select
-        elementEquations = New Integer(SolverState.Size, nodesPerElement) {}
-        DryElements = New Boolean(SolverState.Size) {}
+        elementEquations = New Integer(SolverState.ElementCount, nodesPerElement) {}
+        DryElements = New Boolean(SolverState.ElementCount) {}
         iterations = 1
         If freeSurface Then iterations = SolverState.noIteration_FreeSurface
 
         For stage = 1 To CShort(UBound(ModelData.Stages, 1))
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))
-            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
+            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.NodeCount) {}
             SystemAssembler.NumberStageNodes(stage, activeNodes, activeElements)
             ' The head is the only unknown of a node, so local node i is equation i.
             equations = New Integer(activeNodes) {}
             For i = 1 To activeNodes
                 equations(i) = i
             Next i
-            For i = 1 To SolverState.Size
+            For i = 1 To SolverState.ElementCount
                 DryElements(i) = False
             Next i
             ' Nodes outside the stage keep their own height as head: pressure zero.
-            head = New Double(SolverState.LayerCount) {}
-            For node = 1 To SolverState.LayerCount
+            head = New Double(SolverState.NodeCount) {}
+            For node = 1 To SolverState.NodeCount
                 head(node) = ModelData.Nodes(node).YCoordinate
             Next node
 
@@ -183,7 +183,7 @@ Partial Friend Module PlasticAnalysis
     Private Sub StorePorePressures(ByRef head() As Double, ByRef stage As Short, ByRef zeroAboveSurface As Boolean)
         Dim node As Integer
         Dim pressureHead, pressure As Double
-        For node = 1 To SolverState.LayerCount
+        For node = 1 To SolverState.NodeCount
             pressureHead = head(node) - ModelData.Nodes(node).YCoordinate
             pressure = pressureHead * SolverState.UnitWeightPoreWater
             If zeroAboveSurface And pressure < 0 Then pressure = 0

@@ -45,16 +45,16 @@ Partial Friend Module PlasticAnalysis
                 gaussPoints = 4
                 elementDofs = 16
         End Select
-        ReDim stresses(4, SolverState.Size, gaussPoints)
-        ReDim initialStresses(4, SolverState.Size, gaussPoints)
-        ReDim strainState(SolverState.Size, gaussPoints)
-        ReDim steering(SolverState.Size, elementDofs)
+        ReDim stresses(4, SolverState.ElementCount, gaussPoints)
+        ReDim initialStresses(4, SolverState.ElementCount, gaussPoints)
+        ReDim strainState(SolverState.ElementCount, gaussPoints)
+        ReDim steering(SolverState.ElementCount, elementDofs)
 
         ' Node-ordered vectors: nodalDisplacements keeps the running total in cm over every
         ' increment and stage, totalDisplacements the latest increment in m for the members.
-        ReDim nodalDisplacements(2 * SolverState.LayerCount)
-        ReDim totalDisplacements(2 * SolverState.LayerCount)
-        FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.Size)
+        ReDim nodalDisplacements(2 * SolverState.NodeCount)
+        ReDim totalDisplacements(2 * SolverState.NodeCount)
+        FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.ElementCount)
 
         ReDim linerResults(UBound(ModelData.LinerElements, 1), 6)
         ReDim linerForces(UBound(ModelData.LinerElements, 1), 6)
@@ -81,7 +81,7 @@ Partial Friend Module PlasticAnalysis
         For stage = 1 To UBound(ModelData.Stages, 1)
             ReDim ModelData.ResultGrid12(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
             ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
-            ReDim ModelData.NodeNumbers(SolverState.LayerCount)
+            ReDim ModelData.NodeNumbers(SolverState.NodeCount)
             SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
             ReDim ConfigState.Codes(nodeCount)
             ReDim ConfigState.Sequence(nodeCount)
@@ -194,9 +194,9 @@ Partial Friend Module PlasticAnalysis
                     End If
 
                     SolverState.Pass = 2
-                    ElementSolver.AccumulateNodalResults(nodalDisplacements, displacements, SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, stage, linerEndForces, linerMoments)
+                    ElementSolver.AccumulateNodalResults(nodalDisplacements, displacements, SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, stage, linerEndForces, linerMoments)
                     FiniteElementMath.AddVectorsChecked(accumulatedDisplacements, displacements, accumulatedDisplacements, equationCount)
-                    ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, stage)
+                    ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, stage)
                     ElementShapeFunctions.BuildElementMatrices(stage, totalDisplacements, segmentLoads, SolverState.Pass, segmentForces)
                     ElementShapeFunctions.ComputeElementShapes(stage, totalDisplacements, boltLoads, SolverState.Pass, boltForces)
                     ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements, 1), stage, accumulatedDisplacements, geoLoads, geoForces)
@@ -229,9 +229,9 @@ Partial Friend Module PlasticAnalysis
 
                 ' ResetDisplacementsToZero: stage 1 leaves no displacements behind.
                 If SolverState.ResetDisplacementsToZero And stage = 1 Then
-                    FiniteElementMath.ZeroVector(nodalDisplacements, 2 * SolverState.LayerCount)
+                    FiniteElementMath.ZeroVector(nodalDisplacements, 2 * SolverState.NodeCount)
                 End If
-                ElementSolver.FindMaxAbs(nodalDisplacements, 2 * SolverState.LayerCount, maxDisplacement)
+                ElementSolver.FindMaxAbs(nodalDisplacements, 2 * SolverState.NodeCount, maxDisplacement)
 
                 ' One row per increment, as in RunAnalysis: load factor, iterations, largest total
                 ' displacement (cm) and status.
@@ -250,15 +250,15 @@ Partial Friend Module PlasticAnalysis
                 End If
             Next increment
 
-            ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, stage)
-            ElementSolver.BuildConnectivityTable(SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, nodalDisplacements, stage)
+            ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, stage)
+            ElementSolver.BuildConnectivityTable(SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, nodalDisplacements, stage)
             SolverState.Pass = 1
             ElementShapeFunctions.BuildElementMatrices(stage, totalDisplacements, segmentLoads, SolverState.Pass, Nothing)
             ElementShapeFunctions.ComputeElementShapes(stage, totalDisplacements, boltLoads, SolverState.Pass, Nothing)
             ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalDisplacements, stage, linerEndForces, linerMoments, accumulatedDisplacements, linerResults)
             ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalDisplacements, stage, accumulatedDisplacements, geoLoads)
             ElementSolver.WriteElementResults(SolverState.Mode, elementCount, gaussPoints, stresses, initialStresses, stage)
-            NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, 0)
+            NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.ElementCount, stage, 0)
             If stopped Then Exit For
         Next stage
     End Sub

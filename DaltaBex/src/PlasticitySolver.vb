@@ -50,39 +50,39 @@ Module PlasticitySolver
             Case 1
                 gaussPoints = 1
                 elementDofs = 6
-                ReDim stresses(4, SolverState.Size, gaussPoints)
-                ReDim initialStresses(4, SolverState.Size, gaussPoints)
-                ReDim strainState(SolverState.Size, gaussPoints)
+                ReDim stresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim initialStresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim strainState(SolverState.ElementCount, gaussPoints)
             Case 2
                 gaussPoints = 3
                 elementDofs = 12
-                ReDim stresses(4, SolverState.Size, gaussPoints)
-                ReDim initialStresses(4, SolverState.Size, gaussPoints)
-                ReDim strainState(SolverState.Size, gaussPoints)
+                ReDim stresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim initialStresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim strainState(SolverState.ElementCount, gaussPoints)
             Case 3
                 gaussPoints = 4
                 elementDofs = 8
-                ReDim stresses(4, SolverState.Size, gaussPoints)
-                ReDim initialStresses(4, SolverState.Size, gaussPoints)
-                ReDim strainState(SolverState.Size, gaussPoints)
+                ReDim stresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim initialStresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim strainState(SolverState.ElementCount, gaussPoints)
             Case 4
                 gaussPoints = 4
                 elementDofs = 16
-                ReDim stresses(4, SolverState.Size, gaussPoints)
-                ReDim initialStresses(4, SolverState.Size, gaussPoints)
-                ReDim strainState(SolverState.Size, gaussPoints)
+                ReDim stresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim initialStresses(4, SolverState.ElementCount, gaussPoints)
+                ReDim strainState(SolverState.ElementCount, gaussPoints)
         End Select
-        ReDim steering(SolverState.Size, elementDofs)
+        ReDim steering(SolverState.ElementCount, elementDofs)
 
         ' Two equations per layer node size the displacement vectors, and they keep this size
         ' after equationCount is redefined below.
-        equationCount = 2 * SolverState.LayerCount
+        equationCount = 2 * SolverState.NodeCount
         ReDim nodalDisplacements(equationCount)
         FiniteElementMath.ZeroVector(nodalDisplacements, equationCount)
         ReDim totalDisplacements(equationCount)
         FiniteElementMath.ZeroVector(totalDisplacements, equationCount)
         ReDim accumulatedDisplacements(equationCount)
-        FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.Size)
+        FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.ElementCount)
 
         For i = 1 To UBound(strainState, 1)
             For j = 1 To UBound(strainState, 2)
@@ -165,7 +165,7 @@ Module PlasticitySolver
 
         ReDim ModelData.ResultGrid12(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
         ReDim ModelData.ResultGrid4(UBound(ElementShapeFunctions.Segments, 1) + 1, 6 * UBound(ModelData.Stages, 1))
-        ReDim ModelData.NodeNumbers(SolverState.LayerCount)
+        ReDim ModelData.NodeNumbers(SolverState.NodeCount)
 
         SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
         ReDim ConfigState.Codes(nodeCount)
@@ -302,8 +302,8 @@ Module PlasticitySolver
             FiniteElementMath.ZeroVector(appliedLoads, equationCount)
             ' Displacements restart from zero for every factor, so each step's results belong to
             ' that factor alone and do not accumulate across steps.
-            FiniteElementMath.ZeroVector(accumulatedDisplacements, 2 * SolverState.LayerCount)
-            FiniteElementMath.ZeroVector(nodalDisplacements, 2 * SolverState.LayerCount)
+            FiniteElementMath.ZeroVector(accumulatedDisplacements, 2 * SolverState.NodeCount)
+            FiniteElementMath.ZeroVector(nodalDisplacements, 2 * SolverState.NodeCount)
 
             ' Yield flags of bolts, geosynthetics and segments are cleared, so a member released
             ' at one factor starts elastic at the next.
@@ -336,7 +336,7 @@ Module PlasticitySolver
             iteration = 0
             ' Repeated at the start of every step, before any stress update, so each step works
             ' from the state this call sets up.
-            FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.Size)
+            FiniteElementMath.InitializeStresses(stresses, initialStresses, gaussPoints, SolverState.ElementCount)
 
             Do
                 iteration += 1
@@ -366,12 +366,12 @@ Module PlasticitySolver
                 ' Pass 2 during iterations fills the member force arrays. The final Pass 1 call
                 ' after the loop passes Nothing for them.
                 SolverState.Pass = 2
-                ElementSolver.AccumulateNodalResults(nodalDisplacements, displacements, SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, stage, linerEndForces, linerMoments)
+                ElementSolver.AccumulateNodalResults(nodalDisplacements, displacements, SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, stage, linerEndForces, linerMoments)
 
-                ' accumulatedDisplacements was sized by 2*LayerCount and displacements by the
+                ' accumulatedDisplacements was sized by 2*NodeCount and displacements by the
                 ' equation count. The count is cut to the smaller upper bound so that neither
                 ' array is read past its end.
-                addCount = 2 * SolverState.LayerCount
+                addCount = 2 * SolverState.NodeCount
                 If accumulatedDisplacements.Count() - 1 < addCount Then
                     addCount = accumulatedDisplacements.Count() - 1
                 End If
@@ -380,7 +380,7 @@ Module PlasticitySolver
                 End If
                 FiniteElementMath.AddVectorsChecked(accumulatedDisplacements, displacements, accumulatedDisplacements, addCount)
 
-                ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, stage)
+                ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, stage)
                 ElementShapeFunctions.BuildElementMatrices(stage, totalDisplacements, segmentLoads, SolverState.Pass, segmentForces)
                 ElementShapeFunctions.ComputeElementShapes(stage, totalDisplacements, boltLoads, SolverState.Pass, boltForces)
                 ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements, 1), stage, accumulatedDisplacements, geoLoads, geoForces)
@@ -425,7 +425,7 @@ Module PlasticitySolver
                 End If
             Loop While converged = 0 And iteration <> maxIterations
 
-            ElementSolver.FindMaxAbs(nodalDisplacements, 2 * SolverState.LayerCount, maxDisplacement)
+            ElementSolver.FindMaxAbs(nodalDisplacements, 2 * SolverState.NodeCount, maxDisplacement)
 
             ' Resized to stepIndex rows; rows are stored one after another, so an in-order copy
             ' keeps the earlier rows.
@@ -460,15 +460,15 @@ Module PlasticitySolver
 
         ' Member and liner results are worked out once more from the state the last step left
         ' behind, then written out.
-        ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, stage)
-        ElementSolver.BuildConnectivityTable(SolverState.LayerCount, ConfigState.Codes, ConfigState.Sequence, nodalDisplacements, stage)
+        ElementSolver.ConvergenceControl(totalDisplacements, linerForces, accumulatedDisplacements, SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, stage)
+        ElementSolver.BuildConnectivityTable(SolverState.NodeCount, ConfigState.Codes, ConfigState.Sequence, nodalDisplacements, stage)
         SolverState.Pass = 1
         ElementShapeFunctions.BuildElementMatrices(stage, totalDisplacements, segmentLoads, SolverState.Pass, Nothing)
         ElementShapeFunctions.ComputeElementShapes(stage, totalDisplacements, boltLoads, SolverState.Pass, Nothing)
         ElementShapeFunctions.AssembleStageElements(UBound(ModelData.LinerElements, 1), nodalDisplacements, stage, linerEndForces, linerMoments, accumulatedDisplacements, linerResults)
         ElementShapeFunctions.AssembleBarStage(UBound(ModelData.GeosyntheticElements, 1), nodalDisplacements, stage, accumulatedDisplacements, geoLoads)
         ElementSolver.WriteElementResults(SolverState.Mode, elementCount, gaussPoints, stresses, initialStresses, stage)
-        NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.Size, stage, 0)
+        NodalAverages.AverageNodalForces(SolverState.Stare, SolverState.ElementCount, stage, 0)
     End Sub
 
     ''' <summary>

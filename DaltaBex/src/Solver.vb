@@ -167,8 +167,8 @@ Public Class Solver
         ModelData.SinkLoads = G_SinkLoads
         ModelData.GwtData = G_GWT
         SolverState.Matrix = Prop
-        SolverState.LayerCount = SolverState.LayerCount
-        SolverState.Size = SolverState.Size
+        SolverState.NodeCount = SolverState.NodeCount
+        SolverState.ElementCount = SolverState.ElementCount
         SolverState.NoRegions = NoRegions
         SolverState.FixedNodeCount = SolverState.FixedNodeCount
         SolverState.SpringCount = SolverState.SpringCount
@@ -230,8 +230,8 @@ Public Class Solver
         SolverState.noIteration_FreeSurface = CShort(noIteration_FreeSurface)
         ' UBound is taken as the count, matching the loops from 1 in Esegui. CShort throws
         ' OverflowException past 32767.
-        SolverState.LayerCount = UBound(G_Nodes)
-        SolverState.Size = UBound(G_Elements)
+        SolverState.NodeCount = UBound(G_Nodes)
+        SolverState.ElementCount = UBound(G_Elements)
         SolverState.FixedNodeCount = CShort(UBound(G_FixedNodes))
         SolverState.SpringCount = CShort(UBound(G_Springs))
         SolverState.LoadCount = CShort(UBound(G_Loads))
@@ -244,19 +244,19 @@ Public Class Solver
             ModelData.ResultGrid16 = backup_Frm_GroundWaterTable_VSFlexGrid2
         Else
             ' With 50 nodes and UBound 4 stages the grid is 53 by 6 cells (bounds 52 and 5).
-            ModelData.ResultGrid16 = New Object(SolverState.LayerCount + 2, UBound(G_StageConstruction) + 1) {}
+            ModelData.ResultGrid16 = New Object(SolverState.NodeCount + 2, UBound(G_StageConstruction) + 1) {}
         End If
 
         ModelData.ResultGrid1 = New Object(17, 14) {}
 
-        ModelData.MatrixB = New Double(SolverState.LayerCount + 1, ModelData.Counter5) {}
+        ModelData.MatrixB = New Double(SolverState.NodeCount + 1, ModelData.Counter5) {}
         ' The "+ 1" bound gives rows 0 to UBound + 1. For UBound 10 that is 12 rows, and with
         ' UBound 3 stages the columns run 0 to 12.
         ModelData.ResultGrid13 = New Object(UBound(G_Geosynthetics) + 1, 4 * UBound(G_StageConstruction)) {}
         ModelData.ResultGrid6 = New Object(UBound(G_Geosynthetics) + 1, 2 * UBound(G_StageConstruction)) {}
         ModelData.ResultGrid14 = New Object(UBound(G_BoltElements) + 1, 4 * UBound(G_StageConstruction)) {}
         ModelData.ResultGrid7 = New Object(UBound(G_BoltElements) + 1, 2 * UBound(G_StageConstruction)) {}
-        ModelData.ResultGrid10 = New Object(SolverState.LayerCount + 9, 7 * UBound(G_StageConstruction)) {}
+        ModelData.ResultGrid10 = New Object(SolverState.NodeCount + 9, 7 * UBound(G_StageConstruction)) {}
         ModelData.ResultGrid11 = New Object(UBound(G_LinerElements) + 1, 6 * UBound(G_StageConstruction)) {}
         ModelData.ResultGrid5 = New Object(UBound(G_LinerElements) + 1, 6 * UBound(G_StageConstruction)) {}
         ' With UBound(G_StageConstruction) = 0 the second bound is -1, which gives a zero-length
@@ -271,31 +271,31 @@ Public Class Solver
         'INIZIALIZZO STRUTTURE monitoraggio
         Select Case ElementType
             Case 1
-                ModelData.ResultGrid2 = New Object(SolverState.Size + 1, ColStresses) {}
-                ModelData.ResultGrid8 = New Object(SolverState.Size + 1, ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(SolverState.ElementCount + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(SolverState.ElementCount + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(3 * SolverState.Size + 1, ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(3 * SolverState.Size + 1, ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(3 * SolverState.ElementCount + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(3 * SolverState.ElementCount + 1, ColGaussStressesWater) {}
 
             Case 2
-                ModelData.ResultGrid2 = New Object(4 * SolverState.Size + 1, ColStresses) {}
-                ModelData.ResultGrid8 = New Object(4 * SolverState.Size + 1, ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(4 * SolverState.ElementCount + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(4 * SolverState.ElementCount + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(6 * SolverState.Size + 1, ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(6 * SolverState.Size + 1, ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(6 * SolverState.ElementCount + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(6 * SolverState.ElementCount + 1, ColGaussStressesWater) {}
 
             Case 3 ' Quadrangolare axisimmetrico
-                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ColStresses) {}
-                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.ElementCount + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.ElementCount + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(4 * SolverState.Size + 1, ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(4 * SolverState.Size + 1, ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(4 * SolverState.ElementCount + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(4 * SolverState.ElementCount + 1, ColGaussStressesWater) {}
             Case 4
-                ModelData.ResultGrid2 = New Object(5 * SolverState.Size + 1, ColStresses) {}
-                ModelData.ResultGrid8 = New Object(5 * SolverState.Size + 1, ColStressesWater) {}
+                ModelData.ResultGrid2 = New Object(5 * SolverState.ElementCount + 1, ColStresses) {}
+                ModelData.ResultGrid8 = New Object(5 * SolverState.ElementCount + 1, ColStressesWater) {}
 
-                ModelData.ResultGrid3 = New Object(8 * SolverState.Size + 1, ColGaussStresses) {}
-                ModelData.ResultGrid9 = New Object(8 * SolverState.Size + 1, ColGaussStressesWater) {}
+                ModelData.ResultGrid3 = New Object(8 * SolverState.ElementCount + 1, ColGaussStresses) {}
+                ModelData.ResultGrid9 = New Object(8 * SolverState.ElementCount + 1, ColGaussStressesWater) {}
             ' Type 0 gets a two-row placeholder so the grids are never Nothing when the analysis
             ' writes into them.
             Case 0
@@ -356,7 +356,7 @@ Public Class Solver
             ModelData.Counter2 = 7 * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
             ModelData.Counter4 = 6 * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
 
-            ModelData.MatrixB = New Double(SolverState.LayerCount + 1, 2 * Number_OF_EARTHQUAKES) {}
+            ModelData.MatrixB = New Double(SolverState.NodeCount + 1, 2 * Number_OF_EARTHQUAKES) {}
         End If
 
         SpectrumDefaults.SpectrumType = SpectrumType
@@ -374,10 +374,10 @@ Public Class Solver
             ' With NMODES = 3 and UBound 2 stages, NStages = 6 - 2 + 6 = 10, so the grid has
             ' column bound 12. With a single stage the last term is zero.
             Dim NStages As Integer = 2 * NMODES - 2 + (2 * NMODES * (UBound(G_StageConstruction) - 1))
-            ModelData.ResultGrid17 = New Object(SolverState.LayerCount + 3, 2 + NStages) {}
+            ModelData.ResultGrid17 = New Object(SolverState.NodeCount + 3, 2 + NStages) {}
 
             Dim NVARP As Integer = 2 * NMODES - 2 + (2 * NMODES * (UBound(G_StageConstruction) - 1))
-            ModelData.MatrixA = New Double(SolverState.LayerCount + 2, 2 + NVARP) {}
+            ModelData.MatrixA = New Double(SolverState.NodeCount + 2, 2 + NVARP) {}
 
             ' CShort throws if there are more than 32767 liner elements. Without liners, Rig 2
             ' still gives three rows.
@@ -573,8 +573,8 @@ Public Class Solver
 
         ' ResultGrid1 is allocated only by the constructor, so Esegui requires a constructed
         ' Solver with that grid still present.
-        ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
-        ModelData.ResultGrid1(2, 1) = SolverState.Size
+        ModelData.ResultGrid1(1, 1) = SolverState.NodeCount
+        ModelData.ResultGrid1(2, 1) = SolverState.ElementCount
         ModelData.ResultGrid1(3, 1) = SolverState.LSB
 
         Select Case SolverState.AnalysisCode
@@ -628,7 +628,7 @@ Public Class Solver
     ''' same array objects as ModelData, not copies.
     ''' </summary>
     Public Function GeneraRisultati() As Solver.RisultatiAnalisi
-        Return New Solver.RisultatiAnalisi(TipoAnalisiCorrente, SolverState.LayerCount, SolverState.NoRegions, SolverState.Size, SolverState.Mode, SolverState.AnalysisCode, SolverState.Stare, ModelData.ResultGrid2, ModelData.ResultGrid3, ModelData.ResultGrid4, ModelData.ResultGrid5, ModelData.ResultGrid6, ModelData.ResultGrid7, ModelData.ResultGrid8, ModelData.ResultGrid9, ModelData.MatrixB, ModelData.ResultGrid10, ModelData.ResultGrid11, ModelData.ResultGrid12, ModelData.ResultGrid13, ModelData.ResultGrid14, ModelData.ResultGrid16, ConfigState.NMODES, ModelData.ResultGrid18, ModelData.MatrixList, SolverState.EarthquakeCount, ModelData.MatrixA, ModelData.ResultGrid17, ElementShapeFunctions.Segments, ModelData.VectorList)
+        Return New Solver.RisultatiAnalisi(TipoAnalisiCorrente, SolverState.NodeCount, SolverState.NoRegions, SolverState.ElementCount, SolverState.Mode, SolverState.AnalysisCode, SolverState.Stare, ModelData.ResultGrid2, ModelData.ResultGrid3, ModelData.ResultGrid4, ModelData.ResultGrid5, ModelData.ResultGrid6, ModelData.ResultGrid7, ModelData.ResultGrid8, ModelData.ResultGrid9, ModelData.MatrixB, ModelData.ResultGrid10, ModelData.ResultGrid11, ModelData.ResultGrid12, ModelData.ResultGrid13, ModelData.ResultGrid14, ModelData.ResultGrid16, ConfigState.NMODES, ModelData.ResultGrid18, ModelData.MatrixList, SolverState.EarthquakeCount, ModelData.MatrixA, ModelData.ResultGrid17, ElementShapeFunctions.Segments, ModelData.VectorList)
     End Function
 
     Public Class RisultatiAnalisi

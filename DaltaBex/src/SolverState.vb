@@ -6,8 +6,8 @@ Friend Module SolverState
 
     Public Pass As Short
     Public Mode As Short
-    Public LayerCount As Integer
-    Public Size As Integer
+    Public NodeCount As Integer
+    Public ElementCount As Integer
     Public LSB As Integer
     Public NoRegions As Integer
     Public FixedNodeCount As Short
@@ -81,8 +81,8 @@ Friend Module SolverState
     Public Sub ResetState()
         Pass = 0
         Mode = 0
-        LayerCount = 0
-        Size = 0
+        NodeCount = 0
+        ElementCount = 0
         LSB = 0
         NoRegions = 0
         FixedNodeCount = 0
@@ -152,8 +152,8 @@ Friend Module SolverState
 
     ''' <summary>
     ''' Runs every construction stage in turn. solverType 1 uses a dense system with Gaussian
-    ''' elimination, and 2 uses a skyline system with Cholesky factorization. Mode, Size,
-    ''' LayerCount, Count and Rank must be set before the call.
+    ''' elimination, and 2 uses a skyline system with Cholesky factorization. Mode, ElementCount,
+    ''' NodeCount, LSB and Stare must be set before the call.
     ''' </summary>
     Public Sub RunSolver(ByRef solverType As Short)
         Dim activeElements As Integer
@@ -191,53 +191,53 @@ Friend Module SolverState
         ConfigState.StageStart = 1
 
         ' Only Modes 1 to 4 size elementDofs, gaussPoints and the result grids. Each grid has an
-        ' upper bound of k * Size + 1. For example, Mode 2 with Size 10 gives 4 * 10 + 1 = 41,
+        ' upper bound of k * ElementCount + 1. For example, Mode 2 with ElementCount 10 gives 4 * 10 + 1 = 41,
         ' which is 42 rows.
         Select Case Mode
             Case 1
-                elementDofs = New Integer(Size, 6) {}
+                elementDofs = New Integer(ElementCount, 6) {}
                 gaussPoints = 1
-                ModelData.ResultGrid2 = New Object(Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(3 * Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(3 * Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(3 * ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(3 * ElementCount + 1, ModelData.Counter4) {}
             Case 2
-                elementDofs = New Integer(Size, 12) {}
+                elementDofs = New Integer(ElementCount, 12) {}
                 gaussPoints = 3
-                ModelData.ResultGrid2 = New Object(4 * Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(6 * Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(4 * Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(6 * Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(4 * ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(6 * ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(4 * ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(6 * ElementCount + 1, ModelData.Counter4) {}
             Case 3
-                elementDofs = New Integer(Size, 8) {}
+                elementDofs = New Integer(ElementCount, 8) {}
                 gaussPoints = 4
-                ModelData.ResultGrid2 = New Object(5 * Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(4 * Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(5 * Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(4 * Size + 1, ModelData.Counter4) {}
+                ModelData.ResultGrid2 = New Object(5 * ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(4 * ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(4 * ElementCount + 1, ModelData.Counter4) {}
             Case 4
-                elementDofs = New Integer(Size, 16) {}
-                ModelData.ResultGrid2 = New Object(5 * Size + 1, ModelData.Counter1) {}
-                ModelData.ResultGrid3 = New Object(8 * Size + 1, ModelData.Counter3) {}
-                ModelData.ResultGrid8 = New Object(5 * Size + 1, ModelData.Counter2) {}
-                ModelData.ResultGrid9 = New Object(8 * Size + 1, ModelData.Counter4) {}
+                elementDofs = New Integer(ElementCount, 16) {}
+                ModelData.ResultGrid2 = New Object(5 * ElementCount + 1, ModelData.Counter1) {}
+                ModelData.ResultGrid3 = New Object(8 * ElementCount + 1, ModelData.Counter3) {}
+                ModelData.ResultGrid8 = New Object(5 * ElementCount + 1, ModelData.Counter2) {}
+                ModelData.ResultGrid9 = New Object(8 * ElementCount + 1, ModelData.Counter4) {}
                 gaussPoints = 4
         End Select
 
         ' Arrays here are used from index 1, and index 0 is left unused.
-        stageStress = New Double(4, Size, gaussPoints) {}
-        stageStrain = New Double(4, Size, gaussPoints) {}
-        gaussValues = New Double(Size, gaussPoints) {}
-        FiniteElementMath.InitializeStresses(stageStress, stageStrain, gaussPoints, Size)
-        For i = 1 To Size
+        stageStress = New Double(4, ElementCount, gaussPoints) {}
+        stageStrain = New Double(4, ElementCount, gaussPoints) {}
+        gaussValues = New Double(ElementCount, gaussPoints) {}
+        FiniteElementMath.InitializeStresses(stageStress, stageStrain, gaussPoints, ElementCount)
+        For i = 1 To ElementCount
             For j = 1 To gaussPoints
                 gaussValues(i, j) = 0
             Next
         Next
 
-        ' Two unknowns per node, so LayerCount 50 gives upper bound 100. This count is recomputed
+        ' Two unknowns per node, so NodeCount 50 gives upper bound 100. This count is recomputed
         ' each stage from the active nodes only.
-        dofCount = 2 * LayerCount
+        dofCount = 2 * NodeCount
         stageDisplacements = New Double(dofCount) {}
         FiniteElementMath.ZeroVector(stageDisplacements, dofCount)
         totalDisplacements = New Double(dofCount) {}
@@ -310,7 +310,7 @@ Friend Module SolverState
             DaltaBex.Solver.FrmAnalysisEventManager.RaiseLabel4TextChanged(ResourceStrings.GetString(19479) & CInt(stage))
             ' Node numbering is rebuilt for each stage before the active nodes and elements are
             ' found.
-            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(LayerCount) {}
+            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(NodeCount) {}
 
             SystemAssembler.NumberStageNodes(stage, activeNodes, activeElements)
             nodeMap = New Integer(activeNodes) {}
@@ -358,7 +358,7 @@ Friend Module SolverState
                 Case 1
                     ' Every stiffness, load and penalty contribution is applied before the solve.
                     stiffness = New Double(dofCount, LSB) {}
-                    FemKernels.AssembleStiffness(gaussPoints, Stare, Size, dofCount, LSB, stiffness, loadVector, elementDofs, nodeMap, dofMap, GravityLoads, stageStress, stage)
+                    FemKernels.AssembleStiffness(gaussPoints, Stare, ElementCount, dofCount, LSB, stiffness, loadVector, elementDofs, nodeMap, dofMap, GravityLoads, stageStress, stage)
                     FemKernels.ApplyNodalLoads(SpringCount, stiffness, nodeMap, dofMap)
                     SystemAssembler.ApplyNodalLoads(LoadCount, nodeMap, dofMap, loadVector, stage)
                     FemKernels.ApplyBoundaryPenalties(PrescribedCount, stiffness, nodeMap, dofMap, loadVector)
@@ -389,18 +389,18 @@ Friend Module SolverState
 
             ' After the solve, loadVector is what stress recovery and the result updates read.
             StressRecovery.RecoverStresses(Stare, loadVector, nodeMap, dofMap, activeElements, elementDofs, stageStress, stageStrain, stage, gaussValues)
-            NodalAverages.AverageNodalForces(Stare, Size, stage, 0)
+            NodalAverages.AverageNodalForces(Stare, ElementCount, stage, 0)
 
             ' With IsLocked, the first stage adds no displacements, and later stages accumulate as
             ' usual.
             If ResetDisplacementsToZero And stage = 1 Then
-                FiniteElementMath.ZeroVector(stageDisplacements, 2 * LayerCount)
+                FiniteElementMath.ZeroVector(stageDisplacements, 2 * NodeCount)
             Else
-                ElementSolver.AccumulateNodalResults(stageDisplacements, loadVector, LayerCount, nodeMap, dofMap, stage, linerAxial, linerEnds)
+                ElementSolver.AccumulateNodalResults(stageDisplacements, loadVector, NodeCount, nodeMap, dofMap, stage, linerAxial, linerEnds)
             End If
 
-            ElementSolver.ConvergenceControl(totalDisplacements, linerStress, loadVector, LayerCount, nodeMap, dofMap, stage)
-            ElementSolver.BuildConnectivityTable(LayerCount, nodeMap, dofMap, stageDisplacements, stage)
+            ElementSolver.ConvergenceControl(totalDisplacements, linerStress, loadVector, NodeCount, nodeMap, dofMap, stage)
+            ElementSolver.BuildConnectivityTable(NodeCount, nodeMap, dofMap, stageDisplacements, stage)
             ' Pass is shared across all stages because it is set once before the loop.
             ElementShapeFunctions.BuildElementMatrices(stage, totalDisplacements, segmentForces, Pass, Nothing)
             ElementShapeFunctions.ComputeElementShapes(stage, totalDisplacements, boltForces, Pass, Nothing)

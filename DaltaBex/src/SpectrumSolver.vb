@@ -42,22 +42,22 @@ Friend Module SpectrumSolver
         ' Any other mode leaves connectivity unset.
         Select Case SolverState.Mode
             Case 1
-                connectivity = New Integer(SolverState.Size, 6) {}
+                connectivity = New Integer(SolverState.ElementCount, 6) {}
                 integrationPoints = 1
             Case 2
-                connectivity = New Integer(SolverState.Size, 12) {}
+                connectivity = New Integer(SolverState.ElementCount, 12) {}
                 integrationPoints = 3
             Case 3
-                connectivity = New Integer(SolverState.Size, 8) {}
+                connectivity = New Integer(SolverState.ElementCount, 8) {}
                 integrationPoints = 4
             Case 4
-                connectivity = New Integer(SolverState.Size, 16) {}
+                connectivity = New Integer(SolverState.ElementCount, 16) {}
                 integrationPoints = 4
         End Select
 
         ' This value first sizes displacements and modalForces, which hold two entries (x, y) per
         ' layer node. It is recomputed from nodeCount inside the stage loop.
-        dofCount = 2 * SolverState.LayerCount
+        dofCount = 2 * SolverState.NodeCount
         displacements = New Double(dofCount) {}
         modalForces = New Double(dofCount) {}
 
@@ -87,13 +87,13 @@ Friend Module SpectrumSolver
 
             ' displacements and modalForces are reused across stages, so they are cleared before
             ' each stage.
-            FiniteElementMath.ZeroVector(displacements, 2 * SolverState.LayerCount)
-            FiniteElementMath.ZeroVector(modalForces, 2 * SolverState.LayerCount)
+            FiniteElementMath.ZeroVector(displacements, 2 * SolverState.NodeCount)
+            FiniteElementMath.ZeroVector(modalForces, 2 * SolverState.NodeCount)
             DaltaBex.Solver.FrmAnalysisModalEventManager.RaiseLabel1TextChanged(ResourceStrings.GetString(18643) & CStr(stage))
 
             ' NodeNumbers is rebuilt for each stage before AnalysisState returns the active node
             ' and element counts.
-            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.LayerCount) {}
+            ModelData.NodeNumbers = New DaltaBex.Strutture.NodeNum_Type(SolverState.NodeCount) {}
             SystemAssembler.NumberStageNodes(stage, nodeCount, elementCount)
 
             dofX = New Integer(nodeCount) {}
@@ -245,16 +245,16 @@ Friend Module SpectrumSolver
                 ' The largest absolute entry normalises the result tables so the biggest value of
                 ' each mode is ±1. A zero vector gives 0 here and NaN or infinity in the tables.
                 FindMaxAbsValue(work, maxDisplacement)
-                ExtractElementDisplacements(displacements, linerRotations, linerTranslations, work, SolverState.LayerCount, dofX, dofY, stage)
-                FillResultTable(SolverState.LayerCount, dofX, dofY, displacements, linerRotations, linerTranslations, maxDisplacement, j, stage, eigenValues)
+                ExtractElementDisplacements(displacements, linerRotations, linerTranslations, work, SolverState.NodeCount, dofX, dofY, stage)
+                FillResultTable(SolverState.NodeCount, dofX, dofY, displacements, linerRotations, linerTranslations, maxDisplacement, j, stage, eigenValues)
                 ' The eigenvalues of the scaled problem are ω², so T = 2π / ω. For λ = 100, ω = 10
                 ' and T ≈ 0.628.
                 period = 6.2831854 / Math.Sqrt(eigenValues(j))
                 ' The unnormalised shape is passed here. ComputeStresses is insensitive to the
                 ' amplitude of the shape, so dividing by maxDisplacement first would not change
                 ' the forces.
-                ComputeStresses(massDiagonal, period, displacements, dofX, dofY, SolverState.LayerCount, modalForces)
-                FillNodeTable(SolverState.LayerCount, dofX, dofY, modalForces, j, stage)
+                ComputeStresses(massDiagonal, period, displacements, dofX, dofY, SolverState.NodeCount, modalForces)
+                FillNodeTable(SolverState.NodeCount, dofX, dofY, modalForces, j, stage)
             Next j
         Next stage
 

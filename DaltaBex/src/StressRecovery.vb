@@ -396,8 +396,8 @@ Module StressRecovery
             End Select
         Next elementIndex
         ' Solver counts are copied into fixed cells once, after all elements are done.
-        ModelData.ResultGrid1(1, 1) = SolverState.LayerCount
-        ModelData.ResultGrid1(2, 1) = SolverState.Size
+        ModelData.ResultGrid1(1, 1) = SolverState.NodeCount
+        ModelData.ResultGrid1(2, 1) = SolverState.ElementCount
         ModelData.ResultGrid1(3, 1) = SolverState.LSB
     End Sub
 

@@ -32,7 +32,7 @@ Friend Module SystemAssembler
 
         elementCount = CShort(ModelData.ResultGrid1(2, 1))
         nodeCoords = New Double(2, nodeCount) {}
-        excludedElement = New Boolean(SolverState.Size) {}
+        excludedElement = New Boolean(SolverState.ElementCount) {}
         unusedNode = New Boolean(nodeCount) {}
         localNodeIndex = New Short(nodeCount) {}
         mode = SolverState.Mode
@@ -81,7 +81,7 @@ Friend Module SystemAssembler
             End If
         Next
 
-        For i = 1 To CShort(SolverState.Size)
+        For i = 1 To CShort(SolverState.ElementCount)
             For k = 1 To CShort(UBound(excludedRegions, 1))
                 If ModelData.Elements(i).RegionType = excludedRegions(k) Then
                     excludedElement(i) = True
@@ -122,12 +122,12 @@ Friend Module SystemAssembler
             End If
         Next
 
-        ' When no node is active, an identity map over LayerCount nodes is used instead.
+        ' When no node is active, an identity map over NodeCount nodes is used instead.
         If localNodes <> 0 Then
             localNodeCount = localNodes
         Else
-            localNodeCount = SolverState.LayerCount
-            For i = 1 To CShort(SolverState.LayerCount)
+            localNodeCount = SolverState.NodeCount
+            For i = 1 To CShort(SolverState.NodeCount)
                 ModelData.NodeNumbers(i).LocalName = i
                 ModelData.NodeNumbers(i).GlobalName = i
             Next
@@ -155,9 +155,9 @@ Friend Module SystemAssembler
         If localElems <> 0 Then
             localElementCount = localElems
         Else
-            ' When every element is excluded, all SolverState.Size elements are kept with their
+            ' When every element is excluded, all SolverState.ElementCount elements are kept with their
             ' global numbering. All eight node slots are copied whatever the mode.
-            localElementCount = SolverState.Size
+            localElementCount = SolverState.ElementCount
             ReDim Preserve ModelData.LocalElements(localElementCount)
             For i = 1 To CShort(localElementCount)
                 ModelData.LocalElements(i).GlobalName = i
@@ -340,7 +340,7 @@ Friend Module SystemAssembler
         Dim column As Short = CShort(2 * loadCase - 2 + 2 * loadCaseCount * (stage - 1))
 
         ' Node data start at row 3 of MatrixA. The loop treats i as the global node number.
-        For i = 1 To CShort(SolverState.LayerCount)
+        For i = 1 To CShort(SolverState.NodeCount)
             fx = ModelData.MatrixA(i + 2, 1 + column)
             fy = ModelData.MatrixA(i + 2, 2 + column)
             forces(dofX(ModelData.NodeNumbers(i).LocalName)) = forces(dofX(ModelData.NodeNumbers(i).LocalName)) + fx
@@ -599,7 +599,7 @@ Friend Module SystemAssembler
         End Select
 
         count = 0
-        For elem = 1 To SolverState.Size
+        For elem = 1 To SolverState.ElementCount
             ' Only elements whose region entry for this stage matches this resource string are
             ' treated as excavated.
             If ModelData.Stages(stage).Region(ModelData.Elements(elem).RegionType) = ResourceStrings.GetString(20153) Then
