@@ -167,13 +167,7 @@ Public Class Solver
         ModelData.SinkLoads = G_SinkLoads
         ModelData.GwtData = G_GWT
         SolverState.Matrix = Prop
-        SolverState.NodeCount = SolverState.NodeCount
-        SolverState.ElementCount = SolverState.ElementCount
         SolverState.NoRegions = NoRegions
-        SolverState.FixedNodeCount = SolverState.FixedNodeCount
-        SolverState.SpringCount = SolverState.SpringCount
-        SolverState.LoadCount = SolverState.LoadCount
-        SolverState.PrescribedCount = SolverState.PrescribedCount
         SolverState.LSB = LSB
         SolverState.Mode = ElementType
         SolverState.GeoStaticStress = GeoStaticStress
