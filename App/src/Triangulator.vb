@@ -164,7 +164,6 @@ Partial Friend Class Triangulator
                 ' Angles above pi plus Tolerance are reflex; SplitReflexAngles later handles the same
                 ' set.
                 If edgeAngles(idx) > Center + Tolerance Then obtuseCount += 1
-                smallestAngle = smallestAngle
                 If smallestAngle > edgeAngles(idx) Then smallestAngle = edgeAngles(idx)
             Next
             smallestAngle = smallestAngle * 180.0 / Center
@@ -175,7 +174,6 @@ Partial Friend Class Triangulator
             If ErrorCode = 0 Then
                 smallestAngle = 2.0 * Center
                 For idx = 1 To edgeTotal
-                    smallestAngle = smallestAngle
                     If smallestAngle > edgeAngles(idx) Then smallestAngle = edgeAngles(idx)
                 Next
                 smallestAngle = smallestAngle * 180.0 / Center
