@@ -313,15 +313,21 @@ Public Module ExampleModel
         NoIncrements = 5 : LoadIncrement = 5 : PhiCReduction = 1
         UseFixedNodes()
         If analysis <> Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction Then Return
-        ReDim Preserve Stages(2) : ReDim Preserve GravitationalLoads(2) : ReDim Preserve SeismicStages(2)
-        Stages(2).Initialize() : GravitationalLoads(2).Initialize()
-        Stages(2).Name = 2 : GravitationalLoads(2).Name = 2 : SeismicStages(2).Name = 2
+        AddSecondStage()
         Stages(2).Region(2) = ResourceToken(19606)
         NoRegions = 2
         For i As Integer = 1 To UBound(Elements)
             Dim corners = Elements(i).Nodes.Skip(1).Take(3)
             If corners.Average(Function(n) Nodes(n).XCoordinate) > Width / 2 AndAlso corners.Average(Function(n) Nodes(n).YCoordinate) > Height / 2 Then Elements(i).RegionType = 2
         Next
+    End Sub
+
+    ''' <summary>Adds stage 2, in which the supports and loads stay.</summary>
+    Public Sub AddSecondStage()
+        ReDim Preserve Stages(2) : ReDim Preserve GravitationalLoads(2) : ReDim Preserve SeismicStages(2)
+        Stages(2).Initialize() : GravitationalLoads(2).Initialize()
+        Stages(2).Name = 2 : GravitationalLoads(2).Name = 2 : SeismicStages(2).Name = 2
+        For i As Integer = 1 To UBound(Prescribed) : Prescribed(i).StageEnd = 2 : Next
         For i As Integer = 1 To UBound(FixedNodes) : FixedNodes(i).StageEnd = 2 : Next
         For i As Integer = 1 To UBound(Loads) : Loads(i).StageEnd = 2 : Next
     End Sub

@@ -48,12 +48,7 @@ Public Class SolverJobsTests
         Assert.NotEqual(plain(8, 1), r.Frm_Displacements_VSFlexGrid1(8, 1), 6)
 
         ' A second stage loads the block again: the first stage's segment forces stay in its columns.
-        ReDim Preserve ExampleModel.Stages(2), ExampleModel.GravitationalLoads(2), ExampleModel.SeismicStages(2)
-        ExampleModel.Stages(2).Initialize() : ExampleModel.GravitationalLoads(2).Initialize()
-        ExampleModel.Stages(2).Name = 2 : ExampleModel.GravitationalLoads(2).Name = 2 : ExampleModel.SeismicStages(2).Name = 2
-        For i As Integer = 1 To UBound(ExampleModel.Prescribed) : ExampleModel.Prescribed(i).StageEnd = 2 : Next
-        For i As Integer = 1 To UBound(ExampleModel.FixedNodes) : ExampleModel.FixedNodes(i).StageEnd = 2 : Next
-        For i As Integer = 1 To UBound(ExampleModel.Loads) : ExampleModel.Loads(i).StageEnd = 2 : Next
+        ExampleModel.AddSecondStage()
         Dim forces = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_GaussSTresses_VSFlexGrid3
         For i As Integer = 1 To UBound(segments)
             Assert.Equal(CDbl(r.Frm_GaussSTresses_VSFlexGrid3(i + 1, 1)), CDbl(forces(i + 1, 1)), 9)
