@@ -445,11 +445,11 @@ Partial Friend Class Triangulator
         Do
             epsilon /= 2.0
         Loop While 1.0 + epsilon > 1.0
-        ' Tolerance keeps tol as passed. Only the caller's tol is raised to the floor.
-        Tolerance = tol
+        ' tol is raised to the floor, and Tolerance takes the floored value.
         If tol < 100.0 * epsilon Then
             tol = 100.0 * epsilon
         End If
+        Tolerance = tol
         Status = 0
     End Sub
 

@@ -385,9 +385,9 @@ Partial Module ElementShapeFunctions
                         eq_q = N_C_1 * EM_C_1 + E_T_1 * NT_C_1 - ET_C_1 * N_T_1 + 4 * s * NM_C_1 - E_C_1 * NM_C_1 - 4 * t * EM_C_1
                         eq_p = N_C_1 * E_T_1 + 4 * N_T_1 * s - N_T_1 * E_C_1 - 4 * t * E_T_1
                         ' eq_m is zero for a parallelogram, where EM_C_1 and NM_C_1 both vanish,
-                        ' and the equation is then linear. Any nonzero eq_m, however small, takes
-                        ' the quadratic formula.
-                        If eq_m <> 0 Then
+                        ' and the equation is then linear. An eq_m below 1e-10, left by rounding, takes
+                        ' the linear formula too, as the quadratic one would cancel to a wrong root.
+                        If Abs(eq_m) >= 0.0000000001 Then
                             ' A negative discriminant makes Sqrt return NaN, and both roots and
                             ' every shape value built from them are then NaN.
                             rootA = (-eq_q + Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
@@ -437,7 +437,7 @@ Partial Module ElementShapeFunctions
                         eq_m = EM_C_1 * NT_C_1 - NM_C_1 * ET_C_1
                         eq_q = N_C_1 * EM_C_1 + E_T_1 * NT_C_1 - ET_C_1 * N_T_1 + 4 * ND * NM_C_1 - E_C_1 * NM_C_1 - 4 * ZO * EM_C_1
                         eq_p = N_C_1 * E_T_1 + 4 * N_T_1 * ND - N_T_1 * E_C_1 - 4 * ZO * E_T_1
-                        If eq_m <> 0 Then
+                        If Abs(eq_m) >= 0.0000000001 Then
                             rootA = (-eq_q + Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
                             rootB = (-eq_q - Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
                             If rootA >= -1 And rootA <= 1 Then
@@ -565,7 +565,7 @@ Partial Module ElementShapeFunctions
                         eq_m = EM_C_1 * NT_C_1 - NM_C_1 * ET_C_1
                         eq_q = N_C_1 * EM_C_1 + E_T_1 * NT_C_1 - ET_C_1 * N_T_1 + 4 * s * NM_C_1 - E_C_1 * NM_C_1 - 4 * t * EM_C_1
                         eq_p = N_C_1 * E_T_1 + 4 * N_T_1 * s - N_T_1 * E_C_1 - 4 * t * E_T_1
-                        If eq_m <> 0 Then
+                        If Abs(eq_m) >= 0.0000000001 Then
                             rootA = (-eq_q + Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
                             rootB = (-eq_q - Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
                             If rootA >= -1 And rootA <= 1 Then
@@ -618,7 +618,7 @@ Partial Module ElementShapeFunctions
                         eq_m = EM_C_1 * NT_C_1 - NM_C_1 * ET_C_1
                         eq_q = N_C_1 * EM_C_1 + E_T_1 * NT_C_1 - ET_C_1 * N_T_1 + 4 * ND * NM_C_1 - E_C_1 * NM_C_1 - 4 * ZO * EM_C_1
                         eq_p = N_C_1 * E_T_1 + 4 * N_T_1 * ND - N_T_1 * E_C_1 - 4 * ZO * E_T_1
-                        If eq_m <> 0 Then
+                        If Abs(eq_m) >= 0.0000000001 Then
                             rootA = (-eq_q + Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
                             rootB = (-eq_q - Sqrt((eq_q) ^ 2 - 4 * eq_m * eq_p)) / (2 * eq_m)
                             If rootA >= -1 And rootA <= 1 Then

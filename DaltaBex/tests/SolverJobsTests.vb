@@ -90,6 +90,36 @@ Public Class SolverJobsTests
     End Sub
 
     <Fact>
+    Public Sub AFourNodeHostGivesTheBoltEndsTheDisplacementWhereTheyLie()
+        ' The rectangle from (0.1, 0.2) to (0.4, 0.7) leaves its quadratic term tiny but not zero.
+        Dim cornersX() As Double = {0, 0.1, 0.4, 0.4, 0.1}, cornersY() As Double = {0, 0.2, 0.2, 0.7, 0.7}
+        SolverState.Mode = 3
+        ModelData.Nodes = New Strutture.Node_Type(4) {}
+        ModelData.Elements = New Strutture.Element_Type(1) {}
+        ModelData.Elements(1).Initialize()
+        ModelData.MatrixB = New Double(5, 2) {}
+        For k As Integer = 1 To 4
+            ModelData.Nodes(k).XCoordinate = cornersX(k) : ModelData.Nodes(k).YCoordinate = cornersY(k)
+            ModelData.Elements(1).Nodes(k) = k
+            ModelData.MatrixB(k + 1, 2) = 100 * cornersY(k)
+        Next
+        ModelData.BeamMaterials = New Strutture.BeamMaterial_Type(1) {}
+        ModelData.BeamMaterials(1).YoungModulus = 1 : ModelData.BeamMaterials(1).area = 1
+        ModelData.BoltElements = New Strutture.Bolt_Element_Type(1) {}
+        ModelData.BoltElements(1).Initialize()
+        With ModelData.BoltElements(1)
+            .ModelType = ExampleModel.ResourceToken(20327) : .Stage = 1 : .MaterialType = 1 : .PlaneElement(1) = 1 : .PlaneElement(2) = 1
+            .XValues(1) = 0.175 : .YValues(1) = 0.325 : .XValues(2) = 0.325 : .YValues(2) = 0.575
+        End With
+        ModelData.ResultGrid14 = New Object(2, 4) {}
+        ModelData.ResultGrid7 = New Object(2, 2) {}
+        ElementShapeFunctions.ComputeElementShapes(1, New Double(8) {}, New Double(1, 2) {}, 1)
+        ' The vertical displacement equals y, so each end gets 100 times its own y.
+        Assert.Equal(32.5, CDbl(ModelData.ResultGrid14(2, 2)), 9)
+        Assert.Equal(57.5, CDbl(ModelData.ResultGrid14(2, 4)), 9)
+    End Sub
+
+    <Fact>
     Public Sub ProgressEventsReachSubscribersAndACancelledTokenStopsTheRun()
         ExampleModel.Build()
         Dim s As Solver = ExampleModel.CreateSolver(Solver.TipiAnalisi.LinearAnalysis)
