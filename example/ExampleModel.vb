@@ -322,6 +322,24 @@ Public Module ExampleModel
         Next
     End Sub
 
+    ''' <summary>
+    ''' Replaces the top loads of the grid (Build) with one rising from 0 to 30 kN/m along the top
+    ''' edge of element 10, node 12 to node 11 (1 m), whose region the token regionState marks; or,
+    ''' with asNodalLoads, with its consistent nodal loads: 5 kN at node 12 and 10 kN at node 11.
+    ''' </summary>
+    Public Sub UseTopEdgeLoad(ByVal regionState As String, ByVal asNodalLoads As Boolean)
+        Materials(1).Thickness = 1 : Stages(1).Region(1) = regionState
+        ReDim DistributedLoads(If(asNodalLoads, 0, 1)), Loads(If(asNodalLoads, 2, 0))
+        If asNodalLoads Then
+            Loads(1).Name = 12 : Loads(1).YCoordinate = -5 : Loads(2).Name = 11 : Loads(2).YCoordinate = -10
+            For i As Integer = 1 To 2 : Loads(i).StageStart = 1 : Loads(i).StageEnd = 1 : Next
+        Else
+            DistributedLoads(1).Name = 10 : DistributedLoads(1).NODE1 = 12 : DistributedLoads(1).NODE2 = 11
+            DistributedLoads(1).StartLoad = 0 : DistributedLoads(1).EndLoad = 30
+            DistributedLoads(1).StageStart = 1 : DistributedLoads(1).StageEnd = 1
+        End If
+    End Sub
+
     ''' <summary>Adds stage 2, in which the supports and loads stay.</summary>
     Public Sub AddSecondStage()
         ReDim Preserve Stages(2) : ReDim Preserve GravitationalLoads(2) : ReDim Preserve SeismicStages(2)

@@ -27,5 +27,14 @@ Public Class LinearTests
         For n As Integer = 1 To UBound(ExampleModel.Nodes)
             Assert.Equal(skyline(n + 1, 2), band(n + 1, 2), 9)
         Next
+        ' A load rising linearly along an edge moves the block as its consistent nodal loads do.
+        ExampleModel.SolutionType = 2
+        ExampleModel.UseTopEdgeLoad(ExampleModel.ResourceToken(19817), False)
+        Dim edge = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1
+        ExampleModel.UseTopEdgeLoad(ExampleModel.ResourceToken(19817), True)
+        Dim nodal = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1
+        For n As Integer = 1 To UBound(ExampleModel.Nodes)
+            Assert.Equal(nodal(n + 1, 2), edge(n + 1, 2), 9)
+        Next
     End Sub
 End Class
