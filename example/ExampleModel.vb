@@ -340,6 +340,17 @@ Public Module ExampleModel
         End If
     End Sub
 
+    ''' <summary>Gives every second element a second material, as stiff and heavy as the first, with the given
+    ''' failure criterion and strength (undrained and c).</summary>
+    Public Sub UseSecondMaterial(ByVal criterion As String, ByVal strength As Single)
+        ReDim Preserve Materials(2) : ReDim Preserve StrengthMaterials(2) : ReDim Preserve Prop(15, 2)
+        Materials(2) = Materials(1) : Materials(2).Number = 2
+        StrengthMaterials(2).Number = 2 : StrengthMaterials(2).FailureCriteria = criterion
+        For k As Integer = 1 To 15 : Prop(k, 2) = Prop(k, 1) : Next
+        Prop(5, 2) = strength : Prop(6, 2) = strength
+        For i As Integer = 2 To UBound(Elements) Step 2 : Elements(i).MaterialType = 2 : Next
+    End Sub
+
     ''' <summary>Adds stage 2, in which the supports and loads stay.</summary>
     Public Sub AddSecondStage()
         ReDim Preserve Stages(2) : ReDim Preserve GravitationalLoads(2) : ReDim Preserve SeismicStages(2)

@@ -159,7 +159,9 @@ Partial Module ElementSolver
                 Stri(4) = Stress(4) + EpsilonV(4, ModelData.LocalElements(Iel).GlobalName, i) - LoadN(ModelData.LocalElements(Iel).GlobalName, i)
                 Call ComputeStressInvariants(Stri, SigM, Dsbar, Theta)
                 ' The criterion is chosen per material by comparing its text with two resource
-                ' strings. A material matching neither gets no plastic strain increment.
+                ' strings. A material matching neither gets no plastic strain increment and, with
+                ' F below zero, no body load.
+                F = -1.0#
                 SolverState.Label = ModelData.StrengthMaterials(ModelData.Elements(ModelData.LocalElements(Iel).GlobalName).MaterialType).FailureCriteria
                 Criterio = SolverState.Label
                 If Criterio = ResourceStrings.GetString(20244) Then

@@ -203,7 +203,9 @@ Partial Module ElementSolver
 
                 Call ComputeStressInvariants(StressVec, MeanStress, EquivStress, LodeAngle)
 
-                ' Label is overwritten at every Gauss point from the element's material.
+                ' Label is overwritten at every Gauss point from the element's material. A material
+                ' matching neither criterion keeps YieldValue below zero and gets no plastic force.
+                YieldValue = -1
                 SolverState.Label = ModelData.StrengthMaterials(ModelData.Elements(ModelData.LocalElements(Elem).GlobalName).MaterialType).FailureCriteria
 
                 Select Case SolverState.Label

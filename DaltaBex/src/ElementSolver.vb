@@ -354,9 +354,8 @@ Partial Module ElementSolver
                         FiniteElementMath.ZeroVector(LoadVec, lZE)
                     End If
                     SolverState.Pass = 2
-                    ' When Level is 0, PrescDisp has a single element, so every nonzero index
-                    ' fails the guard and the outputs keep their previous values.
-                    ConvergenceControl(NodeDispl, LinerResults, PrescDisp, SolverState.NodeCount, DofX, DofY, iStage)
+                    ' The segment and bolt yield checks below read the displacements just solved.
+                    ConvergenceControl(NodeDispl, LinerResults, PPj, SolverState.NodeCount, DofX, DofY, iStage)
                     ElementShapeFunctions.BuildElementMatrices(iStage, NodeDispl, SegLoad, SolverState.Pass, SegRes)
                     ElementShapeFunctions.ComputeElementShapes(iStage, NodeDispl, BoltLoad, SolverState.Pass, BoltRes)
                     ElementShapeFunctions.AssembleYieldedElements(UBound(ModelData.GeosyntheticElements), iStage, PPj, GeoLoad, GeoRes)

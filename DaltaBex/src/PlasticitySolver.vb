@@ -756,6 +756,13 @@ Module PlasticitySolver
                         PlasticAnalysis.BuildOuterProductMatrix(flowVector, elasticity, outerProduct)
                         PlasticAnalysis.SubtractScaledMatrix(elasticity, outerProduct, denominator)
                     End If
+                Else
+                    ' A material matching neither criterion stays elastic.
+                    FemKernels.MultiplyMatrixVector(elasticity, strain, components, components, stressIncrement)
+                    stress(1) = stressIncrement(1) + stresses(1, ModelData.LocalElements(el).GlobalName, idx)
+                    stress(2) = stressIncrement(2) + stresses(2, ModelData.LocalElements(el).GlobalName, idx)
+                    stress(3) = stressIncrement(3) + stresses(3, ModelData.LocalElements(el).GlobalName, idx)
+                    stress(4) = stressIncrement(4) + stresses(4, ModelData.LocalElements(el).GlobalName, idx)
                 End If
 
                 ' Modes 1 and 2 take half the determinant as the point weight. The other modes

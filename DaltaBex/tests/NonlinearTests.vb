@@ -35,6 +35,18 @@ Public Class NonlinearTests
         Return d(12, c) / Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1(12, c)
     End Function
 
+    ''' <summary>
+    ''' Top right corner settlement of the analysis when every second element is of a second
+    ''' material with the given failure criterion and strength.
+    ''' </summary>
+    Private Shared Function WithSecondMaterial(ByVal analysis As Solver.TipiAnalisi, ByVal waterStrategy As Short, ByVal criterion As String, ByVal strength As Single) As Double
+        ExampleModel.Build()
+        ExampleModel.WaterStrategy = waterStrategy
+        ExampleModel.UseStrengthMaterial(analysis)
+        ExampleModel.UseSecondMaterial(criterion, strength)
+        Return Run(analysis).Frm_Displacements_VSFlexGrid1(16, 2)
+    End Function
+
     <Fact>
     Public Sub PureShearStillGetsTheFlowMatricesThatDoNotDependOnMeanStress()
         Dim stress() As Double = {0, 0, 0, 5, 0}
@@ -48,6 +60,9 @@ Public Class NonlinearTests
     Public Sub BearingCapacityWaterStrategy1YieldsUnderFullLoad()
         ExampleModel.Build()
         Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, "#20109")) > 1.3)
+        ' A second material without a failure criterion stays elastic, like one that never yields.
+        Assert.Equal(WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, ExampleModel.ResourceToken(20464), 1.0E+9),
+                     WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, Nothing, 0), 9)
     End Sub
 
     <Fact>
@@ -62,6 +77,13 @@ Public Class NonlinearTests
         For n As Integer = 1 To UBound(ExampleModel.Nodes)
             Assert.Equal(nodal(n + 1, 2), edge(n + 1, 2), 6)
         Next
+        ' A nonlinear embedded bolt far weaker than the force it takes yields.
+        ExampleModel.UseBolt()
+        ExampleModel.Bolts(1).Behaviour = ExampleModel.ResourceToken(20236) : ExampleModel.BeamMaterials(1).YieldStrength = 1
+        Assert.Contains(Run(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity).G_BoltSegments, Function(g) g.Yielded)
+        ' A second material without a failure criterion stays elastic, like one that never yields.
+        Assert.Equal(WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, ExampleModel.ResourceToken(20244), 1.0E+9),
+                     WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, Nothing, 0), 9)
     End Sub
 
     <Fact>
@@ -74,6 +96,9 @@ Public Class NonlinearTests
     Public Sub SlopeStabilityWaterStrategy2ReducesStrength()
         ExampleModel.Build()
         Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, "#18940")) > 1.1)
+        ' A second material without a failure criterion stays elastic, like one that never yields.
+        Assert.Equal(WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, ExampleModel.ResourceToken(18807), 1.0E+9),
+                     WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, Nothing, 0), 9)
     End Sub
 
     <Fact>
