@@ -35,7 +35,7 @@ Public Module ExampleModel
     Public GWT() As GWT_Type
     Public PrescribedAccelerations() As PrescribedAccelerations_Type
     Public Prop(,) As Single
-    Public SolutionType, WaterStrategy, MassType, NoIncrements, MaxIter, WaterInfluence, SeismicInput As Short
+    Public SolutionType, WaterStrategy, MassType, NoIncrements, MaxIter, WaterInfluence, SeismicInput, Stare As Short
     Public GravityLoads, PorePressureEffect As Boolean
     Public ModalCombo, DampingMethod As String
     Public Tol As Single
@@ -61,7 +61,7 @@ Public Module ExampleModel
         ReDim Materials(1), HydraulicMaterials(0), StrengthMaterials(0), BeamMaterials(0), Stages(1), Geosynthetics(0)
         ReDim Bolts(0), LinerNodes(0), LinerElements(0), FixedPotentials(0), Springs(0), SeismicStages(1)
         ReDim DistributedLoads(0), GravitationalLoads(1), SinkLoads(0), GWT(0), Prop(15, 1)
-        SolutionType = 2 : GravityLoads = False : WaterStrategy = 2 : MassType = 2 : ModalCombo = ResourceToken(20257)
+        SolutionType = 2 : GravityLoads = False : WaterStrategy = 2 : MassType = 2 : Stare = 1 : ModalCombo = ResourceToken(20257)
         NoIncrements = 1 : MaxIter = 50 : Tol = 0.001 : BackupGroundWaterTable = Nothing
         PorePressureEffect = False : WaterInfluence = 1 : NoRegions = 1 : LoadIncrement = 1 : PhiCReduction = 0 : ElementType = 1
         SeismicInput = 1 : Earthquakes = 0 : DampingMethod = "" : GroundAccelerations = New List(Of Single())
@@ -371,7 +371,7 @@ Public Module ExampleModel
         Return New Solver(analysis, Nodes, Elements, Materials, HydraulicMaterials, StrengthMaterials, BeamMaterials,
             Stages, Geosynthetics, Bolts, LinerNodes, LinerElements, FixedNodes, FixedPotentials, Prescribed, Springs,
             SeismicStages, Loads, DistributedLoads, GravitationalLoads, SinkLoads, GWT, Prop,
-            NoRegions:=NoRegions, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=1,
+            NoRegions:=NoRegions, LSB:=LSB, ElementType:=ElementType, GeoStaticStress:=0, SolutionType:=SolutionType, Stare:=Stare,
             GravityLoads:=GravityLoads, SteadyState:=False, Penalty_Seepage:=1.0E+20, Air_Type:=0, PorePressureEffect:=PorePressureEffect,
             ResetDisplacementsToZero:=False, PseudoHorizontalAccelerationFactor:=0, PseudoVerticalAccelerationFactor:=0,
             SeismicForceEvaluation:=0, NMODES:=3, SeismicModalShape:=1, AverageInterfaces:=0, WaterStrategy:=WaterStrategy,

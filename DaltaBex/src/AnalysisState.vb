@@ -373,8 +373,8 @@ Module AnalysisState
                     boltSteering(boltCount, 11) = xDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(3)).LocalName)
                     boltSteering(boltCount, 12) = yDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(3)).LocalName)
                     FemKernels.ComputeColumnHeights(columnHeights, boltSteering, 12, boltCount)
-                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 6) Then
-                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 6)
+                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 12) Then
+                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 12)
                     End If
                 End If
 
@@ -404,8 +404,8 @@ Module AnalysisState
                     boltSteering(boltCount, 23) = xDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(6)).LocalName)
                     boltSteering(boltCount, 24) = yDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(6)).LocalName)
                     FemKernels.ComputeColumnHeights(columnHeights, boltSteering, 24, boltCount)
-                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 12) Then
-                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 12)
+                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 24) Then
+                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 24)
                     End If
                 End If
 
@@ -427,8 +427,8 @@ Module AnalysisState
                     boltSteering(boltCount, 15) = xDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(4)).LocalName)
                     boltSteering(boltCount, 16) = yDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(4)).LocalName)
                     FemKernels.ComputeColumnHeights(columnHeights, boltSteering, 16, boltCount)
-                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 8) Then
-                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 8)
+                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 16) Then
+                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 16)
                     End If
                 End If
 
@@ -466,8 +466,8 @@ Module AnalysisState
                     boltSteering(boltCount, 31) = xDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(8)).LocalName)
                     boltSteering(boltCount, 32) = yDof(ModelData.NodeNumbers(ModelData.Elements(ModelData.BoltElements(elem).PlaneElement(2)).Nodes(8)).LocalName)
                     FemKernels.ComputeColumnHeights(columnHeights, boltSteering, 32, boltCount)
-                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 16) Then
-                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 16)
+                    If bandwidth < SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 32) Then
+                        bandwidth = SpectrumSolver.ComputeBandwidth(boltSteering, boltCount, 32)
                     End If
                 End If
 
@@ -1784,7 +1784,12 @@ Module AnalysisState
                     Case 2
                         FiniteElementMath.TransposeMatrix(bMatrix, globalDerivatives, nodeCount)
                     Case 3
-                        FiniteElementMath.AccumulateWeightedDot(bMatrix, globalDerivatives, shape, coords, radiusFactor, nodeCount)
+                        ' The same B as ComputeLayerResponse: the radial row only with AnalysisCode 1.
+                        If SolverState.AnalysisCode = 1 Then
+                            FiniteElementMath.AccumulateWeightedDot(bMatrix, globalDerivatives, shape, coords, radiusFactor, nodeCount)
+                        Else
+                            FiniteElementMath.TransposeMatrix(bMatrix, globalDerivatives, nodeCount)
+                        End If
                 End Select
 
                 FemKernels.MultiplyMatrixVector(bMatrix, elementDisp, components, dofCount, strainVector)

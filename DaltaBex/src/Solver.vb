@@ -341,14 +341,14 @@ Public Class Solver
 
 
         ' For seismic and dynamic runs the counters set above are overwritten. They use stages
-        ' plus earthquakes minus one, with 7 and 6 columns whatever Stare is. With UBound 3 and 2
+        ' plus earthquakes minus one, with 7 and 6 columns, or 8 and 7 with Stare = 3. With UBound 3 and 2
         ' earthquakes, Counter1 = 7 * 4 = 28 and Counter3 = 24. MatrixB is reallocated with 2 *
         ' earthquakes as its column bound.
         If TipoAnalisi = TipiAnalisi.SeismicAnalysis_ConstantDamping OrElse TipoAnalisi = TipiAnalisi.SeismicAnalysis_VariableDamping OrElse TipoAnalisi = TipiAnalisi.DynamicAnalysis Then
-            ModelData.Counter1 = 7 * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
-            ModelData.Counter3 = 6 * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
-            ModelData.Counter2 = 7 * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
-            ModelData.Counter4 = 6 * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
+            ModelData.Counter1 = If(Stare = 3, 8, 7) * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
+            ModelData.Counter3 = If(Stare = 3, 7, 6) * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
+            ModelData.Counter2 = If(Stare = 3, 8, 7) * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
+            ModelData.Counter4 = If(Stare = 3, 7, 6) * (UBound(G_StageConstruction) + Number_OF_EARTHQUAKES - 1)
 
             ModelData.MatrixB = New Double(SolverState.NodeCount + 1, 2 * Number_OF_EARTHQUAKES) {}
         End If

@@ -141,8 +141,9 @@ Friend Module SpectrumSolver
             profile = New Integer(dofCount) {}
 
             ' AssembleStiffness receives eigenValues as its lumped-mass argument. Until BandReduce
-            ' runs, this array holds the lumped mass of each equation, not eigenvalues.
-            AssembleStiffness(integrationPoints, elementCount, dofCount, stiffness, mass, eigenValues, profile, connectivity, dofX, dofY, stage, massType, bandwidth)
+            ' runs, this array holds the lumped mass of each equation, not eigenvalues. The
+            ' standard form below needs the lumped mass, whatever mass type the time integration uses.
+            AssembleStiffness(integrationPoints, elementCount, dofCount, stiffness, mass, eigenValues, profile, connectivity, dofX, dofY, stage, 2, bandwidth)
             FemKernels.ApplyNodalLoads(SolverState.SpringCount, stiffness, dofX, dofY)
 
             ' After AssembleStiffness, profile(dofCount) is the total number of stored skyline

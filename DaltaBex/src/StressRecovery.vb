@@ -209,7 +209,13 @@ Module StressRecovery
                     Case 2
                         FiniteElementMath.TransposeMatrix(strainMatrix, globalDerivs, nodeCount)
                     Case 3
-                        FiniteElementMath.AccumulateWeightedDot(strainMatrix, globalDerivs, shapeValues, nodeCoords, radius, nodeCount)
+                        ' The same B as the stiffness (FiniteElementMath.BuildElementMatrices): the
+                        ' radial row only with AnalysisCode 1.
+                        If SolverState.AnalysisCode = 1 Then
+                            FiniteElementMath.AccumulateWeightedDot(strainMatrix, globalDerivs, shapeValues, nodeCoords, radius, nodeCount)
+                        Else
+                            FiniteElementMath.TransposeMatrix(strainMatrix, globalDerivs, nodeCount)
+                        End If
                 End Select
                 ' Strain is the strain matrix times this stage's element displacements. Stress is
                 ' the elasticity matrix times that strain. Both are increments for this stage

@@ -19,6 +19,10 @@ Public Class SolverJobsTests
         ' The base nodes are fixed: their mode shape is zero; the top moves.
         Assert.Equal(0.0, CDbl(plain.Frm_ModalShapes_VSFlexGrid1(1 + 2, 2)))
         Assert.NotEqual(0.0, CDbl(plain.Frm_ModalShapes_VSFlexGrid1(15 + 2, 2)))
+        ' The modal path takes the lumped mass whatever mass type the time integration uses.
+        ExampleModel.MassType = 1
+        Assert.Equal(first, Eigenvalue(Run(Solver.TipiAnalisi.ModalAnalysis), 1))
+        ExampleModel.MassType = 2
         ExampleModel.UseBolt()
         Assert.True(Eigenvalue(Run(Solver.TipiAnalisi.ModalAnalysis), 1) > first)
         ' A bolt joining the first and the last triangle spans more equations than either of them.

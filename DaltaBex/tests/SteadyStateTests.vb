@@ -48,5 +48,8 @@ Public Class SteadyStateTests
         Assert.True(CDbl(w(9, 3)) > 0)
         ' The dry upper elements carry almost no flow, so the head there departs from the linear 1.5 m.
         Assert.True(CDbl(w(13, 1)) > 1.55)
+        ' The four-component state: the strains take the stiffness's plane B, so no hoop strain.
+        ExampleModel.Stare = 3
+        Assert.Equal(0.0, CDbl(Run(Solver.TipiAnalisi.SteadyStateAnalysisFull).Frm_Strains_VSFlexGrid1(2, 4)))
     End Sub
 End Class

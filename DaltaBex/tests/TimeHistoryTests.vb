@@ -52,6 +52,12 @@ Public Class TimeHistoryTests
             Assert.Equal(-ExampleModel.GroundAccelerations(1)(k), Ax(g, 4, k), 4)
         Next
         Assert.Equal(1, Runs)
+        ' The four-component state: its stage block takes 8 columns, and the strains take the
+        ' stiffness's plane B, so no hoop strain.
+        ExampleModel.Stare = 3
+        Dim s As Solver = ExampleModel.CreateSolver(Solver.TipiAnalisi.SeismicAnalysis_ConstantDamping)
+        s.Calcola(CancellationToken.None)
+        Assert.Equal(0.0, CDbl(s.GeneraRisultati().Frm_Strains_VSFlexGrid1(2, 4)))
     End Sub
 
     <Fact>
@@ -63,6 +69,13 @@ Public Class TimeHistoryTests
         AssertQuietThenMoving(variable)
         Assert.InRange(Runs, 2, 5)
         Assert.NotEqual(Ax(constant, 3, 20), Ax(variable, 3, 20), 4)
+        ' A bolt joining the first and the last triangle stiffens the block for the first frequency.
+        ExampleModel.UseBolt()
+        With ExampleModel.Bolts(1)
+            .ModelType = ExampleModel.ResourceToken(18502) : .PlaneElement(1) = 1 : .PlaneElement(2) = UBound(ExampleModel.Elements)
+            .XValues(1) = 0.6 : .YValues(1) = 0.1 : .XValues(2) = 3.4 : .YValues(2) = 1.9
+        End With
+        Assert.NotEqual(Ax(variable, 3, 20), Ax(Run(Solver.TipiAnalisi.SeismicAnalysis_VariableDamping)(0), 3, 20), 4)
     End Sub
 
     <Fact>
