@@ -146,6 +146,19 @@ Public Module ExampleModel
         Bolts(1).XValues(1) = 0.5 : Bolts(1).YValues(1) = 1.5 : Bolts(1).XValues(2) = 3.5 : Bolts(1).YValues(2) = 0.5
     End Sub
 
+    ''' <summary>Adds a stage 1 geosynthetic from node n1 to node n2, with a beam material of its own.</summary>
+    Public Sub AddGeosynthetic(ByVal n1 As Integer, ByVal n2 As Integer, ByVal behaviour As String, ByVal yieldStrength As Double)
+        Dim g As Integer = UBound(Geosynthetics) + 1, m As Integer = UBound(BeamMaterials) + 1
+        ReDim Preserve Geosynthetics(g) : ReDim Preserve BeamMaterials(m)
+        Geosynthetics(g).Initialize()
+        With Geosynthetics(g)
+            .Nodes(1) = n1 : .Nodes(2) = n2 : .MaterialType = m : .Name = g : .Stage = 1 : .Behaviour = behaviour
+        End With
+        With BeamMaterials(m)
+            .YoungModulus = 1000000 : .area = 0.001 : .YieldStrength = yieldStrength : .Number = m
+        End With
+    End Sub
+
     ''' <summary>The steady-state runs: permeable soil, a water table from 1.5 m at the left to 1 m at
     ''' the right, and fixed heads of 1.8 m on the left side and 0.6 m on the right side.</summary>
     Public Sub UseWaterTable()

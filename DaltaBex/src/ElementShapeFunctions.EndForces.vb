@@ -448,10 +448,10 @@ Partial Friend Module ElementShapeFunctions
         Dim angle As Double
         Dim lastElement As Short = CShort(elementCount)
         For elementIndex = 1 To lastElement
-            ' Only active, non-yielded elements are counted, so the rows of SolverState.Lookup
-            ' used here follow that smaller set.
+            ' Every active element is counted, yielded or not, as the rows of SolverState.Lookup
+            ' are; only the non-yielded ones are evaluated.
+            If ModelData.GeosyntheticElements(elementIndex).Stage <= stage Then evaluated = CShort(evaluated + 1)
             If ModelData.GeosyntheticElements(elementIndex).Stage <= stage And Not ModelData.GeosyntheticElements(elementIndex).Yielded Then
-                evaluated = CShort(evaluated + 1)
                 If SolverState.Lookup(evaluated, 1) = 0 Then
                     globalDisplacements(1, 1) = 0
                 Else

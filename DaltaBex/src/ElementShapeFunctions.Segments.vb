@@ -189,7 +189,7 @@ Friend Module ElementShapeFunctions
                             .X2Coordinate = x1 + tOut * dx
                             .Y2Coordinate = y1 + tOut * dy
                             .lung = (tOut - tIn) * Math.Sqrt(dx ^ 2 + dy ^ 2)
-                            .Beta = Math.Atan((.Y2Coordinate - .Y1) / (.X2Coordinate - .X1))
+                            .Beta = Math.Atan2(.Y2Coordinate - .Y1, .X2Coordinate - .X1)
                             .MaterialType = ModelData.BoltElements(bolt).MaterialType
                             .YoungModulus = ModelData.BeamMaterials(.MaterialType).YoungModulus
                             .area = ModelData.BeamMaterials(.MaterialType).area

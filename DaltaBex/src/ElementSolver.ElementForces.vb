@@ -300,12 +300,12 @@ Partial Module ElementSolver
                     If Abs(LoadP(NBar, 1)) > ModelData.BeamMaterials(ModelData.BoltElements(i).MaterialType).YieldStrength Then
                         If Not ModelData.BoltElements(i).Yielded Then
                             If ModelData.BoltElements(i).XValues(2) - ModelData.BoltElements(i).XValues(1) <> 0.0# Then
-                                Alpa = Atan((ModelData.BoltElements(i).YValues(2) - ModelData.BoltElements(i).YValues(1)) / (ModelData.BoltElements(i).XValues(2) - ModelData.BoltElements(i).XValues(1)))
+                                Alpa = Atan2(ModelData.BoltElements(i).YValues(2) - ModelData.BoltElements(i).YValues(1), ModelData.BoltElements(i).XValues(2) - ModelData.BoltElements(i).XValues(1))
                             Else
-                                ' This branch covers a vertical bolt, with a value close to pi/2.
-                                ' Atan keeps the angle in (-pi/2, pi/2), so swapping the two ends
-                                ' gives the same pair of forces.
-                                Alpa = 1.57079635
+                                ' This branch covers a vertical bolt, with a value close to pi/2
+                                ' upward and -pi/2 downward. Alpa points from end 1 to end 2, so
+                                ' swapping the two ends gives the same pair of forces.
+                                Alpa = Sign(ModelData.BoltElements(i).YValues(2) - ModelData.BoltElements(i).YValues(1)) * 1.57079635
                             End If
                             BarL(1, 1) = Abs(Abs(LoadP(NBar, 1))) * Cos(Alpa)
                             BarL(2, 1) = Abs(Abs(LoadP(NBar, 1))) * Sin(Alpa)
@@ -338,15 +338,18 @@ Partial Module ElementSolver
                 End If
             End If
         Next
+        ' NGeo counts every geosynthetic active at LoadStep, as the rows of Lookup do.
+        Dim NGeo As Short = 0
         For i = 1 To UBound(ModelData.GeosyntheticElements, 1)
             If ModelData.GeosyntheticElements(i).Stage <= LoadStep Then
+                NGeo = NGeo + 1
                 If ModelData.GeosyntheticElements(i).Behaviour = ResourceStrings.GetString(20236) Then
                     If Abs(LoadM(i, 1)) > ModelData.BeamMaterials(ModelData.GeosyntheticElements(i).MaterialType).YieldStrength Then
                         If Not ModelData.GeosyntheticElements(i).Yielded Then
                             If ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).XCoordinate <> 0.0# Then
-                                Alpa = Atan((ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).YCoordinate) / (ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).XCoordinate))
+                                Alpa = Atan2(ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).YCoordinate, ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).XCoordinate)
                             Else
-                                Alpa = 1.57079635
+                                Alpa = Sign(ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(i).Nodes(1)).YCoordinate) * 1.57079635
                             End If
                             BarL(1, 1) = Abs(LoadM(i, 1)) * Cos(Alpa)
                             BarL(2, 1) = Abs(LoadM(i, 1)) * Sin(Alpa)
@@ -355,8 +358,8 @@ Partial Module ElementSolver
                             ' Geosynthetic loads go straight to four equations through Lookup,
                             ' with no shape-function mapping.
                             For Comp = 1 To 4
-                                If SolverState.Lookup(i, Comp) <> 0 Then
-                                    KH(SolverState.Lookup(i, Comp)) = KH(SolverState.Lookup(i, Comp)) + BarL(Comp, 1)
+                                If SolverState.Lookup(NGeo, Comp) <> 0 Then
+                                    KH(SolverState.Lookup(NGeo, Comp)) = KH(SolverState.Lookup(NGeo, Comp)) + BarL(Comp, 1)
                                 End If
                             Next
                         End If

@@ -378,12 +378,12 @@ Partial Module ElementSolver
                         If ModelData.BoltElements(Idx).Yielded = False Then
 
                             ' Equal x coordinates would divide by zero, so vertical bolts get pi/2
-                            ' directly. Atan returns values between -pi/2 and pi/2, so swapping
-                            ' the end points gives the same angle.
+                            ' (or -pi/2 downward) directly. Angle points from end 1 to end 2, so
+                            ' swapping the end points gives the same pair of forces.
                             If ModelData.BoltElements(Idx).XValues(2) - ModelData.BoltElements(Idx).XValues(1) <> 0 Then
-                                Angle = Math.Atan((ModelData.BoltElements(Idx).YValues(2) - ModelData.BoltElements(Idx).YValues(1)) / (ModelData.BoltElements(Idx).XValues(2) - ModelData.BoltElements(Idx).XValues(1)))
+                                Angle = Math.Atan2(ModelData.BoltElements(Idx).YValues(2) - ModelData.BoltElements(Idx).YValues(1), ModelData.BoltElements(Idx).XValues(2) - ModelData.BoltElements(Idx).XValues(1))
                             Else
-                                Angle = 1.57079635
+                                Angle = Math.Sign(ModelData.BoltElements(Idx).YValues(2) - ModelData.BoltElements(Idx).YValues(1)) * 1.57079635
                             End If
 
                             EndForces(1, 1) = Math.Abs(Math.Abs(BoltForces(CountLodElem, 1))) * Math.Cos(Angle)
@@ -424,9 +424,12 @@ Partial Module ElementSolver
             End If
         Next Idx
 
-        ' Geosynthetic rows are indexed directly by Idx, with no counter.
+        ' GeosyntheticForces rows are indexed directly by Idx; Lookup rows by GeoRow, which counts
+        ' every geosynthetic active at CurrentStage, as those rows do.
+        Dim GeoRow As Int16 = 0
         For Idx = 1 To UBound(ModelData.GeosyntheticElements, 1)
             If ModelData.GeosyntheticElements(Idx).Stage <= CurrentStage Then
+                GeoRow = GeoRow + 1
 
                 If ModelData.GeosyntheticElements(Idx).Behaviour = "Non Linear" Then
 
@@ -434,9 +437,9 @@ Partial Module ElementSolver
                         If ModelData.GeosyntheticElements(Idx).Yielded = False Then
 
                             If ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).XCoordinate <> 0 Then
-                                Angle = Math.Atan((ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).YCoordinate) / (ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).XCoordinate))
+                                Angle = Math.Atan2(ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).YCoordinate, ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).XCoordinate)
                             Else
-                                Angle = 1.57079635
+                                Angle = Math.Sign(ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(Idx).Nodes(1)).YCoordinate) * 1.57079635
                             End If
 
                             EndForces(1, 1) = Math.Abs(GeosyntheticForces(Idx, 1)) * Math.Cos(Angle)
@@ -447,8 +450,8 @@ Partial Module ElementSolver
                             ' Geosynthetic end forces go straight to their four DOFs through
                             ' Lookup, with no shape matrix. A zero entry is skipped.
                             For Comp = 1 To 4
-                                If SolverState.Lookup(Idx, Comp) <> 0 Then
-                                    ForceVector(SolverState.Lookup(Idx, Comp)) = ForceVector(SolverState.Lookup(Idx, Comp)) + EndForces(Comp, 1)
+                                If SolverState.Lookup(GeoRow, Comp) <> 0 Then
+                                    ForceVector(SolverState.Lookup(GeoRow, Comp)) = ForceVector(SolverState.Lookup(GeoRow, Comp)) + EndForces(Comp, 1)
                                 End If
                             Next Comp
 

@@ -132,8 +132,8 @@ Partial Module ElementSolver
             ElementShapeFunctions.Segments(i).Yielded = False
         Next i
 
-        ' Segment force arrays are allocated only for stage 1.
-        If stage = 1 Then
+        ' Segment force arrays are allocated for the stage this run analyses, StageStart.
+        If stage = ConfigState.StageStart Then
             ReDim segmentForces(UBound(ElementShapeFunctions.Segments, 1), 6)
             ReDim segmentForcesTotal(UBound(ElementShapeFunctions.Segments, 1), 6)
             For i = 1 To UBound(ElementShapeFunctions.Segments, 1)

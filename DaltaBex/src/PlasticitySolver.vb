@@ -150,9 +150,9 @@ Module PlasticitySolver
             ElementShapeFunctions.Segments(i).Yielded = False
         Next i
 
-        ' Segment load arrays exist only for stage 1. Later stages pass Nothing to the segment
-        ' routines.
-        If stage = 1 Then
+        ' Segment load arrays are allocated for the stage this run analyses, StageStart: the
+        ' segment routines need them at every stage.
+        If stage = ConfigState.StageStart Then
             ReDim segmentLoads(UBound(ElementShapeFunctions.Segments, 1), 6)
             ReDim segmentForces(UBound(ElementShapeFunctions.Segments, 1), 6)
             For i = 1 To UBound(ElementShapeFunctions.Segments, 1)
@@ -859,12 +859,12 @@ Module PlasticitySolver
                     If Math.Abs(boltForces(boltIndex, 1)) > ModelData.BeamMaterials(ModelData.BoltElements(idx).MaterialType).YieldStrength Then
                         If Not ModelData.BoltElements(idx).Yielded Then
                             If ModelData.BoltElements(idx).XValues(2) - ModelData.BoltElements(idx).XValues(1) <> 0 Then
-                                ' Atan gives an angle between -π/2 and π/2, so direction sense is
-                                ' lost. The end forces are equal and opposite either way. A
-                                ' vertical bolt takes π/2 directly, which avoids dividing by zero.
-                                angle = Math.Atan((ModelData.BoltElements(idx).YValues(2) - ModelData.BoltElements(idx).YValues(1)) / (ModelData.BoltElements(idx).XValues(2) - ModelData.BoltElements(idx).XValues(1)))
+                                ' Atan2 keeps the direction from end 1 to end 2, so swapping the
+                                ' ends gives the same pair of end forces. A vertical bolt takes
+                                ' ±π/2 directly, which avoids dividing by zero.
+                                angle = Math.Atan2(ModelData.BoltElements(idx).YValues(2) - ModelData.BoltElements(idx).YValues(1), ModelData.BoltElements(idx).XValues(2) - ModelData.BoltElements(idx).XValues(1))
                             Else
-                                angle = 1.57079635
+                                angle = Math.Sign(ModelData.BoltElements(idx).YValues(2) - ModelData.BoltElements(idx).YValues(1)) * 1.57079635
                             End If
                             endForces(1, 1) = Math.Abs(Math.Abs(boltForces(boltIndex, 1))) * Math.Cos(angle)
                             endForces(2, 1) = Math.Abs(Math.Abs(boltForces(boltIndex, 1))) * Math.Sin(angle)
@@ -901,15 +901,18 @@ Module PlasticitySolver
             End If
         Next idx
 
+        ' geoIndex counts every geosynthetic active at this stage, as the rows of Lookup do.
+        geoIndex = 0
         For idx = 1 To UBound(ModelData.GeosyntheticElements, 1)
             If ModelData.GeosyntheticElements(idx).Stage <= stage Then
+                geoIndex += 1
                 If ModelData.GeosyntheticElements(idx).Behaviour = ResourceStrings.GetString(20373) Then
                     If Math.Abs(geoForces(idx, 1)) > ModelData.BeamMaterials(ModelData.GeosyntheticElements(idx).MaterialType).YieldStrength Then
                         If Not ModelData.GeosyntheticElements(idx).Yielded Then
                             If ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).XCoordinate <> 0 Then
-                                angle = Math.Atan((ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).YCoordinate) / (ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).XCoordinate))
+                                angle = Math.Atan2(ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).YCoordinate, ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).XCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).XCoordinate)
                             Else
-                                angle = 1.57079635
+                                angle = Math.Sign(ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(2)).YCoordinate - ModelData.Nodes(ModelData.GeosyntheticElements(idx).Nodes(1)).YCoordinate) * 1.57079635
                             End If
                             endForces(1, 1) = Math.Abs(geoForces(idx, 1)) * Math.Cos(angle)
                             endForces(2, 1) = Math.Abs(geoForces(idx, 1)) * Math.Sin(angle)
@@ -919,8 +922,8 @@ Module PlasticitySolver
                             ' Geosynthetic forces map directly onto the four end equations through
                             ' Lookup, without a shape matrix.
                             For dof = 1 To 4
-                                If SolverState.Lookup(idx, dof) <> 0 Then
-                                    internalForces(SolverState.Lookup(idx, dof)) = internalForces(SolverState.Lookup(idx, dof)) - endForces(dof, 1)
+                                If SolverState.Lookup(geoIndex, dof) <> 0 Then
+                                    internalForces(SolverState.Lookup(geoIndex, dof)) = internalForces(SolverState.Lookup(geoIndex, dof)) - endForces(dof, 1)
                                 End If
                             Next dof
                         End If
@@ -933,12 +936,13 @@ Module PlasticitySolver
         Next idx
 
         ' Yielded bolts and geosynthetics add no stiffness. Active liners always add theirs. Each
-        ' counter packs rows of the map used for assembly.
+        ' counter packs rows of the map used for assembly, and counts yielded members too, as the
+        ' map's rows do.
         If ConfigState.UpdateStiffness = 1 Then
             boltCounter = 0
             For el = 1 To UBound(ModelData.BoltElements, 1)
+                If ModelData.BoltElements(el).ModelType = ResourceStrings.GetString(20381) And ModelData.BoltElements(el).Stage <= stage Then boltCounter += 1
                 If ModelData.BoltElements(el).ModelType = ResourceStrings.GetString(20381) And ModelData.BoltElements(el).Stage <= stage And Not ModelData.BoltElements(el).Yielded Then
-                    boltCounter += 1
                     Select Case SolverState.Mode
                         Case 1
                             ElementShapeFunctions.BuildTrussElement(boltStiffness, el)
@@ -958,8 +962,8 @@ Module PlasticitySolver
 
             geoIndex = 0
             For el = 1 To UBound(ModelData.GeosyntheticElements, 1)
+                If ModelData.GeosyntheticElements(el).Stage <= stage Then geoIndex += 1
                 If ModelData.GeosyntheticElements(el).Stage <= stage And Not ModelData.GeosyntheticElements(el).Yielded Then
-                    geoIndex += 1
                     ' A fresh ReDim gives a zeroed matrix for each geosynthetic before it is
                     ' filled.
                     ReDim rodStiffness(4, 4)

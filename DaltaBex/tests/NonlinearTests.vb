@@ -47,6 +47,60 @@ Public Class NonlinearTests
         Return Run(analysis).Frm_Displacements_VSFlexGrid1(16, 2)
     End Function
 
+    ''' <summary>
+    ''' Runs analysis twice with members that yield (behaviour token): geosynthetics 7-13 (yield
+    ''' 0.1), 14-9 and 8-14 (yield 0.3) and, withBolt, the example's embedded bolt (yield 1). The
+    ''' second run lists the geosynthetics the other way round and defines every member from its
+    ''' other end. Returns the largest change of a displacement (cm) between the two runs.
+    ''' </summary>
+    Private Shared Function ReversingMembersChanges(ByVal analysis As Solver.TipiAnalisi, ByVal waterStrategy As Short, ByVal behaviour As String, ByVal withBolt As Boolean) As Double
+        Dim runs As New List(Of Double(,))
+        For Each reversed As Boolean In {False, True}
+            ExampleModel.Build()
+            ExampleModel.WaterStrategy = waterStrategy
+            ExampleModel.UseStrengthMaterial(analysis)
+            If withBolt Then
+                ExampleModel.UseBolt()
+                ExampleModel.BeamMaterials(1).YieldStrength = 1 : ExampleModel.Bolts(1).Behaviour = behaviour
+                If reversed Then ExampleModel.Bolts(1).XValues = {0, 3.5, 0.5} : ExampleModel.Bolts(1).YValues = {0, 0.5, 1.5}
+            End If
+            If reversed Then
+                ExampleModel.AddGeosynthetic(14, 8, behaviour, 0.3) : ExampleModel.AddGeosynthetic(9, 14, behaviour, 0.3) : ExampleModel.AddGeosynthetic(13, 7, behaviour, 0.1)
+            Else
+                ExampleModel.AddGeosynthetic(7, 13, behaviour, 0.1) : ExampleModel.AddGeosynthetic(14, 9, behaviour, 0.3) : ExampleModel.AddGeosynthetic(8, 14, behaviour, 0.3)
+            End If
+            runs.Add(Run(analysis).Frm_Displacements_VSFlexGrid1)
+        Next
+        Return runs(0).Cast(Of Double).Zip(runs(1).Cast(Of Double), Function(a, b) Math.Abs(a - b)).Max()
+    End Function
+
+    ''' <summary>The status of the last safety factor of stage 2 (StageStart 2) with the example's embedded bolt.</summary>
+    Private Shared Function SlopeStabilityOfStage2WithABolt(ByVal waterStrategy As Short) As String
+        ExampleModel.Build()
+        ExampleModel.WaterStrategy = waterStrategy
+        ExampleModel.UseStrengthMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability)
+        ExampleModel.AddSecondStage()
+        ExampleModel.UseBolt()
+        Dim s As Solver = ExampleModel.CreateSolver(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability)
+        ConfigState.StageStart = 2
+        s.Calcola(CancellationToken.None)
+        Return CStr(s.GeneraRisultati().Frm_NonlinearRepot_VSFlexGrid1(5, 3))
+    End Function
+
+    ''' <summary>
+    ''' The status of the last step of analysis when a geosynthetic of stage 2 (8-14) is listed
+    ''' before one of stage 1 (7-13) that yields.
+    ''' </summary>
+    Private Shared Function LastStatusWithAStage2GeosyntheticFirst(ByVal analysis As Solver.TipiAnalisi, ByVal waterStrategy As Short, ByVal behaviour As String) As String
+        ExampleModel.Build()
+        ExampleModel.WaterStrategy = waterStrategy
+        ExampleModel.UseStrengthMaterial(analysis)
+        If analysis <> Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction Then ExampleModel.AddSecondStage()
+        ExampleModel.AddGeosynthetic(8, 14, behaviour, 0.3) : ExampleModel.AddGeosynthetic(7, 13, behaviour, 0.1)
+        ExampleModel.Geosynthetics(1).Stage = 2
+        Return CStr(Run(analysis).Frm_NonlinearRepot_VSFlexGrid1(5, 3))
+    End Function
+
     <Fact>
     Public Sub PureShearStillGetsTheFlowMatricesThatDoNotDependOnMeanStress()
         Dim stress() As Double = {0, 0, 0, 5, 0}
@@ -63,6 +117,7 @@ Public Class NonlinearTests
         ' A second material without a failure criterion stays elastic, like one that never yields.
         Assert.Equal(WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, ExampleModel.ResourceToken(20464), 1.0E+9),
                      WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, Nothing, 0), 9)
+        Assert.Equal(0.0, ReversingMembersChanges(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 1, ExampleModel.ResourceToken(20373), False), 6)
     End Sub
 
     <Fact>
@@ -84,12 +139,16 @@ Public Class NonlinearTests
         ' A second material without a failure criterion stays elastic, like one that never yields.
         Assert.Equal(WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, ExampleModel.ResourceToken(20244), 1.0E+9),
                      WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, Nothing, 0), 9)
+        Assert.Equal(0.0, ReversingMembersChanges(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, ExampleModel.ResourceToken(20236), True), 6)
     End Sub
 
     <Fact>
     Public Sub SlopeStabilityWaterStrategy1ReducesStrength()
         ExampleModel.Build()
         Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 1, "#20109")) > 1.1)
+        ' Rounding alone moves this run by about 1E-5 cm.
+        Assert.Equal(0.0, ReversingMembersChanges(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 1, ExampleModel.ResourceToken(20373), False), 4)
+        Assert.Equal("#20109", SlopeStabilityOfStage2WithABolt(1))
     End Sub
 
     <Fact>
@@ -99,6 +158,7 @@ Public Class NonlinearTests
         ' A second material without a failure criterion stays elastic, like one that never yields.
         Assert.Equal(WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, ExampleModel.ResourceToken(18807), 1.0E+9),
                      WithSecondMaterial(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, Nothing, 0), 9)
+        Assert.Equal("#18940", SlopeStabilityOfStage2WithABolt(2))
     End Sub
 
     <Fact>
@@ -108,6 +168,7 @@ Public Class NonlinearTests
         ' Node 15 goes with the excavated region: stage 2 leaves it where stage 1 did.
         Assert.Equal(d(16, 2), d(16, 4))
         Assert.True(ToLinear(d) > 1.05)
+        Assert.Equal("#20109", LastStatusWithAStage2GeosyntheticFirst(Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction, 1, ExampleModel.ResourceToken(20373)))
     End Sub
 
     <Fact>
@@ -116,6 +177,7 @@ Public Class NonlinearTests
         Dim d = RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction, 2, "#19814")
         Assert.Equal(d(16, 2), d(16, 4))
         Assert.True(ToLinear(d) > 1.05)
+        Assert.Equal("#19814", LastStatusWithAStage2GeosyntheticFirst(Solver.TipiAnalisi.NonlinearAnalysis_StagedConstruction, 2, ExampleModel.ResourceToken(20236)))
     End Sub
 
     <Fact>
@@ -161,5 +223,8 @@ Public Class NonlinearTests
             .YoungModulus = 1000000 : .area = 0.001 : .YieldStrength = 1000 : .Number = 1
         End With
         Assert.Equal("#18940", CStr(Run(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability).Frm_NonlinearRepot_VSFlexGrid1(5, 3)))
+        ' This run compares the behaviour with "Non Linear" itself, not with a hidden string.
+        Assert.Equal(0.0, ReversingMembersChanges(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, "Non Linear", True), 6)
+        Assert.Equal("#18940", LastStatusWithAStage2GeosyntheticFirst(Solver.TipiAnalisi.NonlinearAnalysis_SlopeStability, 2, "Non Linear"))
     End Sub
 End Class
