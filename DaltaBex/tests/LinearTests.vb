@@ -12,6 +12,17 @@ Friend Module ExampleRuns
         s.Calcola(CancellationToken.None)
         Return s.GeneraRisultati()
     End Function
+
+    ''' <summary>A load rising linearly along an edge (UseTopEdgeLoad) moves the block as its consistent nodal loads do.</summary>
+    Public Sub AssertEdgeLoadActsAsItsNodalLoads(ByVal analysis As Solver.TipiAnalisi, ByVal regionState As String, ByVal digits As Integer)
+        ExampleModel.UseTopEdgeLoad(regionState, False)
+        Dim edge = Run(analysis).Frm_Displacements_VSFlexGrid1
+        ExampleModel.UseTopEdgeLoad(regionState, True)
+        Dim nodal = Run(analysis).Frm_Displacements_VSFlexGrid1
+        For n As Integer = 1 To UBound(ExampleModel.Nodes)
+            Assert.Equal(nodal(n + 1, 2), edge(n + 1, 2), digits)
+        Next
+    End Sub
 End Module
 
 Public Class LinearTests
@@ -27,14 +38,7 @@ Public Class LinearTests
         For n As Integer = 1 To UBound(ExampleModel.Nodes)
             Assert.Equal(skyline(n + 1, 2), band(n + 1, 2), 9)
         Next
-        ' A load rising linearly along an edge moves the block as its consistent nodal loads do.
         ExampleModel.SolutionType = 2
-        ExampleModel.UseTopEdgeLoad(ExampleModel.ResourceToken(19817), False)
-        Dim edge = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1
-        ExampleModel.UseTopEdgeLoad(ExampleModel.ResourceToken(19817), True)
-        Dim nodal = Run(Solver.TipiAnalisi.LinearAnalysis).Frm_Displacements_VSFlexGrid1
-        For n As Integer = 1 To UBound(ExampleModel.Nodes)
-            Assert.Equal(nodal(n + 1, 2), edge(n + 1, 2), 9)
-        Next
+        AssertEdgeLoadActsAsItsNodalLoads(Solver.TipiAnalisi.LinearAnalysis, ExampleModel.ResourceToken(19817), 9)
     End Sub
 End Class

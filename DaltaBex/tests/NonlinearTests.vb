@@ -124,14 +124,7 @@ Public Class NonlinearTests
     Public Sub BearingCapacityWaterStrategy2YieldsUnderFullLoad()
         ExampleModel.Build()
         Assert.True(ToLinear(RunNonlinear(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, 2, "#19814")) > 1.3)
-        ' A load rising linearly along an edge moves the block as its consistent nodal loads do.
-        ExampleModel.UseTopEdgeLoad(ExampleModel.ResourceToken(20433), False)
-        Dim edge = Run(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity).Frm_Displacements_VSFlexGrid1
-        ExampleModel.UseTopEdgeLoad(ExampleModel.ResourceToken(20433), True)
-        Dim nodal = Run(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity).Frm_Displacements_VSFlexGrid1
-        For n As Integer = 1 To UBound(ExampleModel.Nodes)
-            Assert.Equal(nodal(n + 1, 2), edge(n + 1, 2), 6)
-        Next
+        AssertEdgeLoadActsAsItsNodalLoads(Solver.TipiAnalisi.NonlinearAnalysis_BearingCapacity, ExampleModel.ResourceToken(20433), 6)
         ' A nonlinear embedded bolt far weaker than the force it takes yields.
         ExampleModel.UseBolt()
         ExampleModel.Bolts(1).Behaviour = ExampleModel.ResourceToken(20236) : ExampleModel.BeamMaterials(1).YieldStrength = 1
