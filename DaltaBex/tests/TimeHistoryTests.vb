@@ -55,9 +55,7 @@ Public Class TimeHistoryTests
         ' The four-component state: its stage block takes 8 columns, and the strains take the
         ' stiffness's plane B, so no hoop strain.
         ExampleModel.Stare = 3
-        Dim s As Solver = ExampleModel.CreateSolver(Solver.TipiAnalisi.SeismicAnalysis_ConstantDamping)
-        s.Calcola(CancellationToken.None)
-        Assert.Equal(0.0, CDbl(s.GeneraRisultati().Frm_Strains_VSFlexGrid1(2, 4)))
+        Assert.Equal(0.0, CDbl(ExampleRuns.Run(Solver.TipiAnalisi.SeismicAnalysis_ConstantDamping).Frm_Strains_VSFlexGrid1(2, 4)))
     End Sub
 
     <Fact>
